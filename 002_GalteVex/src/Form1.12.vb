@@ -1,0 +1,214 @@
+Imports System.Threading
+
+Partial Public Class Form1
+    Inherits Form
+
+    ''' <summary>
+    ''' Returns True only when the remote came online and either needs no password or one entered
+    ''' here is accepted. attemptCount is a field, so failed attempts carry over between calls and
+    ''' reset only on success.
+    ''' </summary>
+    Private Async Function CheckPassword() As Task(Of Boolean)
+
+        Dim MeetingStarted As Stopwatch = New Stopwatch()
+        MeetingStarted.Start()
+
+        Dim Meet As Boolean = False
+        Dim Meetingstr As String = $"{URL_Config}/Assist_Relay.ashx"
+
+        Dim LoginPassword1 As LoginForm1 = New LoginForm1
+        LoginPassword1.StartPosition = FormStartPosition.Manual
+
+        Try
+
+            Do
+
+                Meet = Await ClientStatusChecker.IsSenderClientConnectedAsync(sessionKeyValue, Meetingstr)
+                ' The remote is checked first and the timeout tested after, so with 1 s waits
+                ' there are about six checks before giving up at 5000 ms.
+                If Meet OrElse MeetingStarted.ElapsedMilliseconds >= 5000 Then Exit Do
+                Await Task.Delay(1000)
+
+            Loop
+
+            MeetingStarted.Stop()
+
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"CheckPassword: {ex.Message}")
+            ' The form has not been shown yet, so it is disposed here; the later Finally does not
+            ' cover this path.
+            If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
+            Return False
+        End Try
+
+        If Not Meet Then
+            GoTo E2
+        End If
+
+        Dim Check As Boolean = Await ClientStatusChecker.IsSenderPasswordRequired(sessionKeyValue, Meetingstr)
+
+        If Not Check Then
+            If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
+            Return True
+        End If
+
+        LoginPassword1.Owner = Me ' Set the owner form
+        Dim centerPoint = Me.Location
+        ' Example: a form at (100, 50) sized 800×600 gives the point (500, 350), so the dialog
+        ' goes to (500, 250).
+        centerPoint.Offset(Me.Width \ 2, Me.Height \ 2)
+
+        ' Ensure loginForm1's top-left is never off-screen.
+        Dim x = Math.Max(0, centerPoint.X) ' Ensure x is not less than 0
+        Dim y = Math.Max(0, centerPoint.Y - 100) ' Ensure y is not less than 0
+        LoginPassword1.Location = New Point(x, y)
+
+        Dim isPasswordVerified As Boolean = False
+
+        Try
+
+            Do
+                ' Refuses once five wrong passwords have been counted, even on a fresh call. The
+                ' Return still runs the Finally that disposes the form.
+                If attemptCount >= 5 Then
+                    Return False
+                End If
+
+                Select Case LoginPassword1.ShowDialog()
+
+                    Case DialogResult.OK
+
+                        Dim socketPassword As String = LoginPassword1.Password1.Text
+                        socketPassword = EncryptionHelper.EncryptStringLOCAL(socketPassword)
+
+                        ' A blank result shows the error again but is not counted as an attempt.
+                        If String.IsNullOrWhiteSpace(socketPassword) Then
+                            LoginPassword1.Label1.Text = "Passordet er ikke korrekt. Forsøk igjen."
+                            LoginPassword1.Label1.ForeColor = System.Drawing.Color.Red
+                            LoginPassword1.Password1.Focus()
+                            Continue Do
+                        Else
+                            ' Verify password here
+                            Dim isVerified = Await VerifyPass(Meetingstr, sessionKeyValue, socketPassword, "CheckPassword")
+
+                            If isVerified Then
+                                ' Password is correct
+                                isPasswordVerified = True
+                                attemptCount = 0
+                                Exit Do
+                            Else
+                                ' Password is incorrect, show error message
+                                LoginPassword1.Label1.Text = "Passordet er ikke korrekt. Forsøk igjen."
+                                LoginPassword1.Label1.ForeColor = System.Drawing.Color.Red
+                                LoginPassword1.Password1.Focus()
+                                attemptCount += 1
+                                lastAttemptTime = DateTime.Now
+                            End If
+
+                        End If
+
+                    ' Any other dialog result just shows the dialog again.
+                    Case DialogResult.Cancel
+                        Return False
+
+                End Select
+            Loop Until isPasswordVerified
+
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"CheckPassword: {ex.Message}")
+            Return False
+        Finally
+            If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
+        End Try
+
+        Return True
+
+E2:     DebugLogger.AppendDebugMessage("Sender is not connected!")
+        Return False
+
+    End Function
+
+
+    ''' <summary>
+    ''' Any success status counts as a yes; the body is not read. Cancellation and errors give
+    ''' False.
+    ''' </summary>
+    Private Async Function GetReceiverIsSystemsUser(sessionKey As String, serverUrl As String, token As CancellationToken, useremail As String) As Task(Of Boolean)
+
+        Try
+            Dim apiUrl As String = $"{serverUrl}/Assist_Relay.ashx?action=getReceiverIsSystemsUser&sessionKey={sessionKey}&usereMail={useremail}&token={PK}"
+            Dim response = Await httpClient.GetAsync(apiUrl, token)
+            If response.IsSuccessStatusCode Then
+                Return True
+            Else
+                Return False
+            End If
+        Catch ex As TaskCanceledException
+            DebugLogger.AppendDebugMessage("GetReceiverIsSystemsUser: Request canceled.")
+            Return False
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"GetReceiverIsSystemsUser: Exception: {ex.Message}")
+            Return False
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Returns the raw body unparsed. An empty string can mean failure, cancellation or an empty
+    ''' reply, so callers cannot tell these apart.
+    ''' </summary>
+    Private Async Function GetSenderIsDisabled(sessionKey As String, serverUrl As String, token As CancellationToken) As Task(Of String)
+
+        Dim Sender_Is_Disabled As String
+
+        Try
+
+            Dim apiUrl As String = $"{serverUrl}/Assist_Relay.ashx?action=getSenderIsDisabled&sessionKey={sessionKey}&token={PK}"
+            Dim response = Await httpClient.GetAsync(apiUrl, token)
+            If response.IsSuccessStatusCode Then
+                Sender_Is_Disabled = Await response.Content.ReadAsStringAsync()
+                DebugLogger.AppendDebugMessage($" Is Sender Disabled: {Sender_Is_Disabled}")
+                Return Sender_Is_Disabled
+            Else
+                DebugLogger.AppendDebugMessage($"GetSenderIsDisabled: {response.StatusCode} - {response.ReasonPhrase}")
+                Return String.Empty
+            End If
+
+        Catch ex As TaskCanceledException
+            DebugLogger.AppendDebugMessage("GetSenderIsDisabled: Request canceled.")
+            Return String.Empty
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"GetSenderIsDisabled: Exception: {ex.Message}")
+            Return String.Empty
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Same contract as GetSenderIsDisabled: the raw body on success, otherwise an empty string.
+    ''' </summary>
+    Private Async Function GetSenderIsPermanentID(sessionKey As String, serverUrl As String, token As CancellationToken) As Task(Of String)
+
+        Dim Is_Sender_Permanent As String
+
+        Try
+            Dim apiUrl As String = $"{serverUrl}/Assist_Relay.ashx?action=getSenderIsPermanentID&sessionKey={sessionKey}&token={PK}"
+            Dim response = Await httpClient.GetAsync(apiUrl, token)
+            If response.IsSuccessStatusCode Then
+                Is_Sender_Permanent = Await response.Content.ReadAsStringAsync()
+                DebugLogger.AppendDebugMessage($" Is Sender Permanent: {Is_Sender_Permanent}")
+                Return Is_Sender_Permanent
+            Else
+                DebugLogger.AppendDebugMessage($"GetSenderIsPermanentID: {response.StatusCode} - {response.ReasonPhrase}")
+                Return String.Empty
+            End If
+        Catch ex As TaskCanceledException
+            DebugLogger.AppendDebugMessage("GetSenderIsPermanentID: Request canceled.")
+            Return String.Empty
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"GetSenderIsPermanentID: Exception: {ex.Message}")
+            Return String.Empty
+        End Try
+
+    End Function
+End Class
