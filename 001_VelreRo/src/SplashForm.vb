@@ -142,7 +142,7 @@ Public Class SplashForm
         lblStatus.Visible = True
         pnlAdvanced.Visible = False
         ' Map checkbox to desired installation scope
-        Installer.DesiredScope = If(chkInstallForAll.Checked, Installer.InstallScope.AllUsers, Installer.InstallScope.CurrentUser)
+        Installer.DesiredScope = If(chkInstallForAll.Checked, Installer.InstallScope.AllUsers, Installer.InstallScope.PerUser)
         ' Scope is stored before the signal so the waiting installer reads the chosen value; the
         ' button is hidden so Start fires once.
         Installer.InstallerStartSignal.Set()
