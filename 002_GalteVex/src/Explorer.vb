@@ -839,10 +839,10 @@ Public Class Explorer
             Dim newProcess As Process = Process.Start(startInfo)
             If newProcess IsNot Nothing Then
                 startedProcesses.Add(newProcess)
-                DebugLogger2.AppendDebugMessage2("Added process to list: " & newProcess.ProcessName & " (ID: " & newProcess.Id & ")")
+                DebugLogger.AppendDebugMessage("Added process to list: " & newProcess.ProcessName & " (ID: " & newProcess.Id & ")")
             End If
         Catch ex As Exception
-            DebugLogger2.AppendDebugMessage2("StartRunElevated: " & ex.Message)
+            DebugLogger.AppendDebugMessage("StartRunElevated: " & ex.Message)
             MessageBox.Show(ex.Message, "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
     End Sub
@@ -941,7 +941,7 @@ Public Class Explorer
             ' whatever the extension, and each signature check may go online for revocation.
             Dim result As DialogResult = MessageBox.Show($"Vil du starte {filePath}?" & notTrused & noSignature, "Wellenia Assist", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If result <> DialogResult.Yes Then
-                DebugLogger2.AppendDebugMessage2($"Execution of the file was canceled: {filePath}")
+                DebugLogger.AppendDebugMessage($"Execution of the file was canceled: {filePath}")
                 Exit Sub
             End If
         End If
@@ -954,7 +954,7 @@ Public Class Explorer
         If fileExtension = ".exe" Then
             ' Special handling for .exe files
             Try
-                DebugLogger2.AppendDebugMessage2("Filepath: " & filePath)
+                DebugLogger.AppendDebugMessage("Filepath: " & filePath)
                 ' Started without the shell, with no window and with output and error redirected.
                 ' The working directory is chosen below.
                 Dim startInfo As New ProcessStartInfo(filePath) With {
@@ -970,7 +970,7 @@ Public Class Explorer
                 proc = Process.Start(startInfo)
                 If proc IsNot Nothing Then
                     startedProcesses.Add(proc)
-                    DebugLogger2.AppendDebugMessage2("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
+                    DebugLogger.AppendDebugMessage("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
                 End If
             Catch ex As Exception
                 MessageBox.Show(ex.Message, "Wellenia Assist - 1", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -986,7 +986,7 @@ Public Class Explorer
                 proc = Process.Start(explorerInfo)
                 If proc IsNot Nothing Then
                     startedProcesses.Add(proc)
-                    DebugLogger2.AppendDebugMessage2("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
+                    DebugLogger.AppendDebugMessage("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
                 End If
             Catch ex As Exception
                 MessageBox.Show(ex.Message, "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -1035,8 +1035,8 @@ Public Class Explorer
                 executablePath = Replace(executablePath, "(x86) (x86)", "(x86)")
 
                 ' Logging the extracted values for debugging
-                DebugLogger2.AppendDebugMessage2("Executable Path: " & executablePath)
-                DebugLogger2.AppendDebugMessage2("Arguments: " & arguments)
+                DebugLogger.AppendDebugMessage("Executable Path: " & executablePath)
+                DebugLogger.AppendDebugMessage("Arguments: " & arguments)
 
                 Try
                     ' Create a ProcessStartInfo to run the associated program with the file as an argument
@@ -1049,12 +1049,12 @@ Public Class Explorer
                     proc = Process.Start(startInfo)
                     If proc IsNot Nothing Then
                         startedProcesses.Add(proc)
-                        DebugLogger2.AppendDebugMessage2("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
+                        DebugLogger.AppendDebugMessage("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
                     End If
 
                 Catch ex As Exception
                     MessageBox.Show(ex.Message, "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    DebugLogger2.AppendDebugMessage2("Failed to open file with associated program: " & ex.Message)
+                    DebugLogger.AppendDebugMessage("Failed to open file with associated program: " & ex.Message)
                 End Try
             Else
                 ' No open command was found. GetAssociatedProgram also returns Nothing on any
@@ -1087,9 +1087,9 @@ Public Class Explorer
                 childProc = Process.GetProcessById(childProcessId)
                 childProc.Kill()
                 childProc.WaitForExit() ' Ensure the process is completely terminated
-                DebugLogger2.AppendDebugMessage2($"Child process killed: {childProc.ProcessName} (ID: {childProcessId})")
+                DebugLogger.AppendDebugMessage($"Child process killed: {childProc.ProcessName} (ID: {childProcessId})")
             Catch ex As Exception
-                DebugLogger2.AppendDebugMessage2($"Failed to kill child process (ID: {childProcessId}): {ex.Message}")
+                DebugLogger.AppendDebugMessage($"Failed to kill child process (ID: {childProcessId}): {ex.Message}")
             End Try
         Next
 
@@ -1098,9 +1098,9 @@ Public Class Explorer
             Dim parentProc As Process = Process.GetProcessById(processId)
             parentProc.Kill()
             parentProc.WaitForExit() ' Ensure the process is completely terminated
-            DebugLogger2.AppendDebugMessage2($"Parent process killed: {parentProc.ProcessName} (ID: {processId})")
+            DebugLogger.AppendDebugMessage($"Parent process killed: {parentProc.ProcessName} (ID: {processId})")
         Catch ex As Exception
-            DebugLogger2.AppendDebugMessage2($"Failed to kill parent process (ID: {processId}): {ex.Message}")
+            DebugLogger.AppendDebugMessage($"Failed to kill parent process (ID: {processId}): {ex.Message}")
         End Try
     End Sub
 
@@ -1113,9 +1113,9 @@ Public Class Explorer
             .CreateNoWindow = True,
             .UseShellExecute = False
         }).WaitForExit()
-            DebugLogger2.AppendDebugMessage2($"Process forcefully killed with taskkill: PID {processId}")
+            DebugLogger.AppendDebugMessage($"Process forcefully killed with taskkill: PID {processId}")
         Catch ex As Exception
-            DebugLogger2.AppendDebugMessage2($"Failed to forcefully kill process with taskkill: PID {processId}. Error: {ex.Message}")
+            DebugLogger.AppendDebugMessage($"Failed to forcefully kill process with taskkill: PID {processId}. Error: {ex.Message}")
         End Try
     End Sub
 
@@ -1145,8 +1145,8 @@ Public Class Explorer
                     Dim applicationPath As String = Environment.ExpandEnvironmentVariables("%ProgramFiles(x86)%\Microsoft\Edge\Application\msedge.exe")
                     ' Quoted so that a path with spaces reaches Edge as one argument.
                     filePath = """" & filePath & """"
-                    DebugLogger2.AppendDebugMessage2(filePath)
-                    DebugLogger2.AppendDebugMessage2(applicationPath)
+                    DebugLogger.AppendDebugMessage(filePath)
+                    DebugLogger.AppendDebugMessage(applicationPath)
                     Dim startInfo As New ProcessStartInfo(applicationPath) With {
                          .Arguments = filePath,
                          .UseShellExecute = True
@@ -1155,7 +1155,7 @@ Public Class Explorer
                     proc = Process.Start(startInfo)
                     If proc IsNot Nothing Then
                         startedProcesses.Add(proc)
-                        DebugLogger2.AppendDebugMessage2("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
+                        DebugLogger.AppendDebugMessage("Added process to list: " & proc.ProcessName & " (ID: " & proc.Id & ")")
                     End If
                 Case Else
                     OpenFileWithDefaultAppDialogBox(filePath, fileExtension)
@@ -1163,7 +1163,7 @@ Public Class Explorer
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Information)
-            DebugLogger2.AppendDebugMessage2("Failed to open file: " & ex.Message)
+            DebugLogger.AppendDebugMessage("Failed to open file: " & ex.Message)
         End Try
     End Sub
 
@@ -1633,14 +1633,14 @@ Public Class Explorer
                         If progKey IsNot Nothing Then
                             ' Get the associated program command line
                             Dim program As String = progKey.GetValue("").ToString()
-                            DebugLogger2.AppendDebugMessage2("Associated Command for " & progID & ": " & program)
+                            DebugLogger.AppendDebugMessage("Associated Command for " & progID & ": " & program)
                             Return program
                         Else
-                            DebugLogger2.AppendDebugMessage2("No command key found for file type: " & progID)
+                            DebugLogger.AppendDebugMessage("No command key found for file type: " & progID)
                         End If
                     End Using
                 Else
-                    DebugLogger2.AppendDebugMessage2("No registry entry found for file extension: " & fileExtension)
+                    DebugLogger.AppendDebugMessage("No registry entry found for file extension: " & fileExtension)
                 End If
             End Using
         Catch ex As Exception

@@ -261,9 +261,9 @@ Partial Public Class Form1
                     Return ms.ToArray()
                 End Using
             End If
-            If TypeOf obj Is IO.Stream Then
+            If TypeOf obj Is System.IO.Stream Then
                 ' The stream from the data object is disposed after it is copied.
-                Using s As IO.Stream = DirectCast(obj, IO.Stream)
+                Using s As System.IO.Stream = DirectCast(obj, System.IO.Stream)
                     If s.CanSeek Then s.Position = 0
                     Using ms As New MemoryStream()
                         s.CopyTo(ms)
@@ -349,12 +349,12 @@ Partial Public Class Form1
                     ' A missing path is still fingerprinted, as "path|0|0", because
                     ' DateTime.MinValue.Ticks is 0. Directories always contribute size 0.
                     If System.IO.File.Exists(p) Then
-                        Dim fi = New IO.FileInfo(p)
+                        Dim fi = New System.IO.FileInfo(p)
                         size = fi.Length
                         lastWrite = fi.LastWriteTimeUtc
                         DebugLogger.AppendDebugMessage($"File: {p} | Size={size} | LastWrite={lastWrite:O}")
                     ElseIf System.IO.Directory.Exists(p) Then
-                        Dim di = New IO.DirectoryInfo(p)
+                        Dim di = New System.IO.DirectoryInfo(p)
                         lastWrite = di.LastWriteTimeUtc
                         DebugLogger.AppendDebugMessage($"Dir: {p} | LastWrite={lastWrite:O}")
                     Else
@@ -473,7 +473,7 @@ Partial Public Class Form1
                 For i As UInteger = 0 To count - 1
                     ' 32767 characters is the longest path Windows accepts, so long-path entries
                     ' fit.
-                    Dim sb As New Text.StringBuilder(32767)
+                    Dim sb As New System.Text.StringBuilder(32767)
                     ' A return of 0 means the entry could not be read, and that entry is skipped.
                     If DragQueryFile(hDrop, i, sb, CUInt(sb.Capacity)) > 0 Then
                         Dim p = sb.ToString()
@@ -538,7 +538,7 @@ Partial Public Class Form1
             ' Prefer FGDW (UTF-16)
             Try
                 If crn.GetDataPresent("FileGroupDescriptorW", True) Then
-                    Dim ms = TryCast(crn.GetData("FileGroupDescriptorW"), IO.Stream)
+                    Dim ms = TryCast(crn.GetData("FileGroupDescriptorW"), System.IO.Stream)
                     If ms IsNot Nothing Then entries.AddRange(ParseFileGroupDescriptorW(ms))
                 End If
             Catch ex As Exception
@@ -549,7 +549,7 @@ Partial Public Class Form1
             If entries.Count = 0 Then
                 Try
                     If crn.GetDataPresent("FileGroupDescriptor", True) Then
-                        Dim ms = TryCast(crn.GetData("FileGroupDescriptor"), IO.Stream)
+                        Dim ms = TryCast(crn.GetData("FileGroupDescriptor"), System.IO.Stream)
                         If ms IsNot Nothing Then entries.AddRange(ParseFileGroupDescriptorA(ms))
                     End If
                 Catch ex As Exception
@@ -572,11 +572,11 @@ Partial Public Class Form1
     End Function
 
     ' ---------- FGDW/FGDA parsers (simplified; only filenames) ----------
-    Private Function ParseFileGroupDescriptorW(ms As IO.Stream) As IEnumerable(Of String)
+    Private Function ParseFileGroupDescriptorW(ms As System.IO.Stream) As IEnumerable(Of String)
         Dim names As New List(Of String)
         Try
             ' leaveOpen is True, so disposing the reader leaves the data object's stream open.
-            Using br As New IO.BinaryReader(ms, Encoding.Unicode, True)
+            Using br As New System.IO.BinaryReader(ms, Encoding.Unicode, True)
                 ' Header: uint count
                 Dim count As Integer = CInt(br.ReadUInt32())
                 ' Descriptor stride 716 bytes; name read at offset 76, 520 bytes
@@ -600,11 +600,11 @@ Partial Public Class Form1
         Return names
     End Function
 
-    Private Function ParseFileGroupDescriptorA(ms As IO.Stream) As IEnumerable(Of String)
+    Private Function ParseFileGroupDescriptorA(ms As System.IO.Stream) As IEnumerable(Of String)
         Dim names As New List(Of String)
         Try
             ' Reader errors are swallowed and the names read so far are returned.
-            Using br As New IO.BinaryReader(ms, Encoding.ASCII, True)
+            Using br As New System.IO.BinaryReader(ms, Encoding.ASCII, True)
                 Dim count As Integer = CInt(br.ReadUInt32())
                 ' Descriptor stride 700 bytes; name read at offset 260, 260 bytes (ANSI)
                 Dim descSize As Integer = 700

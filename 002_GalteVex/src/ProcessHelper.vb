@@ -11,13 +11,13 @@ Public Class ProcessHelper
                 ' Check if this process belongs to the specified user
                 Dim owner = GetProcessOwner(proc)
                 Dim fullUserName = If(String.IsNullOrEmpty(domain), username, $"{domain}\{username}")
-                AppendDebugMessage2("ProcessHelper: " & fullUserName)
+                AppendDebugMessage("ProcessHelper: " & fullUserName)
                 ' Compare with full username in DOMAIN\Username format
                 If String.Equals(owner, fullUserName, StringComparison.OrdinalIgnoreCase) Then
                     processesList.Add(proc)
                 End If
             Catch ex As Exception
-                AppendDebugMessage2("ProcessHelper: " & ex.Message)
+                AppendDebugMessage("ProcessHelper: " & ex.Message)
             End Try
         Next
 

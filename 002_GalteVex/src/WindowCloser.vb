@@ -23,15 +23,15 @@ Public Class WindowCloser
     Public Shared Sub CloseProcessWindow(process As Process)
         If process Is Nothing OrElse process.HasExited Then Return
 
-        AppendDebugMessage2($"Attempting to close process windows for: {process.ProcessName} (ID: {process.Id})")
+        AppendDebugMessage($"Attempting to close process windows for: {process.ProcessName} (ID: {process.Id})")
 
         ' Enumerate all windows for the process and send WM_CLOSE
         For Each handle In EnumerateProcessWindows(process.Id)
             ' PostMessage only queues the message, so success means queued, not closed.
             If PostMessage(handle, WM_CLOSE, IntPtr.Zero, IntPtr.Zero) Then
-                AppendDebugMessage2($"Sent WM_CLOSE message to {process.ProcessName} window (Handle: {handle})")
+                AppendDebugMessage($"Sent WM_CLOSE message to {process.ProcessName} window (Handle: {handle})")
             Else
-                AppendDebugMessage2($"Failed to send WM_CLOSE message to {process.ProcessName} window (Handle: {handle})")
+                AppendDebugMessage($"Failed to send WM_CLOSE message to {process.ProcessName} window (Handle: {handle})")
             End If
         Next
 
@@ -39,17 +39,17 @@ Public Class WindowCloser
         Thread.Sleep(500) ' Allow some time for the process to exit after sending WM_CLOSE
 
         If Not process.HasExited Then
-            AppendDebugMessage2($"{process.ProcessName} did not close with WM_CLOSE. Attempting Process.Kill.")
+            AppendDebugMessage($"{process.ProcessName} did not close with WM_CLOSE. Attempting Process.Kill.")
             Try
                 process.Kill()
                 ' No timeout: blocks until the process is gone.
                 process.WaitForExit() ' Wait for it to exit
-                AppendDebugMessage2($"Process killed: {process.ProcessName} (ID: {process.Id})")
+                AppendDebugMessage($"Process killed: {process.ProcessName} (ID: {process.Id})")
             Catch ex As Exception
-                AppendDebugMessage2($"Failed to kill process: {process.ProcessName} (ID: {process.Id}). Error: {ex.Message}")
+                AppendDebugMessage($"Failed to kill process: {process.ProcessName} (ID: {process.Id}). Error: {ex.Message}")
             End Try
         Else
-            AppendDebugMessage2($"{process.ProcessName} exited successfully after WM_CLOSE.")
+            AppendDebugMessage($"{process.ProcessName} exited successfully after WM_CLOSE.")
         End If
     End Sub
 

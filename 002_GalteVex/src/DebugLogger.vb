@@ -3,10 +3,10 @@ Imports System.IO
 ''' <summary>
 ''' Logging never throws to callers. Failures only go to the console.
 ''' </summary>
-Module DebugLogger2
+Module DebugLogger
     Dim Debug_Config As String
 
-    Public Sub AppendDebugMessage2(ByVal message As String)
+    Public Sub AppendDebugMessage(ByVal message As String)
         Try
             Dim logFilePath As String = GetAppFolderLogFilePath("Wellenia-Assist.log")
             Dim logFileInfo As New FileInfo(logFilePath)
