@@ -37,7 +37,7 @@ Module DragStartNative
     Private Const SM_CXPADDEDBORDER As Integer = 92
 
     <Runtime.InteropServices.DllImport("user32.dll", CharSet:=CharSet.Auto)>
-    Private Function GetClassName(hWnd As IntPtr, <Out> lpClassName As System.Text.StringBuilder, nMaxCount As Integer) As Integer
+    Friend Function GetClassName(hWnd As IntPtr, <Out> lpClassName As System.Text.StringBuilder, nMaxCount As Integer) As Integer
     End Function
 
     Public Declare Function MonitorFromWindow Lib "user32" (ByVal hWnd As IntPtr, ByVal dwFlags As UInteger) As IntPtr
@@ -228,7 +228,7 @@ Module DragStartNative
             DebugLogger.AppendDebugMessage("IsOurProcessWindow: " + ex.Message)
         End Try
         ' A pid of 0 means the lookup failed, and that is never treated as a match.
-        Return pid <> 0 AndAlso pid = Environment.ProcessId
+        Return pid <> 0 AndAlso pid = Process.GetCurrentProcess().Id
     End Function
 
     Private Function TryGetExtendedFrameBounds(hWnd As IntPtr, ByRef rc As RECT) As Boolean

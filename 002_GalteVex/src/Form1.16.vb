@@ -102,7 +102,7 @@ Partial Public Class Form1
                         End If
 
 
-                        Using receiveStream As Stream = Await HttpResponseMsg.Content.ReadAsStreamAsync(cancellationToken).ConfigureAwait(False)
+                        Using receiveStream As Stream = Await HttpResponseMsg.Content.ReadAsStreamAsync().ConfigureAwait(False)
 
                             ' An exception inside one pass is logged and the loop moves on to the
                             ' next header read. Only cancellation or an Exit While leaves the

@@ -134,7 +134,7 @@ Partial Public Class Form1
                 End If
 
                 ' Calculate the center position of the form
-                Dim parentCenter As Point = New Point(Me.Location.X, Me.Location.Y)
+                Dim parentCenter As System.Drawing.Point = New System.Drawing.Point(Me.Location.X, Me.Location.Y)
                 ' The dialog's top-left corner goes at the parent's centre, raised by 100 and
                 ' clamped to 0. With the parent at (200,100) and size 800x600 the centre is
                 ' (600,400), so the dialog opens at (600,300).
@@ -394,7 +394,7 @@ Partial Public Class Form1
         End If
 
         Dim html As String = htmlOrCf
-        If Not html.Contains("<html", StringComparison.OrdinalIgnoreCase) Then
+        If html.IndexOf("<html", StringComparison.OrdinalIgnoreCase) < 0 Then
             html = "<html><body>" & html & "</body></html>"
         End If
 

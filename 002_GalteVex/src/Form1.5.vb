@@ -134,7 +134,7 @@ Partial Public Class Form1
         ' Capture the session key on the UI thread
         Dim sessionKey As String
         If InvokeRequired Then
-            sessionKey = Invoke(Function() UniqueID)
+            sessionKey = CStr(Invoke(Function() UniqueID))
         Else
             sessionKey = UniqueID
         End If
@@ -157,7 +157,7 @@ Partial Public Class Form1
         ' Capture the session key on the UI thread
         Dim sessionKey As String
         If InvokeRequired Then
-            sessionKey = Invoke(Function() sessionKeyValue)
+            sessionKey = CStr(Invoke(Function() sessionKeyValue))
         Else
             sessionKey = sessionKeyValue
         End If
@@ -251,9 +251,9 @@ Partial Public Class Form1
                 DebugLogger.AppendDebugMessage("PROCESS: Cursor Thread Cancelled")
             End If
 
-            Await Invoke(Function()
+            Await CType(Invoke(Function()
                              Return Task.CompletedTask
-                         End Function)
+                         End Function), Task)
         Catch ex As Exception
             inConnectionReceiveCLOSE = False
         Finally

@@ -166,6 +166,10 @@ Partial Public Class Form1
     End Function
 
     ' SHA-256 over bytes (streaming-friendly) 
+    Private Function ComputeSHA256Hash(text As String) As String
+        Return ComputeSHA256Hash(If(text Is Nothing, Nothing, Encoding.UTF8.GetBytes(text)))
+    End Function
+
     Private Function ComputeSHA256Hash(bytes() As Byte) As String
         ' Nothing is hashed as an empty array rather than throwing.
         If bytes Is Nothing Then bytes = Array.Empty(Of Byte)()
