@@ -24,6 +24,127 @@ Imports SharpDX
 Partial Public Class Form1
     Inherits Form
 
+    ' ---------------- Connection state ----------------
+    ' The server's base address: the App.config "Url" setting, decrypted for this machine when it
+    ' holds no "://"; empty means the production portal.
+    Friend Shared URL_Config As String = ServerBaseUrl(System.Configuration.ConfigurationManager.AppSettings("Url"))
+    ' The session token sent as token= on every relay call.
+    Friend Shared PK As String = ""
+    Friend Const EarlyFlagResetMs As Integer = 50
+    Private _accessToken As String = ""
+    Private securityTokenReceiver As String = ""
+    Private sGUID As String = ""
+    Private uniqueIDtemp As String
+    Private msgNoConnection As String = "Får ikke kontakt med Wellenia Assist-serveren. Sjekk nettverkstilkoblingen."
+    Private httpClient As New HttpClient()
+    Private HttpClientMouse As New HttpClient()
+    Private httpClientReceiver As New HttpClient() With {.Timeout = Timeout.InfiniteTimeSpan}
+    Private httpClientWithInfiniteTimeout2 As New HttpClient() With {.Timeout = Timeout.InfiniteTimeSpan}
+    Private receiveThread As Thread
+    Private cursorReceiveThread As Thread
+    Private clipboardReceiveTask As Task
+    Private ctsQueueProcessing As CancellationTokenSource
+    Private updateQueue As New System.Collections.Concurrent.BlockingCollection(Of Tuple(Of Byte(), Rectangle, Boolean))()
+    Private mouseEventQueue As New System.Collections.Concurrent.ConcurrentQueue(Of (x As Integer, y As Integer, d As Integer))()
+    Private cancelAllTasks As Integer
+    Private doStartRunning As Integer
+    Private sConnectOK As Integer
+    Private giveControl As Integer
+    Private imageCounter As Integer
+    Private recvFrameIndex As Integer
+    Private _turboTickGate As Integer
+    Private bytesSentInWindow As Integer
+    Private windowStartTicks As Long
+    Private screenWidth As Integer
+    Private screenHeight As Integer
+    Private attemptCount As Integer
+    Private lastAttemptTime As DateTime
+    Private isRunningIMAGE_SERVER As Boolean
+    Private connectionSuccessful As Boolean
+    Private initialConnection As Boolean
+    Private inConnectionReceiveCLOSE As Boolean
+    Private inCheckUinqueID As Boolean
+    Private isSenderAdmin As Boolean
+    Private isReceiverClipBoard As Boolean
+    Private isFileCopyingCancelled As Boolean
+    Private kobleFra As Boolean
+    ' ---------------- Mouse, drag and cursor state ----------------
+    Private inMouseFlush As Boolean
+    Private mouseButtonDown As Integer
+    Private mouseDownValid As Boolean
+    Private mouseDownPoint As System.Drawing.Point
+    Private lastLocalMouse As System.Drawing.Point
+    Private clientDragging As Boolean
+    Private forceLocalOnly As Boolean
+    Private inEndDrag As Boolean
+    Private initialDragRect As Rectangle
+    Private predictedRect As Rectangle
+    Private lastCursorBitmap As Bitmap
+    Private winEventHook As IntPtr
+    ' ---------------- Desktop effects and clipboard state ----------------
+    Private visualEffectsManager As New VisualEffectsManager()
+    Private originalMenuSettings As Byte()
+    Private isShowWindowContenDragging As Boolean
+    Private ignoreClipboardChange As Boolean
+    Private script_old_clipboard As String
+    Private lastOpenAppTitle As String = ""
+    ' Lower-case parts of window titles whose clipboard content is not kept for reuse.
+    Private appExclusionListLower As New List(Of String)
+    Private downloadForm As Download
+    Private mouseOverlayForm As TransparentOverlay
+
+    Private Shared Function ServerBaseUrl(setting As String) As String
+        If String.IsNullOrEmpty(setting) Then Return "https://portal.example"
+        If InStr(setting, "://") = 0 Then Return EncryptionHelper.DecryptStringLOCAL(setting)
+        Return setting
+    End Function
+
+    ''' <summary>
+    ''' Sets capture up for the given screen: the DirectX path when the settings allow it and it
+    ''' starts, else the GDI path.
+    ''' </summary>
+    Private Sub InitializeScreenCapture(screenIndex As Integer)
+        Try
+            If screenIndex < 0 OrElse screenIndex >= Screen.AllScreens.Length Then screenIndex = 0
+            Volatile.Write(GlobalVars.selectedScreenIndex, screenIndex)
+            Dim bounds = Screen.AllScreens(screenIndex).Bounds
+            Volatile.Write(screenWidth, bounds.Width)
+            Volatile.Write(screenHeight, bounds.Height)
+            Dim hw = Volatile.Read(ScreenCaptureHelper.neverChangeHW) = 0 AndAlso ScreenCapture.InitializeDirectX(bounds.Width, bounds.Height)
+            ScreenCaptureHelper.SetHWAcceleration(If(hw, "1", "0"), bounds.Width, bounds.Height)
+            Volatile.Write(ScreenCaptureHelper._initializedMain, 1)
+        Catch ex As Exception
+            Volatile.Write(ScreenCaptureHelper._initializedMain, 0)
+            DebugLogger.AppendDebugMessage("InitializeScreenCapture: " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' One image of the selected screen: from DirectX duplication while hardware capture is on,
+    ''' else (or when no duplicated frame comes) copied from the screen with GDI. Nothing on failure.
+    ''' </summary>
+    Private Function ScreenCaptureWithBitBltMain() As Task(Of Bitmap)
+        Return Task.Run(Function() As Bitmap
+                            Try
+                                If ScreenCaptureHelper.GetHWAcceleration() = "1" Then
+                                    Dim frame = ScreenCapture.CaptureFrame()
+                                    If frame IsNot Nothing Then Return frame
+                                End If
+                                Dim index = Volatile.Read(GlobalVars.selectedScreenIndex)
+                                If index < 0 OrElse index >= Screen.AllScreens.Length Then index = 0
+                                Dim bounds = Screen.AllScreens(index).Bounds
+                                Dim bmp As New Bitmap(bounds.Width, bounds.Height, Imaging.PixelFormat.Format32bppArgb)
+                                Using g = Graphics.FromImage(bmp)
+                                    g.CopyFromScreen(bounds.Location, System.Drawing.Point.Empty, bounds.Size)
+                                End Using
+                                Return bmp
+                            Catch ex As Exception
+                                DebugLogger.AppendDebugMessage("ScreenCaptureWithBitBltMain: " & ex.Message)
+                                Return Nothing
+                            End Try
+                        End Function)
+    End Function
+
     ' Variables for Shared clipboard interception.
 
     Private sharedClipboard As Integer
