@@ -414,6 +414,29 @@ Partial Public Class Form1
     <DllImport("user32.dll", SetLastError:=True)> Private Shared Function OpenClipboard(hWndNewOwner As IntPtr) As Boolean : End Function
     <DllImport("user32.dll", SetLastError:=True)> Private Shared Function CloseClipboard() As Boolean : End Function
     <DllImport("user32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)> Private Shared Function RegisterClipboardFormat(lpszFormat As String) As UInteger : End Function
+    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function EnumClipboardFormats(format As UInteger) As UInteger : End Function
+    <DllImport("user32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)> Private Shared Function GetClipboardFormatName(format As UInteger, lpszFormatName As System.Text.StringBuilder, cchMaxCount As Integer) As Integer : End Function
+    <DllImport("user32.dll")> Private Shared Function GetForegroundWindow() As IntPtr : End Function
+    <DllImport("user32.dll")> Private Shared Function UnhookWinEvent(hWinEventHook As IntPtr) As Boolean : End Function
+    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function GetCursorInfo(ByRef pci As CURSORINFO) As Boolean : End Function
+    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function GetIconInfo(hIcon As IntPtr, ByRef piconinfo As ICONINFO) As Boolean : End Function
+
+    <StructLayout(LayoutKind.Sequential)>
+    Private Structure CURSORINFO
+        Public cbSize As Integer
+        Public flags As Integer
+        Public hCursor As IntPtr
+        Public ptScreenPos As DragStartNative.POINT
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Private Structure ICONINFO
+        Public fIcon As Boolean
+        Public xHotspot As Integer
+        Public yHotspot As Integer
+        Public hbmMask As IntPtr
+        Public hbmColor As IntPtr
+    End Structure
 
     ' Try native CF_HDROP (via GetClipboardData)
     Private Function TryGetClipboardFilesHash(ByRef filesHash As String) As Boolean
