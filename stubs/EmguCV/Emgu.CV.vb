@@ -50,38 +50,29 @@ Namespace Emgu.CV.Structure
 End Namespace
 
 Namespace Emgu.CV.Util
-    Public Class VectorOfPoint
+    Public Class VectorOf(Of T)
         Implements IDisposable
-        Friend ReadOnly Points As New List(Of Point)
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Points.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(index As Integer) As Point
-            Get
-                Return Points(index)
-            End Get
-        End Property
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
-    End Class
-
-    Public Class VectorOfVectorOfPoint
-        Implements IDisposable
-        Friend ReadOnly Items As New List(Of VectorOfPoint)
+        Friend ReadOnly Items As New List(Of T)
         Public ReadOnly Property Size As Integer
             Get
                 Return Items.Count
             End Get
         End Property
-        Default Public ReadOnly Property Item(index As Integer) As VectorOfPoint
+        Default Public ReadOnly Property Item(index As Integer) As T
             Get
                 Return Items(index)
             End Get
         End Property
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
+    End Class
+
+    Public Class VectorOfPoint
+        Inherits VectorOf(Of Point)
+    End Class
+
+    Public Class VectorOfVectorOfPoint
+        Inherits VectorOf(Of VectorOfPoint)
     End Class
 End Namespace
 
@@ -371,7 +362,7 @@ Namespace Emgu.CV
                 While stack.Count > 0
                     Dim p = stack.Pop()
                     Dim px = p Mod w, py = p \ w
-                    If isOuter(px, py) Then contour.Points.Add(New Point(px, py))
+                    If isOuter(px, py) Then contour.Items.Add(New Point(px, py))
                     For dy = -1 To 1
                         For dx = -1 To 1
                             Dim nx = px + dx, ny = py + dy
@@ -387,8 +378,8 @@ Namespace Emgu.CV
 
         Public Shared Function BoundingRectangle(points As VectorOfPoint) As Rectangle
             If points.Size = 0 Then Return Rectangle.Empty
-            Dim minX = points.Points.Min(Function(p) p.X), maxX = points.Points.Max(Function(p) p.X)
-            Dim minY = points.Points.Min(Function(p) p.Y), maxY = points.Points.Max(Function(p) p.Y)
+            Dim minX = points.Items.Min(Function(p) p.X), maxX = points.Items.Max(Function(p) p.X)
+            Dim minY = points.Items.Min(Function(p) p.Y), maxY = points.Items.Max(Function(p) p.Y)
             Return New Rectangle(minX, minY, maxX - minX + 1, maxY - minY + 1)
         End Function
     End Class
