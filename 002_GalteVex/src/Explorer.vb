@@ -1583,7 +1583,7 @@ Public Class Explorer
     Private Const ORIGIN_FMT_NAME_TO_RECEIVER As String = "Wellenia/ToReceiver"
 
     ' Sjekk om clipboard har vår opphavsmarkør
-    Private Function ClipboardHasOriginTag() As Boolean
+    Friend Shared Function ClipboardHasOriginTag() As Boolean
         ' With autoConvert False only the exact format name counts. Any clipboard error reads as
         ' no tag.
         Try

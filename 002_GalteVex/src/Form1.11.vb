@@ -243,7 +243,7 @@ Partial Public Class Form1
                 receiveThread.Start()
                 DebugLogger.AppendDebugMessage("PROCESS: Receive Thread Started")
                 Volatile.Write(isReceiverClipBoard, True)
-                clipboardReceiveTask = Task.Run(AddressOf FetchCipboard)
+                clipboardReceiveTask = Task.Run(Function() FetchClipboardAsync(sessionKeyValue))
                 If downloadForm IsNot Nothing Then downloadForm.Dispose()
                 downloadForm = New Download(Me)
                 DebugLogger.AppendDebugMessage("PROCESS: Fetch Clipboard")

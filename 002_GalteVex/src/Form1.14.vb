@@ -24,13 +24,13 @@ Partial Public Class Form1
     Private Async Function InitializeAsync3(UniqueID As String) As Task(Of String)
         Dim shash As String
         shash = UniqueIDGenerator.GetUniqueHardwareHash()
-        Return Await CheckUniqueIDTemp(shash, UniqueID, "1")
+        Return Await CheckUniqueID(shash, UniqueID, "1")
     End Function
 
     Private Async Function InitializeAsync4(UniqueID As String) As Task(Of String)
         Dim shash As String
         shash = UniqueIDGenerator.GetUniqueHardwareHash()
-        Return Await CheckUniqueIDTempReceiver(shash, UniqueID, "1")
+        Return Await CheckUniqueID(shash, UniqueID, "1")
     End Function
 
     Private Async Sub InitializeAsync5(UniqueID As String)

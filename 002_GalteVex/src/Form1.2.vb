@@ -192,7 +192,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Public userEmail As String
+    Public userEmail As String = ""
 
     Private Sub yourUserEmail_Click(sender As Object, e As EventArgs)
         Try

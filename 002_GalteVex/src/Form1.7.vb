@@ -64,7 +64,7 @@ Partial Public Class Form1
 
             If img Is Nothing AndAlso Not String.IsNullOrEmpty(rtf) Then
                 Try
-                    Dim pict = TryExtractFirstRtfPict(rtf)
+                    Dim pict = ExtractFirstRtfPict(rtf)
                     If pict IsNot Nothing AndAlso pict.Item2 IsNot Nothing Then
                         ' The pict payload is tried as a DIB first, then as a recognised image
                         ' format.

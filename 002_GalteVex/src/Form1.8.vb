@@ -129,7 +129,7 @@ Partial Public Class Form1
 
                 ' Gets the unstripped RTF and HTML. Returns Nothing when there is no picture,
                 ' otherwise a pair of image bytes (Item1) and MIME type (Item2).
-                Dim bitmapAsWebp = Await EnsureWebPBytesAsync(pngImage, bmpImage, rtfText, htmlText, Form1.EarlyFlagResetMs)
+                Dim bitmapAsWebp = Await EnsureWebPBytesAsync(ImageToPngBytes(If(pngImage, bmpImage)), "image/png", rtfText, htmlText, Form1.EarlyFlagResetMs)
 
                 ' Determine if there's no text in any format, but we do have an image (bitmapAsWebp):
                 Dim emptyText As Boolean = [String].IsNullOrEmpty(unicodeText) AndAlso [String].IsNullOrEmpty(rtfText_Fixed) AndAlso [String].IsNullOrEmpty(htmlFragment)

@@ -238,7 +238,7 @@ Partial Public Class Form1
                         changed = True
                         ' Tag the process name for the first time and check the result
 
-                        If Not ClipboardTagToReceiver() Then
+                        If Not Explorer.ClipboardHasOriginTag() Then
                             DebugLogger.AppendDebugMessage("Clipboard does not contain Wellenia Assist Files To Receiver. Skipping.")
                             ' This sets the flag for the whole pass, so a text or image change
                             ' found earlier in the same pass is also not handed on.
@@ -833,4 +833,1023 @@ Partial Public Class Form1
             _scratchW = w : _scratchH = h
         End If
     End Sub
+    ' ---------------- Start-up and layouts ----------------
+    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Try
+            Dim hash = UniqueIDGenerator.GetUniqueHardwareHash()
+            InitializeAsync(hash, PermanentIDFromHash(hash))
+            InitializeScreenCapture(Volatile.Read(GlobalVars.selectedScreenIndex))
+            Volatile.Write(sharedClipboard, 1)
+            clipboardTimer.Start()
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("Form1_Load: " & ex.Message)
+        End Try
+    End Sub
+
+    ' This machine's fixed six-digit ID (digits 1-9), the same on every start for the same hardware hash.
+    Private Shared Function PermanentIDFromHash(hash As String) As String
+        Dim id = ""
+        For Each b In Encoding.ASCII.GetBytes(hash)
+            If id.Length = 6 Then Exit For
+            id &= CStr((b Mod 9) + 1)
+        Next
+        Return id
+    End Function
+
+    Private Sub SendAssistID(sUniqueID As String)
+        ' The fixed ID is this machine's session key until a typed session code replaces it.
+        If Not String.IsNullOrEmpty(sUniqueID) Then UniqueID = sUniqueID
+    End Sub
+
+    Private Sub clipboardTimer_Tick(sender As Object, e As EventArgs) Handles clipboardTimer.Tick
+        CheckClipboardForChanges()
+    End Sub
+
+    Private Sub chk_clipboard_CheckedChanged(sender As Object, e As EventArgs) Handles chk_clipboard.CheckedChanged
+        Volatile.Write(sharedClipboard, If(chk_clipboard.Checked, 1, 0))
+    End Sub
+
+    Private Sub chk_giveControl_CheckedChanged(sender As Object, e As EventArgs) Handles chk_giveControl.CheckedChanged
+        Volatile.Write(giveControl, If(chk_giveControl.Checked, 1, 0))
+    End Sub
+
+    Private Sub linkLabel_Click(sender As Object, e As EventArgs)
+        ShowLogin()
+    End Sub
+
+    Private Sub copyTextIcon_Click(sender As Object, e As EventArgs) Handles copyTextIcon.Click
+        If sessionText.Text <> "" Then Clipboard.SetText(sessionText.Text)
+    End Sub
+
+    Private Sub generateCodeIcon_Click(sender As Object, e As EventArgs) Handles generateCodeIcon.Click
+        InitializeAsync2()
+    End Sub
+
+    ' After a sign-in: take the user from the sign-in dialog and show the remote-control layout.
+    Private Sub ShowHideButtons()
+        userEmail = Authenticate.UserEmail
+        _accessToken = Authenticate._accessToken
+        yourUserEmail.Text = userEmail
+        If ALLOW_Button.Visible Then EnableGiveAssist()
+    End Sub
+
+    ' The remote-control layout: this PC's session id to give the other side, and "Fjernstyr".
+    Private Sub EnableGiveAssist()
+        assistanseLabel.Text = "Gi assistanse"
+        yourInfo.Visible = False
+        sessionCODE.Visible = False
+        ALLOW_Button.Visible = False
+        yourLabel.Visible = False
+        yourPinLabel.Visible = yourPinText.Text <> ""
+        yourPinText.Visible = yourPinText.Text <> ""
+
+        sessionLabel.Visible = True
+        sessionText.Visible = True
+        CONNECT_Button.Visible = True
+        copyTextIcon.Visible = True
+        generateCodeIcon.Visible = True
+
+        linkLabel.Text = "Jeg trenger assistanse"
+        If sessionText.Text = "" Then InitializeAsync2()
+        CONNECT_Button.Focus()
+    End Sub
+
+    Private Sub UnfocusControl()
+        ActiveControl = CONNECT_Button
+    End Sub
+
+    Private Sub ShowInfoMessage(message As String)
+        If InvokeRequired Then
+            BeginInvoke(New Action(Sub() ShowInfoMessage(message)))
+            Return
+        End If
+        MessageBox.Show(Me, message, "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Information)
+    End Sub
+
+    ' A note under the controls that does not stop the user.
+    Private Sub ShowInfoMessage2(message As String)
+        If InvokeRequired Then
+            BeginInvoke(New Action(Sub() ShowInfoMessage2(message)))
+            Return
+        End If
+        lblInfo.Text = message
+    End Sub
+
+    Private Sub MinimizeWindowAndTray()
+        WindowState = FormWindowState.Minimized
+    End Sub
+
+    Private Sub closeAppSub(sender As Object, e As EventArgs)
+        closeAppTimer.Stop()
+        Close()
+    End Sub
+
+    Private Sub PING_TimerSub(sender As Object, e As EventArgs)
+        ' Repeats the last frame acknowledgement so that a lost one does not stall the other side.
+        If Volatile.Read(recvFrameIndex) > 0 Then NotifyFrameIndex(Volatile.Read(recvFrameIndex))
+    End Sub
+
+    Private Sub SERVICE_timer_Tick(sender As Object, e As EventArgs) Handles SERVICE_timer.Tick
+        SERVICE_timer.Stop()
+        InitializeAsync5(UniqueID)
+    End Sub
+
+    Private Sub bandwidthTimer_Tick(sender As Object, e As EventArgs) Handles bandwidthTimer.Tick
+        ImageCountLabel.Text = $"{Interlocked.Exchange(bytesReceivedInSecond, 0) \ 1024} KB/s"
+    End Sub
+
+    ' ---------------- Cross-thread helpers (the Invoke forms the pieces call) ----------------
+    Public Overloads Sub Invoke(method As Action)
+        If InvokeRequired Then MyBase.Invoke(method) Else method()
+    End Sub
+
+    Public Overloads Function Invoke(Of T)(method As Func(Of T)) As T
+        If InvokeRequired Then Return DirectCast(MyBase.Invoke(method), T)
+        Return method()
+    End Function
+
+    Public Function InvokeAsync(method As Action) As Task
+        Dim tcs As New TaskCompletionSource(Of Boolean)()
+        BeginInvoke(New Action(Sub()
+                                   Try
+                                       method()
+                                       tcs.TrySetResult(True)
+                                   Catch ex As Exception
+                                       tcs.TrySetException(ex)
+                                   End Try
+                               End Sub))
+        Return tcs.Task
+    End Function
+
+    Private Shared Function CreateHttpClient(protocols As System.Security.Authentication.SslProtocols, sendBufferSize As Integer, receiveBufferSize As Integer, useProxy As Boolean) As HttpClient
+        Dim handler As New HttpClientHandler With {.SslProtocols = protocols, .UseProxy = useProxy, .MaxRequestContentBufferSize = Math.Max(sendBufferSize, receiveBufferSize)}
+        Return New HttpClient(handler, True)
+    End Function
+
+    Private Shared Function GetAppVersion() As String
+        Return GetType(Form1).Assembly.GetName().Version.ToString()
+    End Function
+
+    Private Shared Function GenerateSessionSecret() As String
+        Return Guid.NewGuid().ToString("N")
+    End Function
+
+    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function OpenInputDesktop(dwFlags As Integer, fInherit As Boolean, dwDesiredAccess As Integer) As IntPtr : End Function
+    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function CloseDesktop(hDesktop As IntPtr) As Boolean : End Function
+
+    ' The input desktop cannot be opened while the workstation is locked.
+    Private Shared Function IsDesktopLocked() As Boolean
+        Try
+            Dim h = OpenInputDesktop(0, False, &H100)
+            If h = IntPtr.Zero Then Return True
+            CloseDesktop(h)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+        End Try
+        Return False
+    End Function
+
+    Public Async Function SendRegisterInfo(name As String, email As String) As Task(Of String)
+        Try
+            Dim url = $"{URL_Config}/Assist_Relay.ashx?action=register&name={Uri.EscapeDataString(name)}&email={Uri.EscapeDataString(email)}&machinename={Uri.EscapeDataString(Environment.MachineName)}"
+            Using response = Await httpClient.PostAsync(url, New StringContent("", Encoding.UTF8, "application/json"))
+                Return Await response.Content.ReadAsStringAsync()
+            End Using
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("SendRegisterInfo: " & ex.Message)
+            Return msgNoConnection
+        End Try
+    End Function
+
+    ' ---------------- Remote control (the side that clicks "Fjernstyr") ----------------
+    Private bytesReceivedInSecond As Integer
+    Private remoteScreenSize As Size
+
+    ' Runs on the UI thread: takes the session id, asks for a sign-in where the other side or the
+    ' server requires one, and reports through tcs and sConnectOK whether to go on.
+    Private Async Function StartConnectionAsync(tcs As TaskCompletionSource(Of Boolean)) As Task
+        Try
+            sessionKeyValue = sessionText.Text.Trim()
+            If sessionKeyValue = "" Then
+                Interlocked.Exchange(sConnectOK, 0)
+                Return
+            End If
+            Dim isPermanent = (Await GetSenderIsPermanentID(sessionKeyValue, URL_Config, CancellationToken.None)) = "1"
+            If userEmail = "" AndAlso (isPermanent OrElse (Await GetRequiredAuthenticationAlways(URL_Config)) = "1") Then
+                ShowLogin(If(isPermanent, "1", "0"))
+                If userEmail = "" Then Interlocked.Exchange(sConnectOK, 0)
+            End If
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("StartConnectionAsync: " & ex.Message)
+            Interlocked.Exchange(sConnectOK, 0)
+        Finally
+            tcs.TrySetResult(Volatile.Read(sConnectOK) = 1)
+        End Try
+    End Function
+
+    ' Body of receiveThread: starts the frame consumer and the frame stream for this session.
+    Private Sub ConnectionReceive()
+        ctsQueueProcessing = New CancellationTokenSource()
+        Dim token = ctsQueueProcessing.Token
+        Dim dummy As Object
+        While updateQueue.TryTake(dummy)
+        End While
+        Task.Run(Function() ProcessQueueAsync(token))
+        Task.Run(Function() FetchImagesAsync(token, New TaskCompletionSource(Of Boolean)()))
+    End Sub
+
+    Private Async Sub SendReceiverUserInfo()
+        Try
+            Dim url = $"{URL_Config}/Assist_Relay.ashx?action=receiverUserInfo&sessionKey={sessionKeyValue}&token={PK}&email={Uri.EscapeDataString(If(userEmail, ""))}&machinename={Uri.EscapeDataString(Environment.MachineName)}"
+            Await HttpClientMouse.PostAsync(url, New StringContent("", Encoding.UTF8, "application/json")).ConfigureAwait(False)
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("SendReceiverUserInfo: " & ex.Message)
+        End Try
+    End Sub
+
+    ' Maps a point on pictureBox to the other side's screen.
+    Private Function ToRemotePoint(x As Integer, y As Integer) As System.Drawing.Point
+        If remoteScreenSize.IsEmpty OrElse pictureBox.Width <= 0 OrElse pictureBox.Height <= 0 Then Return New System.Drawing.Point(x, y)
+        Return New System.Drawing.Point(CInt(x * remoteScreenSize.Width / pictureBox.Width), CInt(y * remoteScreenSize.Height / pictureBox.Height))
+    End Function
+
+    Private Sub StartMouseSender()
+        RemoveHandler pictureBox.MouseMove, AddressOf PictureBox_MouseMove
+        RemoveHandler pictureBox.MouseUp, AddressOf PictureBox_MouseUp
+        AddHandler pictureBox.MouseMove, AddressOf PictureBox_MouseMove
+        AddHandler pictureBox.MouseUp, AddressOf PictureBox_MouseUp
+    End Sub
+
+    Private Sub InitWheelCoalescing()
+        RemoveHandler pictureBox.MouseWheel, AddressOf PictureBox_MouseWheel
+        AddHandler pictureBox.MouseWheel, AddressOf PictureBox_MouseWheel
+    End Sub
+
+    Private Sub PictureBox_MouseMove(sender As Object, e As MouseEventArgs)
+        If Interlocked.CompareExchange(GlobalVars.isSenderConnected, 0, 0) <> 1 Then Return
+        Dim p = ToRemotePoint(e.X, e.Y)
+        mouseEventQueue.Enqueue((p.X, p.Y, 0))
+        If Not inMouseFlush Then FlushMouseQueueAsync()
+    End Sub
+
+    ' Wheel steps that arrive while a post is running are summed into one event.
+    Private Sub PictureBox_MouseWheel(sender As Object, e As MouseEventArgs)
+        If Interlocked.CompareExchange(GlobalVars.isSenderConnected, 0, 0) <> 1 Then Return
+        Dim p = ToRemotePoint(e.X, e.Y)
+        mouseEventQueue.Enqueue((p.X, p.Y, e.Delta))
+        If Not inMouseFlush Then FlushMouseQueueAsync()
+    End Sub
+
+    Private Async Sub PictureBox_MouseUp(sender As Object, e As MouseEventArgs)
+        If Interlocked.CompareExchange(GlobalVars.isSenderConnected, 0, 0) <> 1 OrElse mouseButtonDown = 0 Then Return
+        Dim buttonCode = mouseButtonDown
+        mouseButtonDown = 0
+        mouseDownValid = False
+        Volatile.Write(LMB_Up, 1)
+        Dim p = ToRemotePoint(e.X, e.Y)
+        Dim json = JsonSerializer.Serialize(New List(Of Object) From {New With {.X = p.X, .Y = p.Y, .MD = 0, .BTN = buttonCode}})
+        Try
+            Await HttpClientMouse.PostAsync($"{URL_Config}/Assist_Mouse.ashx?sessionKey={sessionKeyValue}&token={PK}&action=mouseupdown", New StringContent(json, Encoding.UTF8, "application/json")).ConfigureAwait(False)
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("PictureBox_MouseUp: " & ex.Message)
+        End Try
+    End Sub
+
+    ' ---------------- Frame stream ----------------
+    Private Shared Function ReadInt32LE(buffer As Byte(), offset As Integer) As Integer
+        Return buffer(offset) Or (CInt(buffer(offset + 1)) << 8) Or (CInt(buffer(offset + 2)) << 16) Or (CInt(buffer(offset + 3)) << 24)
+    End Function
+
+    ' A frame header: "A12!", version 1, flags, two spare bytes, then x, y, w, h, payload size
+    ' and frame index as little-endian Int32.
+    Private Shared Function HeaderLooksSane(header As Byte()) As Boolean
+        If header Is Nothing OrElse header.Length < 32 Then Return False
+        If header(0) <> AscW("A"c) OrElse header(1) <> AscW("1"c) OrElse header(2) <> AscW("2"c) OrElse header(3) <> AscW("!"c) Then Return False
+        If header(4) <> 1 Then Return False
+        Return ReadInt32LE(header, 16) >= 0 AndAlso ReadInt32LE(header, 20) >= 0 AndAlso ReadInt32LE(header, 24) >= 0
+    End Function
+
+    ' Reads exactly count bytes; False when the stream ends first.
+    Private Shared Async Function ReadFullAsync(stream As Stream, buffer As Byte(), offset As Integer, count As Integer, ct As CancellationToken) As Task(Of Boolean)
+        While count > 0
+            Dim n = Await stream.ReadAsync(buffer, offset, count, ct).ConfigureAwait(False)
+            If n = 0 Then Return False
+            offset += n
+            count -= n
+        End While
+        Return True
+    End Function
+
+    Private Sub NotifyFrameIndex(index As Integer)
+        Volatile.Write(recvFrameIndex, index)
+        SendBackFrameIndex(index)
+    End Sub
+
+    Private Sub SafeAccumulateBytes(count As Integer)
+        Interlocked.Add(bytesReceivedInSecond, count)
+    End Sub
+
+    ' Text that the other side sends inside the frame stream, "key=value" (e.g. its screen size).
+    Private Sub HandleAddBytes(text As String)
+        DebugLogger.AppendDebugMessage("HandleAddBytes: " & text)
+        Dim parts = text.Split("="c)
+        If parts.Length = 2 AndAlso parts(0) = "screen" Then
+            Dim wh = parts(1).Split("x"c)
+            If wh.Length = 2 Then remoteScreenSize = New Size(CInt(wh(0)), CInt(wh(1)))
+        End If
+    End Sub
+
+    Private Sub SessionConnected()
+        CONNECT_Button.Text = "Koble fra"
+        Cursor = Cursors.Default
+    End Sub
+
+    Private Sub StartRunning()
+        Interlocked.Exchange(GlobalVars.isReceiverConnected, 1)
+        RemoveHandler PING_timer.Tick, AddressOf PING_TimerSub
+        AddHandler PING_timer.Tick, AddressOf PING_TimerSub
+        PING_timer.Start()
+    End Sub
+
+    Private Sub SessionDisconnected()
+        Cursor = Cursors.Default
+        bandwidthTimer.Stop()
+    End Sub
+
+    Private Sub ka_DisconnectedDravozo()
+        CONNECT_Button.Text = "Fjernstyr"
+        linkLabel.Enabled = True
+        Cursor = Cursors.Default
+        EndClientDrag()
+    End Sub
+
+    Private Sub ka_EndDravozo()
+        EndClientDrag()
+        PING_timer.Stop()
+        bandwidthTimer.Stop()
+    End Sub
+
+    Private Sub ka_ClipboardHandler()
+        clipboardTimer.Stop()
+    End Sub
+
+    Private Sub OnProcessQueueCanceled()
+        DebugLogger.AppendDebugMessage("ProcessQueue stopped.")
+    End Sub
+
+    Private Sub OnProcessQueueFaulted()
+        ConnectionReceiveClosed()
+    End Sub
+
+    Private Shared Sub SafeReturnBuffer(buffer As Byte())
+        ' Frames are exact-size copies; only arrays the pool can take back are returned.
+        If buffer Is Nothing OrElse buffer.Length < 16 OrElse (buffer.Length And (buffer.Length - 1)) <> 0 Then Return
+        Try
+            System.Buffers.ArrayPool(Of Byte).Shared.Return(buffer)
+        Catch
+        End Try
+    End Sub
+
+    ' Draws one decoded tile into the picture of the other side's screen.
+    Private Sub SafeUpdatePictureBox(tile As Bitmap, rect As Rectangle, isWebp As Boolean, frameIndex As Integer, Optional done As Action = Nothing)
+        If tile Is Nothing Then Return
+        If InvokeRequired Then
+            BeginInvoke(New Action(Sub() SafeUpdatePictureBox(tile, rect, isWebp, frameIndex, done)))
+            Return
+        End If
+        Try
+            If canvasLock Is Nothing Then canvasLock = New Object()
+            SyncLock canvasLock
+                Dim w = Math.Max(rect.Right, tile.Width), h = Math.Max(rect.Bottom, tile.Height)
+                If canvas Is Nothing OrElse rect.Location = System.Drawing.Point.Empty AndAlso (canvas.Width <> w OrElse canvas.Height <> h) Then
+                    canvas = New Bitmap(w, h)
+                    If remoteScreenSize.IsEmpty Then remoteScreenSize = canvas.Size
+                End If
+                Using g = Graphics.FromImage(canvas)
+                    g.DrawImage(tile, rect.X, rect.Y, rect.Width, rect.Height)
+                End Using
+            End SyncLock
+            tile.Dispose()
+            pictureBox.SizeMode = PictureBoxSizeMode.StretchImage
+            If pictureBox.Image IsNot canvas Then
+                pictureBox.Image = canvas
+                pictureBox.Size = New Size(ClientSize.Width, CInt(ClientSize.Width * canvas.Height / canvas.Width))
+                ClientSize = New Size(ClientSize.Width, pictureBox.Bottom)
+            End If
+            pictureBox.Invalidate()
+            done?.Invoke()
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("SafeUpdatePictureBox: " & ex.Message)
+        End Try
+    End Sub
+
+    ' ---------------- Drag ghost (the other side's window being dragged) ----------------
+    Private ghostForm As Form
+
+    Private Sub StartClientDrag(rect As Rectangle)
+        clientDragging = True
+        initialDragRect = rect
+    End Sub
+
+    Private Sub GhostShowAt(x As Integer, y As Integer, winT As Integer, srcX As Integer, srcY As Integer, hasSrc As Boolean)
+        If ghostForm Is Nothing Then ghostForm = New Form With {.FormBorderStyle = FormBorderStyle.None, .ShowInTaskbar = False, .TopMost = True, .Opacity = 0.4, .BackColor = Color.SteelBlue, .StartPosition = FormStartPosition.Manual}
+        Dim size = If(initialDragRect.IsEmpty, New Size(120, 80), initialDragRect.Size)
+        Dim p = pictureBox.PointToScreen(New System.Drawing.Point(x, y))
+        ghostForm.Bounds = New Rectangle(p, size)
+        If Not ghostForm.Visible Then ghostForm.Show(Me)
+    End Sub
+
+    Private Sub EndGhostFromStream()
+        If InvokeRequired Then
+            BeginInvoke(New Action(AddressOf EndGhostFromStream))
+            Return
+        End If
+        ghostForm?.Hide()
+    End Sub
+
+    Private Sub EndClientDrag()
+        clientDragging = False
+        forceLocalOnly = False
+        EndGhostFromStream()
+    End Sub
+
+    ' Ghost moves are dropped for a short while after the button is released.
+    Private Async Sub DelayMouseUpFlag()
+        Volatile.Write(LMB_Up, 1)
+        Await Task.Delay(EarlyFlagResetMs * 4)
+        Volatile.Write(LMB_Up, 0)
+        Volatile.Write(inEndDrag, False)
+    End Sub
+
+    Private Sub UninstallMouseHook()
+        RemoveHandler pictureBox.MouseMove, AddressOf PictureBox_MouseMove
+        RemoveHandler pictureBox.MouseUp, AddressOf PictureBox_MouseUp
+        RemoveHandler pictureBox.MouseWheel, AddressOf PictureBox_MouseWheel
+    End Sub
+
+    ' ---------------- Sharing this screen (the side that gets help) ----------------
+    Private LMB_Up As Integer
+    Private sharingCts As CancellationTokenSource
+    Private frameIndexSent As Integer
+
+    ' Starts sharing for the code typed in sessionCODE; a second click stops it.
+    Private Sub ALLOW_Button_Click(sender As Object, e As EventArgs)
+        If ALLOW_Button.Text = "Stopp deling" Then
+            StopSharing()
+            Return
+        End If
+        Dim code = sessionCODE.Text.Trim()
+        If code = "" Then Return
+        UniqueID = code
+        Interlocked.Exchange(cancelAllTasks, 0)
+        Volatile.Write(isRunningIMAGE_SERVER, True)
+        sharingCts = New CancellationTokenSource()
+        Dim token = sharingCts.Token
+        ALLOW_Button.Text = "Stopp deling"
+        Task.Run(Function() ShareScreenAsync(code, token))
+        Task.Run(Function() FetchMouseEventsAsync(code, token))
+        Task.Run(Function() FetchClipboardAsync())
+        turboTimer.Start()
+    End Sub
+
+    Private Sub StopSharing()
+        sharingCts?.Cancel()
+        Volatile.Write(isRunningIMAGE_SERVER, False)
+        Interlocked.Exchange(GlobalVars.isReceiverConnected, 0)
+        turboTimer.Stop()
+        SendSenderClose()
+        ALLOW_Button.Text = "Del skjerm"
+    End Sub
+
+    ' Builds one frame as the receiving side reads it: a 32-byte header and the payload.
+    Friend Shared Function BuildFrame(flags As Byte, rect As Rectangle, payload As Byte(), index As Integer) As Byte()
+        Dim frame = New Byte(32 + payload.Length - 1) {}
+        Encoding.ASCII.GetBytes("A12!").CopyTo(frame, 0)
+        frame(4) = 1
+        frame(5) = flags
+        Dim fields = {rect.X, rect.Y, rect.Width, rect.Height, payload.Length, index}
+        For i = 0 To fields.Length - 1
+            BitConverter.GetBytes(fields(i)).CopyTo(frame, 8 + i * 4)
+        Next
+        payload.CopyTo(frame, 32)
+        Return frame
+    End Function
+
+    ' Captures the selected screen, encodes it as WebP and posts it to the relay, at most as fast
+    ' as the other side's bandwidth allows. The relay answers "1" while a receiver is connected.
+    Private Async Function ShareScreenAsync(sessionKey As String, ct As CancellationToken) As Task
+        Dim url = $"{URL_Config}/Assist_Relay.ashx?action=senderFrame&sessionKey={sessionKey}&token={PK}&email={Uri.EscapeDataString(If(userEmail, ""))}"
+        Dim sentSize As Boolean = False
+        While Not ct.IsCancellationRequested
+            Try
+                Using shot = Await TryCaptureValidScreenshotAsync().ConfigureAwait(False)
+                    If shot IsNot Nothing Then
+                        Dim body As Byte()
+                        If Not sentSize Then
+                            body = BuildFrame(1, Rectangle.Empty, Encoding.UTF8.GetBytes($"screen={shot.Width}x{shot.Height}"), 0)
+                        Else
+                            Dim webp = Await ToWebPAsync(shot, 50).ConfigureAwait(False)
+                            body = BuildFrame(2, New Rectangle(0, 0, shot.Width, shot.Height), webp, Interlocked.Increment(frameIndexSent))
+                            Await BandwidthGateAsync(body.Length, receiverBandwidthBps, ct).ConfigureAwait(False)
+                        End If
+                        Using content As New ByteArrayContent(body)
+                            content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/octet-stream")
+                            Using response = Await httpClient.PostAsync(url, content, ct).ConfigureAwait(False)
+                                Dim answer = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
+                                Dim connected = response.IsSuccessStatusCode AndAlso answer.StartsWith("1")
+                                sentSize = connected
+                                Interlocked.Exchange(GlobalVars.isReceiverConnected, If(connected, 1, 0))
+                                If connected Then CursorSend()
+                            End Using
+                        End Using
+                    End If
+                End Using
+                Await Task.Delay(If(Volatile.Read(GlobalVars.isReceiverConnected) = 1, 100, 1000), ct).ConfigureAwait(False)
+            Catch ex As OperationCanceledException
+                Exit While
+            Catch ex As Exception
+                DebugLogger.AppendDebugMessage("ShareScreenAsync: " & ex.Message)
+                Try : Task.Delay(1000, ct).Wait() : Catch : End Try
+            End Try
+        End While
+    End Function
+
+    ' Takes the mouse events the other side posted (mousecoord/mouseupdown) and applies them here.
+    Private Async Function FetchMouseEventsAsync(sessionKey As String, ct As CancellationToken) As Task
+        Dim url = $"{URL_Config}/Assist_Mouse.ashx?action=senderFetchMouse&sessionKey={sessionKey}&token={PK}"
+        While Not ct.IsCancellationRequested
+            Try
+                Dim json = Await httpClientReceiver.GetStringAsync(url).ConfigureAwait(False)
+                If Not String.IsNullOrWhiteSpace(json) Then
+                    Using doc = JsonDocument.Parse(json)
+                        For Each ev In doc.RootElement.EnumerateArray()
+                            ApplyMouseEvent(ev)
+                        Next
+                    End Using
+                Else
+                    Await Task.Delay(30, ct).ConfigureAwait(False)
+                End If
+            Catch ex As OperationCanceledException
+                Exit While
+            Catch ex As Exception
+                DebugLogger.AppendDebugMessage("FetchMouseEventsAsync: " & ex.Message)
+                Try : Task.Delay(1000, ct).Wait() : Catch : End Try
+            End Try
+        End While
+    End Function
+
+    <DllImport("user32.dll")> Private Shared Sub mouse_event(dwFlags As Integer, dx As Integer, dy As Integer, dwData As Integer, dwExtraInfo As IntPtr) : End Sub
+
+    Private Sub ApplyMouseEvent(ev As JsonElement)
+        Dim index = Volatile.Read(GlobalVars.selectedScreenIndex)
+        If index < 0 OrElse index >= Screen.AllScreens.Length Then index = 0
+        Dim bounds = Screen.AllScreens(index).Bounds
+        Dim x = ev.GetProperty("X").GetInt32(), y = ev.GetProperty("Y").GetInt32()
+        Cursor.Position = New System.Drawing.Point(bounds.X + x, bounds.Y + y)
+        Dim md As JsonElement, btn As JsonElement, mw As JsonElement
+        Dim flags = 0, data = 0
+        If ev.TryGetProperty("MD", md) AndAlso ev.TryGetProperty("BTN", btn) Then
+            Dim down = md.GetInt32() = 1
+            flags = If(btn.GetInt32() = 2, If(down, &H8, &H10), If(down, &H2, &H4))
+        ElseIf ev.TryGetProperty("MW", mw) AndAlso mw.GetInt32() <> 0 Then
+            flags = &H800
+            data = mw.GetInt32()
+        End If
+        If flags = 0 Then Return
+        Try
+            mouse_event(flags, 0, 0, data, IntPtr.Zero)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            DebugLogger.AppendDebugMessage($"Mouse button event {flags} at {x},{y} cannot be sent on this system.")
+        End Try
+    End Sub
+
+    ' ---------------- Cursor ----------------
+    Private Shared Function GetCursorBitmap(hCursor As IntPtr) As Bitmap
+        Try
+            If hCursor = IntPtr.Zero Then Return Nothing
+            Using cursorIcon = Icon.FromHandle(hCursor)
+                Return cursorIcon.ToBitmap()
+            End Using
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
+    Private Shared Function AreBitmapsEqual(a As Bitmap, b As Bitmap) As Boolean
+        If a.Size <> b.Size Then Return False
+        For y = 0 To a.Height - 1
+            For x = 0 To a.Width - 1
+                If a.GetPixel(x, y) <> b.GetPixel(x, y) Then Return False
+            Next
+        Next
+        Return True
+    End Function
+
+    Private Async Function SendImageCursorAsync(imageBytes As Byte(), url As String, sessionKey As String, info As String) As Task
+        Using content As New ByteArrayContent(imageBytes)
+            content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("image/png")
+            Await HttpClientMouse.PostAsync($"{url}?action=cursor&sessionKey={sessionKey}&token={PK}&info={Uri.EscapeDataString(info)}", content).ConfigureAwait(False)
+        End Using
+    End Function
+
+    ' ---------------- Shared clipboard: handing a change on, setting what arrives ----------------
+    Private Enum ClipboardFormat
+        Text
+        Html
+    End Enum
+
+    ' A local change goes to the other side of the running session: from the controlling side
+    ' under its session key, from the sharing side to the receiver.
+    Private Sub HandleClipboardChange()
+        If ignoreClipboardChange Then
+            ' This change is the content the other side just sent.
+            ignoreClipboardChange = False
+            Return
+        End If
+        Dim toReceiver = Volatile.Read(isRunningIMAGE_SERVER)
+        If Not toReceiver AndAlso String.IsNullOrEmpty(sessionKeyValue) Then Return
+        CheckReceiverClipboardForChanges(CancellationToken.None, toReceiver)
+    End Sub
+
+    Private Sub setClipboard(text As String, copy As Boolean, format As ClipboardFormat, source As String)
+        Volatile.Write(inRemoteClipboardSet, 1)
+        Try
+            Dim data As New DataObject()
+            If format = ClipboardFormat.Html Then
+                data.SetData(DataFormats.Html, text)
+                Dim fragment = ExtractHtmlFragment(text)
+                If Not String.IsNullOrEmpty(fragment) Then data.SetData(DataFormats.UnicodeText, System.Text.RegularExpressions.Regex.Replace(fragment, "<[^>]+>", ""))
+            Else
+                data.SetData(DataFormats.UnicodeText, text)
+            End If
+            RetryClipboardRead(Function()
+                                   Clipboard.SetDataObject(data, copy)
+                                   Return True
+                               End Function, 3, 20)
+            previousClipboardSeq = 0
+            DebugLogger.AppendDebugMessage($"setClipboard ({format}) from {source}")
+        Finally
+            Volatile.Write(inRemoteClipboardSet, 0)
+        End Try
+    End Sub
+
+    Private Async Function SetClipboardImageFromBytesAsync(imageBytes As Byte(), mime As String) As Task
+        Try
+            Dim bmp As Bitmap
+            If mime = "image/webp" Then
+                bmp = Await FromWebPAsync(imageBytes).ConfigureAwait(False)
+            Else
+                Using ms As New MemoryStream(imageBytes)
+                    bmp = New Bitmap(Image.FromStream(ms))
+                End Using
+            End If
+            If bmp Is Nothing Then Return
+            Invoke(Sub()
+                       Volatile.Write(inRemoteClipboardSet, 1)
+                       Try
+                           Clipboard.SetImage(bmp)
+                           ignoreClipboardChange = True
+                       Finally
+                           Volatile.Write(inRemoteClipboardSet, 0)
+                       End Try
+                   End Sub)
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("SetClipboardImageFromBytesAsync: " & ex.Message)
+        End Try
+    End Function
+
+    ' True when the text holds a web address, so that the HTML form of it is the one to paste.
+    Private Shared Function HTMLTextFromWebsites(text As String) As Boolean
+        Return text IsNot Nothing AndAlso System.Text.RegularExpressions.Regex.IsMatch(text, "https?://", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+    End Function
+
+    ' Decodes cached CF_HTML bytes, without a byte-order mark or trailing NULs.
+    Private Shared Function MapCachedHtmlBytesToStringRelaxed(bytes As Byte(), enc As Encoding) As String
+        If bytes Is Nothing Then Return ""
+        Return enc.GetString(bytes).TrimStart(ChrW(&HFEFF)).TrimEnd(ChrW(0))
+    End Function
+
+    <DllImport("user32.dll")> Private Shared Function GetClipboardOwner() As IntPtr : End Function
+    <DllImport("user32.dll", CharSet:=CharSet.Unicode)> Private Shared Function GetWindowText(hWnd As IntPtr, text As StringBuilder, count As Integer) As Integer : End Function
+
+    Private Shared Function WindowTitle(hWnd As IntPtr) As String
+        Try
+            Dim sb As New StringBuilder(256)
+            If hWnd <> IntPtr.Zero AndAlso GetWindowText(hWnd, sb, sb.Capacity) > 0 Then Return sb.ToString()
+        Catch
+        End Try
+        Return ""
+    End Function
+
+    Private ReadOnly Property getLastOpenApplicationTitle As String
+        Get
+            If lastOpenAppTitle = "" Then Return WindowTitle(GetForegroundWindow())
+            Return lastOpenAppTitle
+        End Get
+    End Property
+
+    Private ReadOnly Property getClipboardApplicationTitle As String
+        Get
+            Try
+                Return WindowTitle(GetClipboardOwner())
+            Catch
+                Return ""
+            End Try
+        End Get
+    End Property
+
+    Private Function ClipboardRetryGetDataObject(retries As Integer, delayMs As Integer) As IDataObject
+        Return RetryClipboardRead(Function() Clipboard.GetDataObject(), retries, delayMs)
+    End Function
+
+    Private Function GetBytesFromData(o As Object) As Byte()
+        Return TryCastToBytes(o)
+    End Function
+
+    ' The MIME type that the leading bytes show, or Nothing.
+    Private Shared Function SniffImageMime(b As Byte()) As String
+        If b Is Nothing OrElse b.Length < 12 Then Return Nothing
+        If b(0) = &H89 AndAlso b(1) = &H50 AndAlso b(2) = &H4E AndAlso b(3) = &H47 Then Return "image/png"
+        If b(0) = &HFF AndAlso b(1) = &HD8 Then Return "image/jpeg"
+        If b(0) = &H47 AndAlso b(1) = &H49 AndAlso b(2) = &H46 Then Return "image/gif"
+        If b(0) = &H42 AndAlso b(1) = &H4D Then Return "image/bmp"
+        If (b(0) = &H49 AndAlso b(1) = &H49 AndAlso b(2) = &H2A) OrElse (b(0) = &H4D AndAlso b(1) = &H4D AndAlso b(3) = &H2A) Then Return "image/tiff"
+        If Encoding.ASCII.GetString(b, 0, 4) = "RIFF" AndAlso Encoding.ASCII.GetString(b, 8, 4) = "WEBP" Then Return "image/webp"
+        Return Nothing
+    End Function
+
+    Private Shared Function SniffImageFormat(b As Byte()) As String
+        Return If(SniffImageMime(b), "unknown")
+    End Function
+
+    ' The first <img src="data:image/...;base64,..."> in the HTML, as (mime, base64).
+    Private Shared Function TryExtractFirstHtmlDataUri(html As String) As Tuple(Of String, String)
+        Dim m = System.Text.RegularExpressions.Regex.Match(html, "data:(image/[a-z+.-]+);base64,([A-Za-z0-9+/=\s]+)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        If Not m.Success Then Return Nothing
+        Return Tuple.Create(m.Groups(1).Value, System.Text.RegularExpressions.Regex.Replace(m.Groups(2).Value, "\s", ""))
+    End Function
+
+    Private Shared Function KnownCfName(fmt As UInteger) As String
+        Select Case fmt
+            Case 1 : Return "CF_TEXT"
+            Case 2 : Return "CF_BITMAP"
+            Case 8 : Return "CF_DIB"
+            Case 13 : Return "CF_UNICODETEXT"
+            Case 14 : Return "CF_ENHMETAFILE"
+            Case 15 : Return "CF_HDROP"
+            Case 17 : Return "CF_DIBV5"
+            Case Else : Return Nothing
+        End Select
+    End Function
+
+    Private Function DumpDir() As String
+        Dim d = Path.Combine(Path.GetTempPath(), "WelleniaAssistClipboard")
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    Private Sub SaveBytes(raw As Byte(), name As String, ext As String)
+        Dim p = Path.Combine(DumpDir(), name & "." & ext)
+        File.WriteAllBytes(p, raw)
+        DebugLogger.AppendDebugMessage("Saved: " & p)
+    End Sub
+
+    ' The BITMAPINFOHEADER fields of a DIB, for the log.
+    Private Shared Function InspectDibHeader(raw As Byte(), offset As Integer, fileHeaderSize As Integer) As String
+        If raw Is Nothing OrElse raw.Length < offset + 16 Then Return "DIB too short"
+        Return $"biSize={BitConverter.ToInt32(raw, offset)} w={BitConverter.ToInt32(raw, offset + 4)} h={BitConverter.ToInt32(raw, offset + 8)} bpp={BitConverter.ToInt16(raw, offset + 14)}"
+    End Function
+
+    ' Writes the DIB with a BITMAPFILEHEADER in front, so that it opens as a .bmp file.
+    Private Sub SaveDibAsBmp(raw As Byte(), name As String)
+        Dim bmp = New Byte(14 + raw.Length - 1) {}
+        bmp(0) = &H42 : bmp(1) = &H4D
+        BitConverter.GetBytes(bmp.Length).CopyTo(bmp, 2)
+        Dim headerSize = BitConverter.ToInt32(raw, 0), bpp = BitConverter.ToInt16(raw, 14), used = BitConverter.ToInt32(raw, 32)
+        Dim colors = If(used > 0, used, If(bpp <= 8, 1 << bpp, 0))
+        BitConverter.GetBytes(14 + headerSize + colors * 4).CopyTo(bmp, 10)
+        raw.CopyTo(bmp, 14)
+        SaveBytes(bmp, name, "bmp")
+    End Sub
+
+    Private Sub DumpFormat_EMF(label As String, stamp As String)
+        Dim data = ClipboardRetryGetDataObject(8, 25)
+        DebugLogger.AppendDebugMessage($"[{label}] CF_ENHMETAFILE: {If(data IsNot Nothing AndAlso data.GetDataPresent(DataFormats.EnhancedMetafile, False), "present", "not present")}")
+    End Sub
+
+    Private Sub DumpFormat_HTML(label As String, stamp As String)
+        If Not Clipboard.ContainsText(TextDataFormat.Html) Then
+            DebugLogger.AppendDebugMessage($"[{label}] CF_HTML: not present")
+            Return
+        End If
+        Dim html = Clipboard.GetText(TextDataFormat.Html)
+        DebugLogger.AppendDebugMessage($"[{label}] CF_HTML chars={html.Length} | CF_HTML header={LooksLikeCfHtml(html)}")
+        SaveBytes(Encoding.UTF8.GetBytes(html), $"clip_html_{stamp}", "html")
+    End Sub
+
+    Private Sub DumpFormat_Text(label As String)
+        DebugLogger.AppendDebugMessage($"[{label}] CF_UNICODETEXT chars={If(Clipboard.ContainsText(), Clipboard.GetText().Length, 0)}")
+    End Sub
+
+    Private Sub DumpFormat_Files(label As String)
+        Dim files = If(Clipboard.ContainsFileDropList(), Clipboard.GetFileDropList().Cast(Of String)(), Enumerable.Empty(Of String)())
+        DebugLogger.AppendDebugMessage($"[{label}] CF_HDROP: {String.Join(", ", files)}")
+    End Sub
+
+    ' ---------------- Sending the clipboard and files ----------------
+    Private Async Function PostToRelayAsync(url As String, content As HttpContent) As Task(Of Boolean)
+        Try
+            Using content
+                Using response = Await httpClient.PostAsync(url, content).ConfigureAwait(False)
+                    If Not response.IsSuccessStatusCode Then DebugLogger.AppendDebugMessage($"Post {url}: {response.StatusCode}")
+                    Return response.IsSuccessStatusCode
+                End Using
+            End Using
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"Post {url}: {ex.Message}")
+            Return False
+        End Try
+    End Function
+
+    Private Function ClipboardUrl(action As String, sessionKey As String, toReceiver As Boolean) As String
+        Return $"{URL_Config}/Assist_Clipboard.ashx?sessionKey={sessionKey}&action={action}{If(toReceiver, "Receiver", "")}&token={PK}"
+    End Function
+
+    Private Function SendClipboardTextAsync(payload As String, url As String, sessionKey As String, isJson As Boolean) As Task(Of Boolean)
+        Return PostToRelayAsync(url, New StringContent(payload, Encoding.UTF8, If(isJson, "application/json", "text/plain")))
+    End Function
+
+    Private Function SendClipboardImageAsync(imageBytes As Byte(), url As String, mime As String) As Task(Of Boolean)
+        Dim content As New ByteArrayContent(imageBytes)
+        content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue(mime)
+        Return PostToRelayAsync(url, content)
+    End Function
+
+    Private Function SendTotalFileCountAsync(sessionKey As String, totalFiles As Integer, totalFileSize As Integer, token As CancellationToken, toReceiver As Boolean) As Task(Of Boolean)
+        Return PostToRelayAsync(ClipboardUrl("fileCount", sessionKey, toReceiver) & $"&totalFiles={totalFiles}&totalFileSize={totalFileSize}", New StringContent(""))
+    End Function
+
+    Private Function SendAllFilesCompletedAsync(sessionKey As String, token As CancellationToken, toReceiver As Boolean) As Task(Of Boolean)
+        Return PostToRelayAsync(ClipboardUrl("filesCompleted", sessionKey, toReceiver), New StringContent(""))
+    End Function
+
+    Private Async Function UploadFileAsync(filePath As String, sessionKey As String, token As CancellationToken, toReceiver As Boolean) As Task
+        If token.IsCancellationRequested OrElse Not File.Exists(filePath) Then Return
+        Dim fi As New FileInfo(filePath)
+        Dim url = ClipboardUrl("fileUpload", sessionKey, toReceiver) & $"&fileName={Uri.EscapeDataString(fi.Name)}&createdDate={Uri.EscapeDataString(fi.CreationTime.ToString("o"))}&modifiedDate={Uri.EscapeDataString(fi.LastWriteTime.ToString("o"))}"
+        Dim content As New StreamContent(New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+        content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/octet-stream")
+        Await PostToRelayAsync(url, content).ConfigureAwait(False)
+    End Function
+
+    Private Async Function UploadDirectoryFilesAsync(directoryPath As String, sessionKey As String, token As CancellationToken, toReceiver As Boolean) As Task
+        For Each f In Directory.GetFiles(directoryPath, "*", SearchOption.AllDirectories)
+            If token.IsCancellationRequested Then Return
+            Await UploadFileAsync(f, sessionKey, token, toReceiver).ConfigureAwait(False)
+        Next
+    End Function
+
+    ' ---------------- Receiving files ----------------
+    Private Shared Function GetClipboardSessionDir(sessionKey As String) As String
+        Dim dir = Path.Combine(Path.GetTempPath(), "Wellenia Assist", sessionKey)
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    ' Renames the finished .part file to its name, replacing an older file of that name.
+    Private Shared Function CommitTempFile(partPath As String, finalPath As String) As Boolean
+        Try
+            If String.IsNullOrEmpty(partPath) OrElse Not File.Exists(partPath) Then Return False
+            If File.Exists(finalPath) Then File.Delete(finalPath)
+            File.Move(partPath, finalPath)
+            Return True
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("CommitTempFile: " & ex.Message)
+            Return False
+        End Try
+    End Function
+
+    Private Sub CopyFilesToClipboard(files As List(Of String))
+        Dim list As New StringCollection()
+        list.AddRange(files.ToArray())
+        Invoke(Sub()
+                   Volatile.Write(inRemoteClipboardSet, 1)
+                   Try
+                       Clipboard.SetFileDropList(list)
+                       ignoreClipboardChange = True
+                   Finally
+                       Volatile.Write(inRemoteClipboardSet, 0)
+                   End Try
+               End Sub)
+    End Sub
+
+    Private Sub SimulateCtrlV()
+        Try
+            Invoke(Sub() SendKeys.SendWait("^v"))
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("SimulateCtrlV: " & ex.Message)
+        End Try
+    End Sub
+
+    ' Tells the relay to drop the rest of the files of this transfer.
+    Private Sub CancelClipBoardFilesFromSSE(sessionKey As String)
+        PostToRelayAsync($"{URL_Config}/Assist_Clipboard.ashx?sessionKey={sessionKey}&action=cancelFiles&token={PK}", New StringContent(""))
+    End Sub
+
+    Private Sub SetReceiverProgressMaximum(maxValue As Integer)
+        downloadForm?.SetProgressBarMaximum(maxValue)
+    End Sub
+
+    Private Sub UpdateReceiverProgress(value As Integer)
+        downloadForm?.UpdateProgressBar(value)
+    End Sub
+
+    ' While files arrive, the window is covered so that no click lands in it, and the Download
+    ' window shows the progress.
+    Private Sub BeginBlueBorderInvoker(totalFiles As Integer, sizeText As String)
+        If mouseOverlayForm Is Nothing OrElse mouseOverlayForm.IsDisposed Then mouseOverlayForm = New TransparentOverlay(Me)
+        mouseOverlayForm.Bounds = Bounds
+        mouseOverlayForm.Show(Me)
+        If downloadForm Is Nothing OrElse downloadForm.IsDisposed Then downloadForm = New Download(Me)
+        downloadForm.Show(Me)
+        downloadForm.UpdateProgressInfo($"{totalFiles} filer ({sizeText})")
+    End Sub
+
+    Private Sub ShowReceiverFileSizeUnderBorderInvoker(files As String, totalFiles As String)
+        downloadForm?.UpdateProgressInfo($"Sender fil {files} av {totalFiles}")
+    End Sub
+
+    Private Sub ReceiverFileSizeUnderBorderInvoker()
+        downloadForm?.UpdateProgressInfo("Mottar filer")
+    End Sub
+
+    Private Sub ShowReceiverFileCountUnderBorder(count As Integer, total As Integer)
+        downloadForm?.UpdateProgressInfo($"Mottatt {count} av {total} filer")
+    End Sub
+
+    Private Sub ReceiverSideExpectedFilesCompleted(total As Integer)
+        downloadForm?.UpdateProgressInfo($"Alle {total} filer er mottatt")
+    End Sub
+
+    Private Sub ResetReceiverClipboardUI()
+        ProgressBar1.Value = 0
+        lblInfo.Text = ""
+        downloadForm?.HideProgressLabel()
+        mouseOverlayForm?.Hide()
+    End Sub
+
+    Private Sub ReceiverSideExpectedFilesReceivedCancelled()
+        ResetReceiverClipboardUI()
+    End Sub
+
+    Private Sub DeleteKeyEventToFileAsync()
+        ' This app writes no key events to a file, so there is nothing to delete.
+    End Sub
+
+    ' Marks for the service that the clipboard stream of a session ended and must be started again.
+    Private NotInheritable Class WriteRestartFlag
+        Public Shared Sub Save(sessionKey As String, source As String)
+            Try
+                Dim dir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Wellenia Assist")
+                Directory.CreateDirectory(dir)
+                File.WriteAllText(Path.Combine(dir, "restart.flag"), $"{sessionKey}|{source}|{DateTime.UtcNow:o}")
+            Catch ex As Exception
+                DebugLogger.AppendDebugMessage("WriteRestartFlag: " & ex.Message)
+            End Try
+        End Sub
+    End Class
+
+    ' ---------------- Password check against the relay ----------------
+    Private Async Function VerifyPass(serverUrl As String, sessionKey As String, encryptedPassword As String, caller As String) As Task(Of Boolean)
+        Try
+            Dim url = $"{serverUrl}?action=verifyPassword&sessionKey={sessionKey}&token={PK}"
+            Using response = Await httpClient.PostAsync(url, New StringContent(encryptedPassword, Encoding.UTF8, "text/plain"))
+                Return response.IsSuccessStatusCode
+            End Using
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"VerifyPass ({caller}): {ex.Message}")
+            Return False
+        End Try
+    End Function
+    ' ---------------- Clipboard image copies ----------------
+    ' A copy of the clipboard image that outlives the clipboard's own object.
+    Private Shared Function BuildPngImage(img As Image) As Image
+        Return New Bitmap(img)
+    End Function
+
+    ' The clipboard image as a plain 24-bit bitmap.
+    Private Shared Function BuildBmpImage(img As Image) As Bitmap
+        Dim bmp As New Bitmap(img.Width, img.Height, Imaging.PixelFormat.Format24bppRgb)
+        Using g = Graphics.FromImage(bmp)
+            g.DrawImage(img, 0, 0, img.Width, img.Height)
+        End Using
+        Return bmp
+    End Function
+
+    Private Shared Function ImageToPngBytes(img As Image) As Byte()
+        If img Is Nothing Then Return Nothing
+        Using ms As New MemoryStream()
+            img.Save(ms, Imaging.ImageFormat.Png)
+            Return ms.ToArray()
+        End Using
+    End Function
 End Class

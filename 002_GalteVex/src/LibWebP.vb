@@ -313,4 +313,48 @@ Module LibWebP
         End Select
     End Function
 
+    ''' <summary>
+    ''' Encodes the bitmap as lossy WebP at the given quality (0-100). Nothing when the library refuses.
+    ''' </summary>
+    Public Function ToWebPAsync(bmp As Bitmap, quality As Integer) As Task(Of Byte())
+        Return Task.Run(Function() As Byte()
+                            Dim rect As New Rectangle(0, 0, bmp.Width, bmp.Height)
+                            Dim data = bmp.LockBits(rect, Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
+                            Try
+                                Dim size As UIntPtr
+                                Dim output = WebPEncodeBGRA(data.Scan0, bmp.Width, bmp.Height, data.Stride, CSng(quality), size)
+                                If output = IntPtr.Zero OrElse size.ToUInt64() = 0UL Then Return Nothing
+                                Dim bytes = New Byte(CInt(size.ToUInt64()) - 1) {}
+                                Marshal.Copy(output, bytes, 0, bytes.Length)
+                                WebPFree(output)
+                                Return bytes
+                            Finally
+                                bmp.UnlockBits(data)
+                            End Try
+                        End Function)
+    End Function
+
+    ''' <summary>
+    ''' Decodes WebP bytes into a 32-bit bitmap. Nothing for data that is not WebP.
+    ''' </summary>
+    Public Function FromWebPAsync(webp As Byte()) As Task(Of Bitmap)
+        Return Task.Run(Function() As Bitmap
+                            If webp Is Nothing OrElse webp.Length = 0 Then Return Nothing
+                            Dim pin = GCHandle.Alloc(webp, GCHandleType.Pinned)
+                            Try
+                                Dim width, height As Integer
+                                If WebPGetInfo(pin.AddrOfPinnedObject(), CUInt(webp.Length), width, height) = 0 Then Return Nothing
+                                Dim bmp As New Bitmap(width, height, Imaging.PixelFormat.Format32bppArgb)
+                                Dim data = bmp.LockBits(New Rectangle(0, 0, width, height), Imaging.ImageLockMode.WriteOnly, Imaging.PixelFormat.Format32bppArgb)
+                                Dim ok = WebPDecodeBGRAInto(pin.AddrOfPinnedObject(), CUInt(webp.Length), data.Scan0, CUInt(data.Stride * height), data.Stride) <> 0
+                                bmp.UnlockBits(data)
+                                If ok Then Return bmp
+                                bmp.Dispose()
+                                Return Nothing
+                            Finally
+                                pin.Free()
+                            End Try
+                        End Function)
+    End Function
+
 End Module

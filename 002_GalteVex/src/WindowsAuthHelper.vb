@@ -31,7 +31,7 @@ Public Class WindowsAuthHelper
             System.Security.Principal.WindowsIdentity.RunImpersonated(tokenHandle, Sub()
                                                                                        ' Inside this lambda GetCurrent reports the
                                                                                        ' impersonated account.
-                                                                                       AppendDebugMessage2(String.Format("Impersonated User Inside: {0}", System.Security.Principal.WindowsIdentity.GetCurrent().Name))
+                                                                                       DebugLogger.AppendDebugMessage(String.Format("Impersonated User Inside: {0}", System.Security.Principal.WindowsIdentity.GetCurrent().Name))
                                                                                        action() ' Execute the provided action
                                                                                    End Sub)
         Catch ex As Exception
