@@ -49,4 +49,76 @@ Public Class MainAppTests
             Assert.That(form.UniqueID, [Is].EqualTo(form.uniqueIDLabel.Text))
         End Using
     End Sub
+    <Test>
+    Public Sub WebPRoundTripKeepsSizeAndPixels()
+        Dim bmp As New System.Drawing.Bitmap(64, 48)
+        Using g = System.Drawing.Graphics.FromImage(bmp)
+            g.Clear(System.Drawing.Color.FromArgb(255, 200, 30, 60))
+        End Using
+        Dim webpModule = FormType.Assembly.GetType("GalteVex.LibWebP")
+        Dim bytes = DirectCast(webpModule.GetMethod("ToWebPAsync").Invoke(Nothing, {bmp, 90}), Task(Of Byte())).Result
+        Assert.That(bytes, [Is].Not.Null)
+        Dim back = DirectCast(webpModule.GetMethod("FromWebPAsync").Invoke(Nothing, {bytes}), Task(Of System.Drawing.Bitmap)).Result
+        Assert.That(back.Size, [Is].EqualTo(bmp.Size))
+        Dim p = back.GetPixel(30, 20)
+        Assert.That(Math.Abs(CInt(p.R) - 200) + Math.Abs(CInt(p.G) - 30) + Math.Abs(CInt(p.B) - 60), [Is].LessThan(30))
+        Assert.That(DirectCast(webpModule.GetMethod("FromWebPAsync").Invoke(Nothing, {New Byte() {1, 2, 3, 4, 5}}), Task(Of System.Drawing.Bitmap)).Result, [Is].Null)
+    End Sub
+    Friend Shared Function Member(target As Object, name As String) As Object
+        Dim p = FormType.GetProperty(name, Flags)
+        If p IsNot Nothing Then Return p.GetValue(target)
+        Return FormType.GetField(name, Flags).GetValue(target)
+    End Function
+
+    ' One PC shares its screen under a code, the other controls it: the picture is the shared
+    ' screen, a click reaches the shared screen at the same point, and disconnecting tells the relay.
+    <Test>
+    Public Sub RemoteControlShowsTheSharedScreenAndForwardsClicks()
+        Using sharer As New GalteVex.Form1(), controller As New GalteVex.Form1()
+            sharer.Show()
+            controller.Show()
+            Assert.That(WaitFor(Function() controller.uniqueIDLabel.Text <> "", 15), [Is].True)
+            sharer.sessionCODE.Text = "314159"
+            CallMember(sharer, "ALLOW_Button_Click", Nothing, EventArgs.Empty)
+            Assert.That(DirectCast(Member(sharer, "ALLOW_Button"), Button).Text, [Is].EqualTo("Stopp deling"))
+            controller.sessionText.Text = "314159"
+            CallMember(controller, "CONNECT_Button_Click", Nothing, EventArgs.Empty)
+            Dim picture = DirectCast(Member(controller, "pictureBox"), PictureBox)
+            Assert.That(WaitFor(Function() picture.Image IsNot Nothing AndAlso picture.Image.Width > 100, 30), [Is].True, "picture")
+            Assert.That(picture.Image.Size, [Is].EqualTo(Screen.PrimaryScreen.Bounds.Size))
+
+            CallMember(controller, "PictureBox_MouseDown", picture, New MouseEventArgs(MouseButtons.Left, 1, 123, 45, 0))
+            Assert.That(WaitFor(Function() Cursor.Position = New System.Drawing.Point(123, 45), 10), [Is].True, "cursor")
+
+            Dim connect = DirectCast(Member(controller, "CONNECT_Button"), Button)
+            Assert.That(connect.Text, [Is].Not.EqualTo("Fjernstyr"))
+            CallMember(controller, "CONNECT_Button_Click", Nothing, EventArgs.Empty)
+            Assert.That(WaitFor(Function() connect.Text = "Fjernstyr" AndAlso picture.Image Is Nothing, 10), [Is].True, "disconnect")
+            CallMember(sharer, "ALLOW_Button_Click", Nothing, EventArgs.Empty)
+        End Using
+    End Sub
+
+    ' The frame stream: a header found again after stray bytes gives back the fields it was built with.
+    <Test>
+    Public Sub FrameStreamResyncsAfterStrayBytesAndRejectsBadHeaders()
+        Dim form As New GalteVex.Form1()
+        Dim payload = New Byte() {9, 8, 7, 6, 5}
+        Dim frame = DirectCast(CallMember(Nothing, "BuildFrame", CByte(2), New System.Drawing.Rectangle(10, 20, 30, 40), payload, 7), Byte())
+        Dim data = New Byte() {65, 49, 50, 0, 1, 2}.Concat(frame).ToArray()
+        Using stream As New MemoryStream(data)
+            Dim header = DirectCast(CallMember(form, "TryResyncToNextHeaderAsync", stream, CancellationToken.None, 1000), Task(Of Byte())).Result
+            Assert.That(header, [Is].Not.Null)
+            Dim fields = {8, 12, 16, 20, 24, 28}.Select(Function(o) CInt(CallMember(Nothing, "ReadInt32LE", header, o))).ToArray()
+            Assert.That(fields, [Is].EqualTo({10, 20, 30, 40, 5, 7}))
+            Dim body = New Byte(4) {}
+            Assert.That(DirectCast(CallMember(Nothing, "ReadFullAsync", stream, body, 0, 5, CancellationToken.None), Task(Of Boolean)).Result, [Is].True)
+            Assert.That(body, [Is].EqualTo(payload))
+            Assert.That(DirectCast(CallMember(Nothing, "ReadFullAsync", stream, body, 0, 1, CancellationToken.None), Task(Of Boolean)).Result, [Is].False)
+        End Using
+        frame(4) = 2
+        Assert.That(CallMember(Nothing, "HeaderLooksSane", frame), [Is].False)
+        Using cut As New MemoryStream(frame.Take(20).ToArray())
+            Assert.That(DirectCast(CallMember(form, "TryResyncToNextHeaderAsync", cut, CancellationToken.None, 1000), Task(Of Byte())).Result, [Is].Null)
+        End Using
+    End Sub
 End Class

@@ -1066,12 +1066,6 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    ' Maps a point on pictureBox to the other side's screen.
-    Private Function ToRemotePoint(x As Integer, y As Integer) As System.Drawing.Point
-        If remoteScreenSize.IsEmpty OrElse pictureBox.Width <= 0 OrElse pictureBox.Height <= 0 Then Return New System.Drawing.Point(x, y)
-        Return New System.Drawing.Point(CInt(x * remoteScreenSize.Width / pictureBox.Width), CInt(y * remoteScreenSize.Height / pictureBox.Height))
-    End Function
-
     Private Sub StartMouseSender()
         RemoveHandler pictureBox.MouseMove, AddressOf PictureBox_MouseMove
         RemoveHandler pictureBox.MouseUp, AddressOf PictureBox_MouseUp
@@ -1086,16 +1080,14 @@ Partial Public Class Form1
 
     Private Sub PictureBox_MouseMove(sender As Object, e As MouseEventArgs)
         If Interlocked.CompareExchange(GlobalVars.isSenderConnected, 0, 0) <> 1 Then Return
-        Dim p = ToRemotePoint(e.X, e.Y)
-        mouseEventQueue.Enqueue((p.X, p.Y, 0))
+        mouseEventQueue.Enqueue((e.X, e.Y, 0))
         If Not inMouseFlush Then FlushMouseQueueAsync()
     End Sub
 
     ' Wheel steps that arrive while a post is running are summed into one event.
     Private Sub PictureBox_MouseWheel(sender As Object, e As MouseEventArgs)
         If Interlocked.CompareExchange(GlobalVars.isSenderConnected, 0, 0) <> 1 Then Return
-        Dim p = ToRemotePoint(e.X, e.Y)
-        mouseEventQueue.Enqueue((p.X, p.Y, e.Delta))
+        mouseEventQueue.Enqueue((e.X, e.Y, e.Delta))
         If Not inMouseFlush Then FlushMouseQueueAsync()
     End Sub
 
@@ -1105,8 +1097,7 @@ Partial Public Class Form1
         mouseButtonDown = 0
         mouseDownValid = False
         Volatile.Write(LMB_Up, 1)
-        Dim p = ToRemotePoint(e.X, e.Y)
-        Dim json = JsonSerializer.Serialize(New List(Of Object) From {New With {.X = p.X, .Y = p.Y, .MD = 0, .BTN = buttonCode}})
+        Dim json = JsonSerializer.Serialize(New List(Of Object) From {New With {.X = e.X, .Y = e.Y, .MD = 0, .BTN = buttonCode}})
         Try
             Await HttpClientMouse.PostAsync($"{URL_Config}/Assist_Mouse.ashx?sessionKey={sessionKeyValue}&token={PK}&action=mouseupdown", New StringContent(json, Encoding.UTF8, "application/json")).ConfigureAwait(False)
         Catch ex As Exception
@@ -1176,10 +1167,14 @@ Partial Public Class Form1
     End Sub
 
     Private Sub ka_DisconnectedDravozo()
+        If CONNECT_Button.Text <> "Fjernstyr" Then SendReceiverClose()
         CONNECT_Button.Text = "Fjernstyr"
         linkLabel.Enabled = True
         Cursor = Cursors.Default
         EndClientDrag()
+        pictureBox.Image = Nothing
+        AutoScroll = False
+        ClientSize = New Size(420, pictureBox.Top)
     End Sub
 
     Private Sub ka_EndDravozo()
@@ -1209,7 +1204,8 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    ' Draws one decoded tile into the picture of the other side's screen.
+    ' Draws one decoded tile into the picture of the other side's screen, shown at its own size so
+    ' that a point on pictureBox is the same point on that screen.
     Private Sub SafeUpdatePictureBox(tile As Bitmap, rect As Rectangle, isWebp As Boolean, frameIndex As Integer, Optional done As Action = Nothing)
         If tile Is Nothing Then Return
         If InvokeRequired Then
@@ -1219,21 +1215,19 @@ Partial Public Class Form1
         Try
             If canvasLock Is Nothing Then canvasLock = New Object()
             SyncLock canvasLock
-                Dim w = Math.Max(rect.Right, tile.Width), h = Math.Max(rect.Bottom, tile.Height)
-                If canvas Is Nothing OrElse rect.Location = System.Drawing.Point.Empty AndAlso (canvas.Width <> w OrElse canvas.Height <> h) Then
-                    canvas = New Bitmap(w, h)
-                    If remoteScreenSize.IsEmpty Then remoteScreenSize = canvas.Size
-                End If
+                Dim size = If(remoteScreenSize.IsEmpty, New Size(rect.Right, rect.Bottom), remoteScreenSize)
+                If canvas Is Nothing OrElse canvas.Size <> size Then canvas = New Bitmap(size.Width, size.Height)
                 Using g = Graphics.FromImage(canvas)
                     g.DrawImage(tile, rect.X, rect.Y, rect.Width, rect.Height)
                 End Using
             End SyncLock
             tile.Dispose()
-            pictureBox.SizeMode = PictureBoxSizeMode.StretchImage
             If pictureBox.Image IsNot canvas Then
+                pictureBox.SizeMode = PictureBoxSizeMode.Normal
                 pictureBox.Image = canvas
-                pictureBox.Size = New Size(ClientSize.Width, CInt(ClientSize.Width * canvas.Height / canvas.Width))
-                ClientSize = New Size(ClientSize.Width, pictureBox.Bottom)
+                pictureBox.Size = canvas.Size
+                AutoScroll = True
+                ClientSize = New Size(Math.Min(pictureBox.Right, Screen.FromControl(Me).WorkingArea.Width), Math.Min(pictureBox.Bottom, Screen.FromControl(Me).WorkingArea.Height - 40))
             End If
             pictureBox.Invalidate()
             done?.Invoke()
@@ -1418,7 +1412,30 @@ Partial Public Class Form1
         Try
             mouse_event(flags, 0, 0, data, IntPtr.Zero)
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-            DebugLogger.AppendDebugMessage($"Mouse button event {flags} at {x},{y} cannot be sent on this system.")
+            FakeButtonOnX11(flags, data)
+        End Try
+    End Sub
+
+    <DllImport("libX11.so.6")> Private Shared Function XOpenDisplay(name As IntPtr) As IntPtr : End Function
+    <DllImport("libX11.so.6")> Private Shared Function XFlush(display As IntPtr) As Integer : End Function
+    <DllImport("libXtst.so.6")> Private Shared Function XTestFakeButtonEvent(display As IntPtr, button As UInteger, isPress As Integer, delay As ULong) As Integer : End Function
+    Private Shared x11Display As IntPtr
+
+    ' Where user32 is missing (Mono on X11), the same button event goes through the XTest extension.
+    Private Shared Sub FakeButtonOnX11(flags As Integer, wheelDelta As Integer)
+        Try
+            If x11Display = IntPtr.Zero Then x11Display = XOpenDisplay(IntPtr.Zero)
+            Select Case flags
+                Case &H2, &H4 : XTestFakeButtonEvent(x11Display, 1, If(flags = &H2, 1, 0), 0)
+                Case &H8, &H10 : XTestFakeButtonEvent(x11Display, 3, If(flags = &H8, 1, 0), 0)
+                Case &H800
+                    Dim button = If(wheelDelta > 0, 4UI, 5UI)
+                    XTestFakeButtonEvent(x11Display, button, 1, 0)
+                    XTestFakeButtonEvent(x11Display, button, 0, 0)
+            End Select
+            XFlush(x11Display)
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage($"Mouse button event {flags} cannot be sent on this system: {ex.Message}")
         End Try
     End Sub
 

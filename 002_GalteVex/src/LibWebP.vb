@@ -197,7 +197,7 @@ Module LibWebP
 
     ''' <summary>  Encoding API </summary>
     <DllImport(WEBP_DLL, CallingConvention:=CallingConvention.Cdecl, ExactSpelling:=True)>
-    Public Function WebPEncodeBGRA(ByVal bgra As IntPtr, ByVal width As Integer, ByVal height As Integer, ByVal stride As Integer, ByVal quality_factor As Single, ByRef output_size As UIntPtr) As IntPtr
+    Public Function WebPEncodeBGRA(ByVal bgra As IntPtr, ByVal width As Integer, ByVal height As Integer, ByVal stride As Integer, ByVal quality_factor As Single, ByRef output As IntPtr) As UIntPtr
     End Function
 
 
@@ -321,8 +321,8 @@ Module LibWebP
                             Dim rect As New Rectangle(0, 0, bmp.Width, bmp.Height)
                             Dim data = bmp.LockBits(rect, Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
                             Try
-                                Dim size As UIntPtr
-                                Dim output = WebPEncodeBGRA(data.Scan0, bmp.Width, bmp.Height, data.Stride, CSng(quality), size)
+                                Dim output As IntPtr
+                                Dim size = WebPEncodeBGRA(data.Scan0, bmp.Width, bmp.Height, data.Stride, CSng(quality), output)
                                 If output = IntPtr.Zero OrElse size.ToUInt64() = 0UL Then Return Nothing
                                 Dim bytes = New Byte(CInt(size.ToUInt64()) - 1) {}
                                 Marshal.Copy(output, bytes, 0, bytes.Length)
