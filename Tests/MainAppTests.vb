@@ -121,4 +121,50 @@ Public Class MainAppTests
             Assert.That(DirectCast(CallMember(form, "TryResyncToNextHeaderAsync", cut, CancellationToken.None, 1000), Task(Of Byte())).Result, [Is].Null)
         End Using
     End Sub
+    ' Answers every password dialog that CheckPassword shows with the given text.
+    Private Shared Function AnswerPasswordDialogs(password As String, counter As Action) As System.Windows.Forms.Timer
+        Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each dialog In Application.OpenForms.OfType(Of GalteVex.LoginForm1)().ToList()
+                                   dialog.Password1.Text = password
+                                   dialog.DialogResult = DialogResult.OK
+                                   counter()
+                               Next
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ' Five wrong passwords end the tries, and no dialog is shown again while the count stands;
+    ' the right one is accepted.
+    <Test>
+    Public Sub FifthWrongPasswordEndsTheTriesAndTheRightOneIsAccepted()
+        Dim relayModule = GetType(RelayServer.Program)
+        relayModule.GetField("Password", Flags).SetValue(Nothing, "secret")
+        Try
+            Using form As New GalteVex.Form1(), client As New Net.Http.HttpClient()
+                form.Show()
+                client.PostAsync($"http://127.0.0.1:{Port}/Assist_Relay.ashx?action=senderFrame&sessionKey=271828", New Net.Http.ByteArrayContent({})).Wait()
+                FormType.GetField("sessionKeyValue", Flags).SetValue(form, "271828")
+                Dim shown = 0
+                Using AnswerPasswordDialogs("wrong", Sub() shown += 1)
+                    Dim check = DirectCast(CallMember(form, "CheckPassword"), Task(Of Boolean))
+                    Assert.That(WaitFor(Function() check.IsCompleted, 30), [Is].True)
+                    Assert.That(check.Result, [Is].False)
+                    Assert.That(shown, [Is].EqualTo(5))
+                    Assert.That(Field(form, "attemptCount"), [Is].EqualTo(5))
+                    Dim again = DirectCast(CallMember(form, "CheckPassword"), Task(Of Boolean))
+                    Assert.That(WaitFor(Function() again.IsCompleted, 30) AndAlso Not again.Result AndAlso shown = 5, [Is].True)
+                End Using
+                FormType.GetField("attemptCount", Flags).SetValue(form, 0)
+                client.PostAsync($"http://127.0.0.1:{Port}/Assist_Relay.ashx?action=senderFrame&sessionKey=271828", New Net.Http.ByteArrayContent({})).Wait()
+                Using AnswerPasswordDialogs("secret", Sub() shown += 1)
+                    Dim right = DirectCast(CallMember(form, "CheckPassword"), Task(Of Boolean))
+                    Assert.That(WaitFor(Function() right.IsCompleted, 30) AndAlso right.Result, [Is].True)
+                End Using
+            End Using
+        Finally
+            relayModule.GetField("Password", Flags).SetValue(Nothing, Nothing)
+        End Try
+    End Sub
 End Class
