@@ -249,7 +249,7 @@ Module Installer
                         ' The uninstall entry points at a copy of this setup inside the install
                         ' dir, so uninstall still works after the original setup file is gone. Any
                         ' failure here skips the ARP refresh but not the install.
-                        Dim me_path As String = Process.GetCurrentProcess().MainModule.FileName
+                        Dim me_path As String = Assembly.GetEntryAssembly().Location
                         Dim frozen_path As String = Path.Combine(installDir, Path.GetFileName(me_path))
                         File.Copy(me_path, frozen_path, True)
                         RegisterAddRemoveEntry(installDir, packagedVer, frozen_path)
