@@ -167,4 +167,33 @@ Public Class MainAppTests
             relayModule.GetField("Password", Flags).SetValue(Nothing, Nothing)
         End Try
     End Sub
+    ' Change detection: a new text is handed on once, the same text again is not, an empty
+    ' clipboard is no change, and nothing is checked while sharing is off.
+    <Test>
+    Public Sub ClipboardChangeIsHandedOnOnceAndNotWhenEmptyOrOff()
+        Dim globals = FormType.Assembly.GetType("GalteVex.GlobalVars").GetField("isReceiverConnected", Flags)
+        Using form As New GalteVex.Form1()
+            globals.SetValue(Nothing, 1)
+            Try
+                Dim handedOn = Function(setup As Action) As Boolean
+                                   FormType.GetField("ignoreClipboardChange", Flags).SetValue(form, True)
+                                   setup()
+                                   CallMember(form, "CheckClipboardForChanges")
+                                   ' HandleClipboardChange clears the flag when it is reached.
+                                   Return Not CBool(Field(form, "ignoreClipboardChange"))
+                               End Function
+                FormType.GetField("sharedClipboard", Flags).SetValue(form, 1)
+                Assert.That(handedOn(Sub() Clipboard.SetText("first text")), [Is].True)
+                Assert.That(Field(form, "previousClipboardHashText"), [Is].EqualTo(CallMember(form, "ComputeSHA256Hash", "first text")))
+                Assert.That(handedOn(Sub() Clipboard.SetText("first text")), [Is].False)
+                Assert.That(handedOn(Sub() Clipboard.Clear()), [Is].False)
+                FormType.GetField("sharedClipboard", Flags).SetValue(form, 0)
+                Assert.That(handedOn(Sub() Clipboard.SetText("second text")), [Is].False)
+                FormType.GetField("sharedClipboard", Flags).SetValue(form, 1)
+                Assert.That(handedOn(Sub() Clipboard.SetText("second text")), [Is].True)
+            Finally
+                globals.SetValue(Nothing, 0)
+            End Try
+        End Using
+    End Sub
 End Class

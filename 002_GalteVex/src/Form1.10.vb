@@ -91,8 +91,8 @@ Partial Public Class Form1
                                     Exit While
                                 End If
 
-                                If Not (Volatile.Read(isRunningIMAGE_SERVER) Or Volatile.Read(isReceiverConnected) = 0) Then
-                                    DebugLogger.AppendDebugMessage("Reader loop exit: both isRunningIMAGE_SERVER and isSenderConnected are False")
+                                If Not (Volatile.Read(isRunningIMAGE_SERVER) Or Volatile.Read(isReceiverConnected) = 1) Then
+                                    DebugLogger.AppendDebugMessage("Reader loop exit: not sharing and no receiver connected")
                                     Exit While
                                 End If
 

@@ -1038,6 +1038,8 @@ Partial Public Class Form1
                 ShowLogin(If(isPermanent, "1", "0"))
                 If userEmail = "" Then Interlocked.Exchange(sConnectOK, 0)
             End If
+            ' From here this PC is the connected receiver of the session (ConnectionReceiveClosed resets it).
+            If Volatile.Read(sConnectOK) = 1 Then Interlocked.Exchange(GlobalVars.isReceiverConnected, 1)
         Catch ex As Exception
             DebugLogger.AppendDebugMessage("StartConnectionAsync: " & ex.Message)
             Interlocked.Exchange(sConnectOK, 0)
@@ -1155,7 +1157,6 @@ Partial Public Class Form1
     End Sub
 
     Private Sub StartRunning()
-        Interlocked.Exchange(GlobalVars.isReceiverConnected, 1)
         RemoveHandler PING_timer.Tick, AddressOf PING_TimerSub
         AddHandler PING_timer.Tick, AddressOf PING_TimerSub
         PING_timer.Start()
@@ -1559,7 +1560,10 @@ Partial Public Class Form1
 
     Private ReadOnly Property getLastOpenApplicationTitle As String
         Get
-            If lastOpenAppTitle = "" Then Return WindowTitle(GetForegroundWindow())
+            Try
+                If lastOpenAppTitle = "" Then Return WindowTitle(GetForegroundWindow())
+            Catch
+            End Try
             Return lastOpenAppTitle
         End Get
     End Property
