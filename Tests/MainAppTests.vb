@@ -168,9 +168,10 @@ Public Class MainAppTests
         End Try
     End Sub
     ' Change detection: a new text is handed on once, the same text again is not, an empty
-    ' clipboard is no change, and nothing is checked while sharing is off.
+    ' clipboard is no change, nothing is checked while sharing is off, and a file list goes on only
+    ' with the file window's tag.
     <Test>
-    Public Sub ClipboardChangeIsHandedOnOnceAndNotWhenEmptyOrOff()
+    Public Sub ClipboardChangeIsHandedOnOnceAndNotWhenEmptyOffOrUntagged()
         Dim globals = FormType.Assembly.GetType("GalteVex.GlobalVars").GetField("isReceiverConnected", Flags)
         Using form As New GalteVex.Form1()
             globals.SetValue(Nothing, 1)
@@ -191,8 +192,53 @@ Public Class MainAppTests
                 Assert.That(handedOn(Sub() Clipboard.SetText("second text")), [Is].False)
                 FormType.GetField("sharedClipboard", Flags).SetValue(form, 1)
                 Assert.That(handedOn(Sub() Clipboard.SetText("second text")), [Is].True)
+                ' A file list goes on only with the file window's tag.
+                Dim untagged As New Specialized.StringCollection From {Path.GetTempFileName()}
+                Assert.That(handedOn(Sub() Clipboard.SetFileDropList(untagged)), [Is].False)
+                Dim tagged As New DataObject()
+                tagged.SetFileDropList(New Specialized.StringCollection From {Path.GetTempFileName()})
+                tagged.SetData("Wellenia/ToReceiver", False, New Byte() {1})
+                Assert.That(handedOn(Sub() Clipboard.SetDataObject(tagged, True)), [Is].True)
             Finally
                 globals.SetValue(Nothing, 0)
+            End Try
+        End Using
+    End Sub
+    Private Shared Function Done(task As Task) As Boolean
+        Return WaitFor(Function() task.IsCompleted, 30) AndAlso Not task.IsFaulted
+    End Function
+
+    ' Two files of different sizes sent to the receiver arrive whole in its session folder and on
+    ' its clipboard.
+    <Test>
+    Public Sub FilesSentToTheReceiverArriveWholeInChunks()
+        Dim globals = FormType.Assembly.GetType("GalteVex.GlobalVars").GetField("isReceiverConnected", Flags)
+        Dim source = Path.Combine(Path.GetTempPath(), "send-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(source)
+        Dim small = Path.Combine(source, "small.txt"), large = Path.Combine(source, "large.bin")
+        File.WriteAllText(small, "a small file")
+        Dim bytes = New Byte(299999) {}
+        Call New Random(7).NextBytes(bytes)
+        File.WriteAllBytes(large, bytes)
+        Using receiver As New GalteVex.Form1(), sender As New GalteVex.Form1()
+            receiver.Show()
+            Clipboard.Clear()
+            globals.SetValue(Nothing, 1)
+            Try
+                Dim reading = DirectCast(CallMember(receiver, "FetchClipboardAsync", "161803"), Task)
+                WaitFor(Function() False, 1)
+                Assert.That(Done(DirectCast(CallMember(sender, "SendTotalFileCountAsync", "161803", 2, 300012, CancellationToken.None, True), Task)), [Is].True)
+                For Each f In {small, large}
+                    Assert.That(Done(DirectCast(CallMember(sender, "UploadFileAsync", f, "161803", CancellationToken.None, True), Task)), [Is].True)
+                Next
+                Dim target = Path.Combine(Path.GetTempPath(), "Wellenia Assist", "161803")
+                Assert.That(WaitFor(Function() Clipboard.ContainsFileDropList() AndAlso Clipboard.GetFileDropList().Count = 2, 30), [Is].True)
+                Assert.That(File.ReadAllText(Path.Combine(target, "small.txt")), [Is].EqualTo("a small file"))
+                Assert.That(File.ReadAllBytes(Path.Combine(target, "large.bin")), [Is].EqualTo(bytes))
+                Assert.That(Clipboard.GetFileDropList().Cast(Of String)().Select(AddressOf Path.GetFileName), [Is].EquivalentTo({"small.txt", "large.bin"}))
+            Finally
+                globals.SetValue(Nothing, 0)
+                Directory.Delete(source, True)
             End Try
         End Using
     End Sub

@@ -1656,7 +1656,13 @@ Public Class Explorer
         Dim fi As New SHFILEINFO()
         ' Small icons use &H100 Or &H1 = &H101, large icons just &H100.
         Dim flags As UInt32 = SHGFI_ICON Or If(Not largeIcon, SHGFI_SMALLICON, SHGFI_LARGEICON)
-        Dim result As IntPtr = SHGetFileInfo(filePath, 0, fi, CType(Marshal.SizeOf(fi), UInt32), flags)
+        Dim result As IntPtr
+        Try
+            result = SHGetFileInfo(filePath, 0, fi, CType(Marshal.SizeOf(fi), UInt32), flags)
+        Catch ex As Exception
+            ' No shell icons on this system (shell32 missing): the entry is listed without one.
+            Return Nothing
+        End Try
 
         If result = IntPtr.Zero Then
             Return Nothing

@@ -1294,6 +1294,13 @@ Partial Public Class Form1
         End If
         Dim code = sessionCODE.Text.Trim()
         If code = "" Then Return
+        If Screen.AllScreens.Length > 1 Then
+            Using picker As New SelectScreen()
+                picker.ShowDialog(Me)
+                If picker.SelectedIndex < 0 Then Return
+                InitializeScreenCapture(picker.SelectedIndex)
+            End Using
+        End If
         UniqueID = code
         Interlocked.Exchange(cancelAllTasks, 0)
         Volatile.Write(isRunningIMAGE_SERVER, True)
@@ -1304,9 +1311,15 @@ Partial Public Class Form1
         Task.Run(Function() FetchMouseEventsAsync(code, token))
         Task.Run(Function() FetchClipboardAsync())
         turboTimer.Start()
+        ' The file window, from which files are sent to the other side with "Last ned".
+        If fileWindow Is Nothing OrElse fileWindow.IsDisposed Then fileWindow = New Explorer()
+        fileWindow.Show()
     End Sub
 
+    Private fileWindow As Explorer
+
     Private Sub StopSharing()
+        fileWindow?.Close()
         sharingCts?.Cancel()
         Volatile.Write(isRunningIMAGE_SERVER, False)
         Interlocked.Exchange(GlobalVars.isReceiverConnected, 0)
