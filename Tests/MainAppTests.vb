@@ -242,4 +242,57 @@ Public Class MainAppTests
             End Try
         End Using
     End Sub
+    ' Sign-in: the start page of the relay leads to the finish address, from which the user and
+    ' the token are taken; the finish rule and the fragment/query parsing hold for other addresses.
+    <Test>
+    Public Sub SignInTakesUserAndTokenFromTheFinishAddress()
+        Dim authType = GetType(GalteVex.Authenticate)
+        Dim encrypted = Convert.ToBase64String(Security.Cryptography.ProtectedData.Protect(Text.Encoding.UTF8.GetBytes($"http://127.0.0.1:{Port}"), Nothing, Security.Cryptography.DataProtectionScope.LocalMachine))
+        Using auth As New GalteVex.Authenticate()
+            auth.URL_Config = encrypted
+            Dim shown = auth.ShowDialog()
+            Assert.That(shown, [Is].EqualTo(DialogResult.OK))
+            Assert.That(auth.UserEmail, [Is].EqualTo("user@example.org"))
+            Assert.That(auth._accessToken, Does.Match("^[0-9a-f]{32}$"))
+            Dim isFinish = Function(uri As String) CBool(authType.GetMethod("IsFinishUri", Flags).Invoke(auth, {uri}))
+            Dim param = Function(uri As String, key As String) CStr(authType.GetMethod("ExtractFragmentParam", Flags).Invoke(auth, {uri, key}))
+            Assert.That(isFinish($"https://127.0.0.1:{Port}/x/Assist-Finish.html/#upn=a"), [Is].True)
+            Assert.That(isFinish($"http://127.0.0.1:{Port}/assist-finish.html"), [Is].False)
+            Assert.That(isFinish($"https://127.0.0.1:{Port + 1}/assist-finish.html"), [Is].False)
+            Assert.That(isFinish("not an address"), [Is].False)
+            Assert.That(param("https://h/assist-finish.html?assist_token=q#upn=a_b.no&assist_token=f1", "assist_token"), [Is].EqualTo("f1"))
+            Assert.That(param("https://h/assist-finish.html?assist_token=q#upn=a_b.no", "assist_token"), [Is].EqualTo("q"))
+            Assert.That(param("https://h/assist-finish.html#upn=a_b.no", "assist_token"), [Is].Null)
+        End Using
+    End Sub
+
+    ' The link switches between the two layouts once signed in, and asks a signed-out user to sign in.
+    <Test>
+    Public Sub LinkSwitchesLayoutsWhenSignedInAndAsksForSignInOtherwise()
+        Using form As New GalteVex.Form1()
+            form.Show()
+            Dim shownText As String = Nothing
+            Using t As New System.Windows.Forms.Timer With {.Interval = 100}
+                AddHandler t.Tick, Sub()
+                                       For Each dialog In Application.OpenForms.OfType(Of GalteVex.SignIn)().ToList()
+                                           shownText = dialog.Label1.Text
+                                           dialog.DialogResult = DialogResult.Cancel
+                                       Next
+                                   End Sub
+                t.Start()
+                CallMember(form, "linkLabel_Click", Nothing, EventArgs.Empty)
+            End Using
+            Assert.That(shownText, Does.StartWith("For å fjernstyre andre enheter må du registrere deg."))
+            Dim visible = Function(name As String) DirectCast(Member(form, name), Control).Visible
+            Assert.That(visible("ALLOW_Button") AndAlso Not visible("CONNECT_Button"), [Is].True)
+
+            form.userEmail = "user@example.org"
+            CallMember(form, "linkLabel_Click", Nothing, EventArgs.Empty)
+            Assert.That(visible("CONNECT_Button") AndAlso visible("sessionText") AndAlso Not visible("ALLOW_Button") AndAlso Not visible("sessionCODE"), [Is].True)
+            Assert.That(WaitFor(Function() form.sessionText.Text <> "", 15), [Is].True)
+            CallMember(form, "linkLabel_Click", Nothing, EventArgs.Empty)
+            Assert.That(visible("ALLOW_Button") AndAlso visible("sessionCODE") AndAlso Not visible("CONNECT_Button"), [Is].True)
+            Assert.That(DirectCast(Member(form, "linkLabel"), Label).Text, [Is].EqualTo("Jeg vil fjernstyre en annen PC"))
+        End Using
+    End Sub
 End Class

@@ -1,7 +1,11 @@
 Public Class Download
 
+    ' The main window, told when the user cancels the transfer.
+    Private ReadOnly assistForm As Form
+
     Public Sub New(formInstance As Form)
         InitializeComponent()
+        assistForm = formInstance
         Try
             TopMost = True
             BackColor = Color.White
@@ -134,6 +138,7 @@ Public Class Download
 
     Private Sub CANCEL_Button_Click(sender As Object, e As EventArgs) Handles CANCEL_Button.Click
         DebugLogger.AppendDebugMessage("MouseOverLay: CANCEL")
+        TryCast(assistForm, Form1)?.CancelFileCopying()
         CancelClipboardFetch()
     End Sub
     ''' <summary>

@@ -1789,6 +1789,11 @@ Partial Public Class Form1
         PostToRelayAsync($"{URL_Config}/Assist_Clipboard.ashx?sessionKey={sessionKey}&action=cancelFiles&token={PK}", New StringContent(""))
     End Sub
 
+    ' The Download window's cancel: the rest of the incoming files are dropped.
+    Friend Sub CancelFileCopying()
+        Volatile.Write(isFileCopyingCancelled, True)
+    End Sub
+
     Private Sub SetReceiverProgressMaximum(maxValue As Integer)
         downloadForm?.SetProgressBarMaximum(maxValue)
     End Sub
