@@ -295,4 +295,30 @@ Public Class MainAppTests
             Assert.That(DirectCast(Member(form, "linkLabel"), Label).Text, [Is].EqualTo("Jeg vil fjernstyre en annen PC"))
         End Using
     End Sub
+    ' Each compare method finds the one rectangle in which two frames differ, and nothing for
+    ' equal frames.
+    <Test>
+    Public Sub BitmapComparerFindsTheChangedRectangle()
+        Dim make = Function(changed As Boolean) As System.Drawing.Bitmap
+                       Dim bmp As New System.Drawing.Bitmap(200, 150, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+                       Using g = System.Drawing.Graphics.FromImage(bmp)
+                           g.Clear(System.Drawing.Color.White)
+                           If changed Then g.FillRectangle(System.Drawing.Brushes.DarkBlue, 50, 40, 30, 20)
+                       End Using
+                       Return bmp
+                   End Function
+        Dim changedArea As New System.Drawing.Rectangle(50, 40, 30, 20)
+        ' Within the code's tolerances: bounds may stop short of the last changed pixel, and the
+        ' precise method samples every 4th pixel.
+        Dim near = Function(found As System.Drawing.Rectangle) Math.Abs(found.X - 50) <= 4 AndAlso Math.Abs(found.Y - 40) <= 4 AndAlso Math.Abs(found.Right - 80) <= 4 AndAlso Math.Abs(found.Bottom - 60) <= 4
+        Dim comparer As New GalteVex.BitmapComparer()
+        Dim before = make(False), after = make(True), same = make(False)
+        Assert.That(near(comparer.GetChangedRegion(before, after)), [Is].True, "GetChangedRegion " & comparer.GetChangedRegion(before, after).ToString())
+        Assert.That(comparer.GetChangedRegion(before, same).IsEmpty, [Is].True)
+        Assert.That(near(comparer.GetPreciseChangedRegionRectsEMGU(before, after)), [Is].True, "GetPreciseChangedRegionRectsEMGU " & comparer.GetPreciseChangedRegionRectsEMGU(before, after).ToString())
+        Assert.That(comparer.GetPreciseChangedRegionRectsEMGU(before, same).IsEmpty, [Is].True)
+        comparer.GetChangedRegionEMGU(before)
+        Assert.That(near(comparer.GetChangedRegionEMGU(after)), [Is].True, "GetChangedRegionEMGU")
+        Assert.That(comparer.GetChangedRegionEMGU(after).IsEmpty, [Is].True)
+    End Sub
 End Class
