@@ -321,4 +321,59 @@ Public Class MainAppTests
         Assert.That(near(comparer.GetChangedRegionEMGU(after)), [Is].True, "GetChangedRegionEMGU")
         Assert.That(comparer.GetChangedRegionEMGU(after).IsEmpty, [Is].True)
     End Sub
+    Private Shared ReadOnly ExplorerFlags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    Private Shared Function NewFolder(ParamArray files As String()) As String
+        Dim dir = Path.Combine(Path.GetTempPath(), "explorer-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        For Each f In files
+            Dim parts = f.Split("="c)
+            If parts.Length = 1 Then Directory.CreateDirectory(Path.Combine(dir, f)) Else File.WriteAllText(Path.Combine(dir, parts(0)), parts(1))
+        Next
+        Return dir
+    End Function
+
+    Private Shared Function OpenFolder(window As GalteVex.Explorer, dir As String) As ListView
+        Dim load = DirectCast(GetType(GalteVex.Explorer).GetMethod("LoadDirectoryContentsAsync", ExplorerFlags).Invoke(window, {dir, CancellationToken.None}), Task)
+        Assert.That(WaitFor(Function() load.IsCompleted, 20), [Is].True)
+        Return DirectCast(GetType(GalteVex.Explorer).GetProperty("ListViewFiles", ExplorerFlags).GetValue(window), ListView)
+    End Function
+
+    ' Folders come first by name, files by the clicked column; a second click reverses both.
+    <Test>
+    Public Sub FileWindowSortsFoldersByNameAndFilesByTheClickedColumn()
+        Dim dir = NewFolder("b-dir", "a-dir", "a.txt=" & New String("x"c, 100), "c.txt=12345", "b.txt=" & New String("y"c, 50))
+        Try
+            Using window As New GalteVex.Explorer()
+                window.Show()
+                Dim list = OpenFolder(window, dir)
+                Dim click = Sub() GetType(GalteVex.Explorer).GetMethod("ListViewFiles_ColumnClick", ExplorerFlags).Invoke(window, {list, New ColumnClickEventArgs(1)})
+                Dim names = Function() list.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text).Where(Function(t) t <> "...").ToArray()
+                click()
+                Assert.That(names(), [Is].EqualTo({"a-dir", "b-dir", "c.txt", "b.txt", "a.txt"}))
+                click()
+                Assert.That(names(), [Is].EqualTo({"b-dir", "a-dir", "a.txt", "b.txt", "c.txt"}))
+            End Using
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ' A single pasted file replaces the file of the same name without asking.
+    <Test>
+    Public Sub FileWindowPasteOverwritesAFileOfTheSameName()
+        Dim source = NewFolder("note.txt=new text"), target = NewFolder("note.txt=old text")
+        Try
+            Using window As New GalteVex.Explorer()
+                window.Show()
+                OpenFolder(window, target)
+                Clipboard.SetFileDropList(New Specialized.StringCollection From {Path.Combine(source, "note.txt")})
+                GetType(GalteVex.Explorer).GetMethod("PasteFilesAndFolders", ExplorerFlags).Invoke(window, {CancellationToken.None})
+                Assert.That(File.ReadAllText(Path.Combine(target, "note.txt")), [Is].EqualTo("new text"))
+            End Using
+        Finally
+            Directory.Delete(source, True)
+            Directory.Delete(target, True)
+        End Try
+    End Sub
 End Class
