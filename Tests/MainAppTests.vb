@@ -204,6 +204,12 @@ Public Class MainAppTests
             End Try
         End Using
     End Sub
+    ' The result of a task whose continuations may need this (UI) thread.
+    Private Shared Function Finished(Of T)(task As Task(Of T)) As T
+        WaitFor(Function() task.IsCompleted, 30)
+        Return task.Result
+    End Function
+
     Private Shared Function Done(task As Task) As Boolean
         Return WaitFor(Function() task.IsCompleted, 30) AndAlso Not task.IsFaulted
     End Function
@@ -375,5 +381,36 @@ Public Class MainAppTests
             Directory.Delete(source, True)
             Directory.Delete(target, True)
         End Try
+    End Sub
+    ' The bandwidth gate: no limit lets a frame go at once; over the budget it waits, at most 250 ms.
+    <Test>
+    Public Sub BandwidthGateWaitsOnlyOverBudgetAndAtMostAQuarterSecond()
+        Using form As New GalteVex.Form1()
+            Dim gate = Function(size As Integer, bps As Double) Finished(DirectCast(CallMember(form, "BandwidthGateAsync", size, bps, CancellationToken.None), Task(Of Boolean)))
+            Assert.That(gate(50000, 0), [Is].False)
+            FormType.GetField("windowStartTicks", Flags).SetValue(form, Stopwatch.GetTimestamp())
+            Dim watch = Stopwatch.StartNew()
+            Assert.That(gate(200000, 1000000.0), [Is].True)
+            Assert.That(watch.ElapsedMilliseconds, [Is].InRange(200, 700))
+            Assert.That(Field(form, "bytesSentInWindow"), [Is].EqualTo(200000))
+            FormType.GetField("windowStartTicks", Flags).SetValue(form, Stopwatch.GetTimestamp() - Stopwatch.Frequency \ 2)
+            FormType.GetField("bytesSentInWindow", Flags).SetValue(form, 0)
+            Assert.That(gate(1000, 1000000.0), [Is].False)
+        End Using
+    End Sub
+
+    ' A usable screenshot is kept, a broken one is dropped, and a new one has the screen's size.
+    <Test>
+    Public Sub CaptureKeepsAValidShotDropsABrokenOneAndTakesTheScreen()
+        Using form As New GalteVex.Form1()
+            Dim capture = Function(existing As System.Drawing.Bitmap) Finished(DirectCast(CallMember(form, "TryCaptureValidScreenshotAsync", existing, 2, 10), Task(Of System.Drawing.Bitmap)))
+            Dim good As New System.Drawing.Bitmap(10, 10)
+            Assert.That(capture(good), [Is].SameAs(good))
+            Dim broken As New System.Drawing.Bitmap(10, 10)
+            broken.Dispose()
+            Assert.That(capture(broken), [Is].Null)
+            Dim shot = capture(Nothing)
+            Assert.That(shot.Size, [Is].EqualTo(Screen.PrimaryScreen.Bounds.Size))
+        End Using
     End Sub
 End Class
