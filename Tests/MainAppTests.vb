@@ -95,6 +95,7 @@ Public Class MainAppTests
             CallMember(controller, "CONNECT_Button_Click", Nothing, EventArgs.Empty)
             Assert.That(WaitFor(Function() connect.Text = "Fjernstyr" AndAlso picture.Image Is Nothing, 10), [Is].True, "disconnect")
             CallMember(sharer, "ALLOW_Button_Click", Nothing, EventArgs.Empty)
+            Assert.That(DirectCast(Member(sharer, "ALLOW_Button"), Button).Text, [Is].EqualTo("Del skjerm"))
         End Using
     End Sub
 
