@@ -418,8 +418,8 @@ Partial Public Class Form1
     <DllImport("user32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)> Private Shared Function GetClipboardFormatName(format As UInteger, lpszFormatName As System.Text.StringBuilder, cchMaxCount As Integer) As Integer : End Function
     <DllImport("user32.dll")> Private Shared Function GetForegroundWindow() As IntPtr : End Function
     <DllImport("user32.dll")> Private Shared Function UnhookWinEvent(hWinEventHook As IntPtr) As Boolean : End Function
-    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function GetCursorInfo(ByRef pci As CURSORINFO) As Boolean : End Function
-    <DllImport("user32.dll", SetLastError:=True)> Private Shared Function GetIconInfo(hIcon As IntPtr, ByRef piconinfo As ICONINFO) As Boolean : End Function
+    <DllImport("user32.dll", SetLastError:=True, EntryPoint:="GetCursorInfo")> Private Shared Function GetCursorInfoNative(ByRef pci As CURSORINFO) As Boolean : End Function
+    <DllImport("user32.dll", SetLastError:=True, EntryPoint:="GetIconInfo")> Private Shared Function GetIconInfoNative(hIcon As IntPtr, ByRef piconinfo As ICONINFO) As Boolean : End Function
 
     <StructLayout(LayoutKind.Sequential)>
     Private Structure CURSORINFO
@@ -1454,9 +1454,53 @@ Partial Public Class Form1
     End Sub
 
     ' ---------------- Cursor ----------------
+    ' Where user32 is missing (Mono on X11) the cursor comes from the XFixes extension: its
+    ' serial stands for the handle, and its image and hotspot are kept for the calls below.
+    <DllImport("libXfixes.so.3")> Private Shared Function XFixesGetCursorImage(display As IntPtr) As IntPtr : End Function
+    <DllImport("libX11.so.6")> Private Shared Function XFree(data As IntPtr) As Integer : End Function
+    Private Shared x11Cursor As Bitmap
+    Private Shared x11Hotspot As System.Drawing.Point
+
+    Private Shared Function GetCursorInfo(ByRef pci As CURSORINFO) As Boolean
+        Try
+            Return GetCursorInfoNative(pci)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+        End Try
+        If x11Display = IntPtr.Zero Then x11Display = XOpenDisplay(IntPtr.Zero)
+        Dim image = XFixesGetCursorImage(x11Display)
+        If image = IntPtr.Zero Then Return False
+        Try
+            Dim width = Marshal.ReadInt16(image, 4), height = Marshal.ReadInt16(image, 6)
+            x11Hotspot = New System.Drawing.Point(Marshal.ReadInt16(image, 8), Marshal.ReadInt16(image, 10))
+            Dim pixels = Marshal.ReadIntPtr(image, 24)
+            Dim bmp As New Bitmap(width, height, Imaging.PixelFormat.Format32bppArgb)
+            For i = 0 To width * height - 1
+                ' One pixel per unsigned long, ARGB in its low 32 bits.
+                bmp.SetPixel(i Mod width, i \ width, Color.FromArgb(Marshal.ReadInt32(pixels, i * IntPtr.Size)))
+            Next
+            x11Cursor = bmp
+            pci.hCursor = New IntPtr(Marshal.ReadInt64(image, 16))
+            pci.flags = 1
+            Return True
+        Finally
+            XFree(image)
+        End Try
+    End Function
+
+    Private Shared Function GetIconInfo(hIcon As IntPtr, ByRef info As ICONINFO) As Boolean
+        Try
+            Return GetIconInfoNative(hIcon, info)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            info.xHotspot = x11Hotspot.X
+            info.yHotspot = x11Hotspot.Y
+            Return x11Cursor IsNot Nothing
+        End Try
+    End Function
+
     Private Shared Function GetCursorBitmap(hCursor As IntPtr) As Bitmap
         Try
             If hCursor = IntPtr.Zero Then Return Nothing
+            If x11Cursor IsNot Nothing Then Return CType(x11Cursor.Clone(), Bitmap)
             Using cursorIcon = Icon.FromHandle(hCursor)
                 Return cursorIcon.ToBitmap()
             End Using
