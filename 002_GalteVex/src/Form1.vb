@@ -1052,7 +1052,7 @@ Partial Public Class Form1
     Private Sub ConnectionReceive()
         ctsQueueProcessing = New CancellationTokenSource()
         Dim token = ctsQueueProcessing.Token
-        Dim dummy As Object
+        Dim dummy As Tuple(Of Byte(), Rectangle, Boolean) = Nothing
         While updateQueue.TryTake(dummy)
         End While
         Task.Run(Function() ProcessQueueAsync(token))
