@@ -949,11 +949,6 @@ Partial Public Class Form1
         If Volatile.Read(recvFrameIndex) > 0 Then NotifyFrameIndex(Volatile.Read(recvFrameIndex))
     End Sub
 
-    Private Sub SERVICE_timer_Tick(sender As Object, e As EventArgs) Handles SERVICE_timer.Tick
-        SERVICE_timer.Stop()
-        InitializeAsync5(UniqueID)
-    End Sub
-
     Private Sub bandwidthTimer_Tick(sender As Object, e As EventArgs) Handles bandwidthTimer.Tick
         ImageCountLabel.Text = $"{Interlocked.Exchange(bytesReceivedInSecond, 0) \ 1024} KB/s"
     End Sub
@@ -1086,7 +1081,7 @@ Partial Public Class Form1
         If Not inMouseFlush Then FlushMouseQueueAsync()
     End Sub
 
-    ' Wheel steps that arrive while a post is running are summed into one event.
+    ' Wheel steps that arrive while a post is running go out together in the next batch.
     Private Sub PictureBox_MouseWheel(sender As Object, e As MouseEventArgs)
         If Interlocked.CompareExchange(GlobalVars.isSenderConnected, 0, 0) <> 1 Then Return
         mouseEventQueue.Enqueue((e.X, e.Y, e.Delta))
