@@ -119,6 +119,13 @@ Partial Public Class Form1
         End Try
     End Sub
 
+    ' The bounds of the shared screen; an index no screen has any more means the first one.
+    Private Shared Function SelectedScreenBounds() As Rectangle
+        Dim index = Volatile.Read(GlobalVars.selectedScreenIndex)
+        If index < 0 OrElse index >= Screen.AllScreens.Length Then index = 0
+        Return Screen.AllScreens(index).Bounds
+    End Function
+
     ''' <summary>
     ''' One image of the selected screen: from DirectX duplication while hardware capture is on,
     ''' else (or when no duplicated frame comes) copied from the screen with GDI. Nothing on failure.
@@ -130,9 +137,7 @@ Partial Public Class Form1
                                     Dim frame = ScreenCapture.CaptureFrame()
                                     If frame IsNot Nothing Then Return frame
                                 End If
-                                Dim index = Volatile.Read(GlobalVars.selectedScreenIndex)
-                                If index < 0 OrElse index >= Screen.AllScreens.Length Then index = 0
-                                Dim bounds = Screen.AllScreens(index).Bounds
+                                Dim bounds = SelectedScreenBounds()
                                 Dim bmp As New Bitmap(bounds.Width, bounds.Height, Imaging.PixelFormat.Format32bppArgb)
                                 Using g = Graphics.FromImage(bmp)
                                     g.CopyFromScreen(bounds.Location, System.Drawing.Point.Empty, bounds.Size)
@@ -1403,9 +1408,7 @@ Partial Public Class Form1
     <DllImport("user32.dll")> Private Shared Sub mouse_event(dwFlags As Integer, dx As Integer, dy As Integer, dwData As Integer, dwExtraInfo As IntPtr) : End Sub
 
     Private Sub ApplyMouseEvent(ev As JsonElement)
-        Dim index = Volatile.Read(GlobalVars.selectedScreenIndex)
-        If index < 0 OrElse index >= Screen.AllScreens.Length Then index = 0
-        Dim bounds = Screen.AllScreens(index).Bounds
+        Dim bounds = SelectedScreenBounds()
         Dim x = ev.GetProperty("X").GetInt32(), y = ev.GetProperty("Y").GetInt32()
         Cursor.Position = New System.Drawing.Point(bounds.X + x, bounds.Y + y)
         Dim md As JsonElement, btn As JsonElement, mw As JsonElement
