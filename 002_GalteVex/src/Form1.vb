@@ -1565,6 +1565,20 @@ Partial Public Class Form1
         End Try
     End Sub
 
+    ' Sets what the other side sent, on the UI thread, so that the loop neither reads it while it
+    ' is written nor hands it back as a local change.
+    Private Sub SetClipboardFromOtherSide(setContent As Action)
+        Invoke(Sub()
+                   Volatile.Write(inRemoteClipboardSet, 1)
+                   Try
+                       setContent()
+                       ignoreClipboardChange = True
+                   Finally
+                       Volatile.Write(inRemoteClipboardSet, 0)
+                   End Try
+               End Sub)
+    End Sub
+
     Private Async Function SetClipboardImageFromBytesAsync(imageBytes As Byte(), mime As String) As Task
         Try
             Dim bmp As Bitmap
@@ -1576,15 +1590,7 @@ Partial Public Class Form1
                 End Using
             End If
             If bmp Is Nothing Then Return
-            Invoke(Sub()
-                       Volatile.Write(inRemoteClipboardSet, 1)
-                       Try
-                           Clipboard.SetImage(bmp)
-                           ignoreClipboardChange = True
-                       Finally
-                           Volatile.Write(inRemoteClipboardSet, 0)
-                       End Try
-                   End Sub)
+            SetClipboardFromOtherSide(Sub() Clipboard.SetImage(bmp))
         Catch ex As Exception
             DebugLogger.AppendDebugMessage("SetClipboardImageFromBytesAsync: " & ex.Message)
         End Try
@@ -1807,15 +1813,7 @@ Partial Public Class Form1
     Private Sub CopyFilesToClipboard(files As List(Of String))
         Dim list As New StringCollection()
         list.AddRange(files.ToArray())
-        Invoke(Sub()
-                   Volatile.Write(inRemoteClipboardSet, 1)
-                   Try
-                       Clipboard.SetFileDropList(list)
-                       ignoreClipboardChange = True
-                   Finally
-                       Volatile.Write(inRemoteClipboardSet, 0)
-                   End Try
-               End Sub)
+        SetClipboardFromOtherSide(Sub() Clipboard.SetFileDropList(list))
     End Sub
 
     Private Sub SimulateCtrlV()
