@@ -1295,7 +1295,9 @@ Partial Public Class Form1
         Dim code = sessionCODE.Text.Trim()
         If code = "" Then Return
         If Screen.AllScreens.Length > 1 Then
-            Using picker As New SelectScreen()
+            ' ShowInTaskbar is given before the window exists: under Mono, the picker's Load changing it
+            ' makes a second window that outlives the dialog, and its mouse messages end the app.
+            Using picker As New SelectScreen With {.ShowInTaskbar = False}
                 picker.ShowDialog(Me)
                 If picker.SelectedIndex < 0 Then Return
                 InitializeScreenCapture(picker.SelectedIndex)
