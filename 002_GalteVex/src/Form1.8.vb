@@ -84,8 +84,9 @@ Partial Public Class Form1
                                      hasFiles = False
                                      hasImage = False
 
-                                     ' 2) Check for file drop list (Explorer)
-                                     If Clipboard.ContainsFileDropList() Then
+                                     ' 2) Check for file drop list (Explorer); Mono reports one that holds no file
+                                     ' (or none at all) when another X program owns the clipboard.
+                                     If Clipboard.ContainsFileDropList() AndAlso Clipboard.GetFileDropList()?.Count > 0 Then
                                          hasFiles = True
                                      Else
                                          ' 3) In case we have an image

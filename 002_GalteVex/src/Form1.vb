@@ -1548,13 +1548,16 @@ Partial Public Class Form1
     Private Sub setClipboard(text As String, copy As Boolean, format As ClipboardFormat, source As String)
         Volatile.Write(inRemoteClipboardSet, 1)
         Try
-            Dim data As New DataObject()
+            ' Plain text is set as the string itself: under Mono, text set in a DataObject makes this
+            ' process read a later copy of a program that answers every format (xclip) as serialized
+            ' data, and the read fails.
+            Dim data As Object = text
             If format = ClipboardFormat.Html Then
-                data.SetData(DataFormats.Html, text)
+                Dim htmlData As New DataObject()
+                htmlData.SetData(DataFormats.Html, text)
                 Dim fragment = ExtractHtmlFragment(text)
-                If Not String.IsNullOrEmpty(fragment) Then data.SetData(DataFormats.UnicodeText, System.Text.RegularExpressions.Regex.Replace(fragment, "<[^>]+>", ""))
-            Else
-                data.SetData(DataFormats.UnicodeText, text)
+                If Not String.IsNullOrEmpty(fragment) Then htmlData.SetData(DataFormats.UnicodeText, System.Text.RegularExpressions.Regex.Replace(fragment, "<[^>]+>", ""))
+                data = htmlData
             End If
             RetryClipboardRead(Function()
                                    Clipboard.SetDataObject(data, copy)
