@@ -169,20 +169,22 @@ Public Class MainAppTests
         End Try
     End Sub
     ' Change detection: a new text is handed on once, the same text again is not, an empty
-    ' clipboard is no change, nothing is checked while sharing is off, and a file list goes on only
-    ' with the file window's tag.
+    ' clipboard is no change, nothing is checked while sharing is off, a file list goes on only
+    ' with the file window's tag, and what the other side sent is not handed back.
     <Test>
     Public Sub ClipboardChangeIsHandedOnOnceAndNotWhenEmptyOffOrUntagged()
         Dim globals = FormType.Assembly.GetType("GalteVex.GlobalVars").GetField("isReceiverConnected", Flags)
         Using form As New GalteVex.Form1()
             globals.SetValue(Nothing, 1)
             Try
+                ' A change that is handed on starts the reader for this (controlling) side's session.
+                FormType.GetField("sessionKeyValue", Flags).SetValue(form, "probe")
+                Dim log = Path.Combine(Path.GetTempPath(), "Wellenia-Assist.log")
                 Dim handedOn = Function(setup As Action) As Boolean
-                                   FormType.GetField("ignoreClipboardChange", Flags).SetValue(form, True)
+                                   File.Delete(log)
                                    setup()
                                    CallMember(form, "CheckClipboardForChanges")
-                                   ' HandleClipboardChange clears the flag when it is reached.
-                                   Return Not CBool(Field(form, "ignoreClipboardChange"))
+                                   Return File.Exists(log) AndAlso File.ReadAllText(log).Contains("CheckReceiverClipboardForChanges | probe")
                                End Function
                 FormType.GetField("sharedClipboard", Flags).SetValue(form, 1)
                 Assert.That(handedOn(Sub() Clipboard.SetText("first text")), [Is].True)
@@ -200,6 +202,16 @@ Public Class MainAppTests
                 tagged.SetFileDropList(New Specialized.StringCollection From {Path.GetTempFileName()})
                 tagged.SetData("Wellenia/ToReceiver", False, New Byte() {1})
                 Assert.That(handedOn(Sub() Clipboard.SetDataObject(tagged, True)), [Is].True)
+                ' What the other side sent is not handed back, even when it is not a change of its
+                ' own (an untagged file list), and the next own copy goes on.
+                Dim fromOtherSide = Sub()
+                                        Clipboard.SetFileDropList(New Specialized.StringCollection From {Path.GetTempFileName()})
+                                        FormType.GetField("ignoreClipboardChange", Flags).SetValue(form, True)
+                                    End Sub
+                Assert.That(handedOn(fromOtherSide), [Is].False)
+                Assert.That(handedOn(Sub() Clipboard.SetText("third text")), [Is].True)
+                FormType.GetField("ignoreClipboardChange", Flags).SetValue(form, True)
+                Assert.That(handedOn(Sub() Clipboard.SetText("text from the other side")), [Is].False)
             Finally
                 globals.SetValue(Nothing, 0)
             End Try

@@ -265,6 +265,14 @@ Partial Public Class Form1
                 previousClipboardSeq = currentSeq
             End If
 
+            ' The first full pass after content from the other side was set takes that content's
+            ' hashes and hands nothing on, also when the content did not count as a change (a file
+            ' list without the origin tag, an image that cannot be read).
+            If ignoreClipboardChange Then
+                ignoreClipboardChange = False
+                changed = False
+            End If
+
             If changed Then
                 DebugLogger.AppendDebugMessage("Clipboard has changed")
                 HandleClipboardChange()
@@ -1535,11 +1543,6 @@ Partial Public Class Form1
     ' A local change goes to the other side of the running session: from the controlling side
     ' under its session key, from the sharing side to the receiver.
     Private Sub HandleClipboardChange()
-        If ignoreClipboardChange Then
-            ' This change is the content the other side just sent.
-            ignoreClipboardChange = False
-            Return
-        End If
         Dim toReceiver = Volatile.Read(isRunningIMAGE_SERVER)
         If Not toReceiver AndAlso String.IsNullOrEmpty(sessionKeyValue) Then Return
         CheckReceiverClipboardForChanges(CancellationToken.None, toReceiver)
