@@ -71,7 +71,8 @@ Public Class MainAppTests
     End Function
 
     ' One PC shares its screen under a code, the other controls it: the picture is the shared
-    ' screen, a click reaches the shared screen at the same point, and disconnecting tells the relay.
+    ' screen and follows its changes, a click reaches the shared screen at the same point, and
+    ' disconnecting tells the relay.
     <Test>
     Public Sub RemoteControlShowsTheSharedScreenAndForwardsClicks()
         Using sharer As New GalteVex.Form1(), controller As New GalteVex.Form1()
@@ -86,6 +87,13 @@ Public Class MainAppTests
             Dim picture = DirectCast(Member(controller, "pictureBox"), PictureBox)
             Assert.That(WaitFor(Function() picture.Image IsNot Nothing AndAlso picture.Image.Width > 100, 30), [Is].True, "picture")
             Assert.That(picture.Image.Size, [Is].EqualTo(Screen.PrimaryScreen.Bounds.Size))
+            ' A change on the shared screen reaches the picture in a frame of only the changed part.
+            Using marker As New Form With {.FormBorderStyle = FormBorderStyle.None, .StartPosition = FormStartPosition.Manual, .Bounds = New System.Drawing.Rectangle(700, 600, 100, 60), .BackColor = System.Drawing.Color.Red, .ShowInTaskbar = False}
+                marker.Show()
+                Assert.That(WaitFor(Function() DirectCast(picture.Image, System.Drawing.Bitmap).GetPixel(750, 630).R > 200 AndAlso DirectCast(picture.Image, System.Drawing.Bitmap).GetPixel(750, 630).G < 60, 30), [Is].True, "change")
+            End Using
+            Dim rects = File.ReadAllLines(Path.Combine(Path.GetTempPath(), "Wellenia-Assist.log")).Where(Function(l) l.Contains("314159 | Que:")).Select(Function(l) l.Split("|"c)(1).Replace("Que:", "").Split(","c).Select(Function(v) CInt(v)).ToArray())
+            Assert.That(rects.Any(Function(r) r(2) * r(3) < picture.Image.Width * picture.Image.Height), [Is].True, "changed part only")
 
             CallMember(controller, "PictureBox_MouseDown", picture, New MouseEventArgs(MouseButtons.Left, 1, 123, 45, 0))
             Assert.That(WaitFor(Function() Cursor.Position = New System.Drawing.Point(123, 45), 10), [Is].True, "cursor")

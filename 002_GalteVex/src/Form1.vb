@@ -1312,6 +1312,7 @@ Partial Public Class Form1
             End Using
         End If
         UniqueID = code
+        TurnDownVisualEffects()
         Interlocked.Exchange(cancelAllTasks, 0)
         Volatile.Write(isRunningIMAGE_SERVER, True)
         sharingCts = New CancellationTokenSource()
@@ -1327,6 +1328,27 @@ Partial Public Class Form1
     End Sub
 
     Private fileWindow As Explorer
+
+    ' Menu and tooltip fades, window contents while dragging and the wallpaper are turned down
+    ' while sharing, once a run; the close path puts back what is kept here.
+    Private Sub TurnDownVisualEffects()
+        Static done As Boolean
+        If done Then Return
+        done = True
+        Try
+            Using key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Control Panel\Desktop")
+                originalMenuSettings = TryCast(key?.GetValue("UserPreferencesMask"), Byte())
+            End Using
+            visualEffectsManager.SetFadeSlideMenusIntoView(False)
+            visualEffectsManager.SetFadeSlideToolTipsAndMenuFade(False, False)
+            visualEffectsManager.DisableVisualEffects()
+            ' Without user32 (Mono) this query throws, and the dragging setting is left alone.
+            isShowWindowContenDragging = visualEffectsManager.IsShowWindowContentsWhileDraggingEnabled()
+            visualEffectsManager.EnableShowWindowContentsWhileDragging(False)
+        Catch ex As Exception
+            DebugLogger.AppendDebugMessage("TurnDownVisualEffects: " & ex.Message)
+        End Try
+    End Sub
 
     Private Sub StopSharing()
         fileWindow?.Close()
@@ -1352,21 +1374,39 @@ Partial Public Class Form1
         Return frame
     End Function
 
-    ' Captures the selected screen, encodes it as WebP and posts it to the relay, at most as fast
-    ' as the other side's bandwidth allows. The relay answers "1" while a receiver is connected.
+    ' Captures the selected screen, encodes the part that changed since the last capture as WebP
+    ' and posts it to the relay, at most as fast as the other side's bandwidth allows. The relay
+    ' answers "1" while a receiver is connected.
     Private Async Function ShareScreenAsync(sessionKey As String, ct As CancellationToken) As Task
         Dim url = $"{URL_Config}/Assist_Relay.ashx?action=senderFrame&sessionKey={sessionKey}&token={PK}&email={Uri.EscapeDataString(If(userEmail, ""))}"
         Dim sentSize As Boolean = False
+        Dim comparer As New BitmapComparer()
+        Dim dirty As Rectangle = Rectangle.Empty
         While Not ct.IsCancellationRequested
             Try
                 Using shot = Await TryCaptureValidScreenshotAsync().ConfigureAwait(False)
                     If shot IsNot Nothing Then
                         Dim body As Byte()
-                        If Not sentSize Then
+                        Dim changed = If(sentSize, comparer.GetChangedRegionEMGU(shot), Rectangle.Empty)
+                        ' The comparer drops changes too thin to report (a caret that moved on), so
+                        ' once the screen is quiet the area changed since the last quiet pass goes
+                        ' again as it is now.
+                        If changed.IsEmpty AndAlso sentSize AndAlso Not dirty.IsEmpty Then
+                            changed = Rectangle.Intersect(Rectangle.Inflate(dirty, 4, 4), New Rectangle(0, 0, shot.Width, shot.Height))
+                            dirty = Rectangle.Empty
+                        ElseIf Not changed.IsEmpty AndAlso changed.Size <> shot.Size Then
+                            dirty = If(dirty.IsEmpty, changed, Rectangle.Union(dirty, changed))
+                        End If
+                        If changed.IsEmpty Then
+                            ' The screen size; with no change, it is what tells this loop that a
+                            ' receiver is still connected.
                             body = BuildFrame(1, Rectangle.Empty, Encoding.UTF8.GetBytes($"screen={shot.Width}x{shot.Height}"), 0)
                         Else
-                            Dim webp = Await ToWebPAsync(shot, 50).ConfigureAwait(False)
-                            body = BuildFrame(2, New Rectangle(0, 0, shot.Width, shot.Height), webp, Interlocked.Increment(frameIndexSent))
+                            Dim webp As Byte()
+                            Using tile = shot.Clone(changed, shot.PixelFormat)
+                                webp = Await ToWebPAsync(tile, 50).ConfigureAwait(False)
+                            End Using
+                            body = BuildFrame(2, changed, webp, Interlocked.Increment(frameIndexSent))
                             Await BandwidthGateAsync(body.Length, receiverBandwidthBps, ct).ConfigureAwait(False)
                         End If
                         Using content As New ByteArrayContent(body)
@@ -1374,6 +1414,8 @@ Partial Public Class Form1
                             Using response = Await httpClient.PostAsync(url, content, ct).ConfigureAwait(False)
                                 Dim answer = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
                                 Dim connected = response.IsSuccessStatusCode AndAlso answer.StartsWith("1")
+                                ' A receiver that (re)connects gets the whole screen first.
+                                If connected AndAlso Not sentSize Then comparer.ResetBaseline()
                                 sentSize = connected
                                 Interlocked.Exchange(GlobalVars.isReceiverConnected, If(connected, 1, 0))
                                 If connected Then CursorSend()
@@ -1386,9 +1428,12 @@ Partial Public Class Form1
                 Exit While
             Catch ex As Exception
                 DebugLogger.AppendDebugMessage("ShareScreenAsync: " & ex.Message)
+                ' A change that did not go out is sent with the whole screen next time.
+                comparer.ResetBaseline()
                 Try : Task.Delay(1000, ct).Wait() : Catch : End Try
             End Try
         End While
+        comparer.Dispose()
     End Function
 
     ' Takes the mouse events the other side posted (mousecoord/mouseupdown) and applies them here.

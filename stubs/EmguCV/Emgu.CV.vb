@@ -291,35 +291,42 @@ Namespace Emgu.CV
             End Select
         End Sub
 
-        ''' <summary>Max (dilate) or min (erode) over the kernel's set cells, centred; pixels beyond the border are ignored.</summary>
+        ''' <summary>
+        ''' Max (dilate) or min (erode) over the kernel's window, centred; pixels beyond the border are
+        ''' ignored. The window is taken whole (GetStructuringElement sets every cell), so it is done
+        ''' along the rows first and then along the columns.
+        ''' </summary>
         Private Shared Sub Morph(src As IInputArray, dst As IInputArray, element As IInputArray, iterations As Integer, dilate As Boolean)
             Dim s = src.GetInputArray(), d = dst.GetInputArray(), k = element.GetInputArray()
             Dim cur = CType(s.Data.Clone(), Byte())
             Dim w = s.Cols, h = s.Rows, ch = s.NumberOfChannels
             For it = 1 To Math.Max(1, iterations)
-                Dim nxt = New Byte(cur.Length - 1) {}
-                For y = 0 To h - 1
-                    For x = 0 To w - 1
-                        For c = 0 To ch - 1
-                            Dim best As Integer = If(dilate, 0, 255)
-                            For ky = 0 To k.Rows - 1
-                                For kx = 0 To k.Cols - 1
-                                    If k.Data(ky * k.Cols + kx) = 0 Then Continue For
-                                    Dim yy = y + ky - k.Rows \ 2, xx = x + kx - k.Cols \ 2
-                                    If yy < 0 OrElse yy >= h OrElse xx < 0 OrElse xx >= w Then Continue For
-                                    Dim v As Integer = cur((yy * w + xx) * ch + c)
-                                    best = If(dilate, Math.Max(best, v), Math.Min(best, v))
-                                Next
-                            Next
-                            nxt((y * w + x) * ch + c) = CByte(best)
-                        Next
-                    Next
-                Next
-                cur = nxt
+                cur = MorphPass(MorphPass(cur, h, w, w * ch, ch, ch, k.Cols, dilate), w, h, ch, w * ch, ch, k.Rows, dilate)
             Next
             d.Allocate(h, w, ch)
             Buffer.BlockCopy(cur, 0, d.Data, 0, cur.Length)
         End Sub
+
+        ' For each of "lines" lines (lineStep apart) of "count" cells (cellStep apart), each with ch
+        ' channels: the max or min of the window of "size" cells centred on each cell.
+        Private Shared Function MorphPass(data As Byte(), lines As Integer, count As Integer, lineStep As Integer, cellStep As Integer, ch As Integer, size As Integer, dilate As Boolean) As Byte()
+            Dim result = New Byte(data.Length - 1) {}
+            For line = 0 To lines - 1
+                For i = 0 To count - 1
+                    Dim jFrom = Math.Max(0, i - size \ 2), jTo = Math.Min(count - 1, i - size \ 2 + size - 1)
+                    For c = 0 To ch - 1
+                        Dim origin = line * lineStep + c
+                        Dim best = data(origin + jFrom * cellStep)
+                        For j = jFrom + 1 To jTo
+                            Dim v = data(origin + j * cellStep)
+                            If (v > best) = dilate AndAlso v <> best Then best = v
+                        Next
+                        result(origin + i * cellStep) = best
+                    Next
+                Next
+            Next
+            Return result
+        End Function
 
         ''' <summary>
         ''' Outer contours of the non-zero areas (8-connected) of a 1-channel image. A contour holds
@@ -333,29 +340,38 @@ Namespace Emgu.CV
             contours.Items.Clear()
             If w = 0 OrElse h = 0 Then Return
             Dim fg = Function(x As Integer, y As Integer) m.Data(y * w + x) <> 0
-            ' Outside background: 4-connected flood from the edge.
+            ' Only the box around the non-zero pixels, one pixel wider on each side, is searched:
+            ' everything beyond it is background that reaches the edge.
+            Dim x0 = w, y0 = h, x1 = -1, y1 = -1
+            For p = 0 To w * h - 1
+                If m.Data(p) <> 0 Then x0 = Math.Min(x0, p Mod w) : x1 = Math.Max(x1, p Mod w) : y0 = Math.Min(y0, p \ w) : y1 = Math.Max(y1, p \ w)
+            Next
+            If x1 < 0 Then Return
+            x0 = Math.Max(0, x0 - 1) : y0 = Math.Max(0, y0 - 1) : x1 = Math.Min(w - 1, x1 + 1) : y1 = Math.Min(h - 1, y1 + 1)
+            ' Outside background: 4-connected flood from the box's edge.
             Dim outside(w * h - 1) As Boolean
             Dim stack As New Stack(Of Integer)
-            For x = 0 To w - 1
-                stack.Push(x) : stack.Push((h - 1) * w + x)
+            For x = x0 To x1
+                stack.Push(y0 * w + x) : stack.Push(y1 * w + x)
             Next
-            For y = 0 To h - 1
-                stack.Push(y * w) : stack.Push(y * w + w - 1)
+            For y = y0 To y1
+                stack.Push(y * w + x0) : stack.Push(y * w + x1)
             Next
             While stack.Count > 0
                 Dim p = stack.Pop()
                 Dim px = p Mod w, py = p \ w
                 If outside(p) OrElse fg(px, py) Then Continue While
                 outside(p) = True
-                If px > 0 Then stack.Push(p - 1)
-                If px < w - 1 Then stack.Push(p + 1)
-                If py > 0 Then stack.Push(p - w)
-                If py < h - 1 Then stack.Push(p + w)
+                If px > x0 Then stack.Push(p - 1)
+                If px < x1 Then stack.Push(p + 1)
+                If py > y0 Then stack.Push(p - w)
+                If py < y1 Then stack.Push(p + w)
             End While
             Dim isOuter = Function(x As Integer, y As Integer) x = 0 OrElse y = 0 OrElse x = w - 1 OrElse y = h - 1 OrElse
                 outside(y * w + x - 1) OrElse outside(y * w + x + 1) OrElse outside((y - 1) * w + x) OrElse outside((y + 1) * w + x)
             Dim seen(w * h - 1) As Boolean
             For start = 0 To w * h - 1
+                If start Mod w < x0 OrElse start Mod w > x1 OrElse start \ w < y0 OrElse start \ w > y1 Then Continue For
                 If seen(start) OrElse Not fg(start Mod w, start \ w) Then Continue For
                 Dim contour As New VectorOfPoint()
                 stack.Push(start) : seen(start) = True

@@ -176,7 +176,9 @@ Public Module Program
                 s.LastSenderSeen = DateTime.UtcNow
                 Dim body = ReadBody(context)
                 Dim connected = Volatile.Read(s.ReceiverStreams) > 0
-                If connected AndAlso s.Frames.Count < 10 Then s.Frames.Add(body)
+                ' Every frame is kept: after the first, a frame holds only what changed.
+                If connected Then s.Frames.Add(body)
+                Console.WriteLine($"  frame of {body.Length} bytes")
                 Reply(context, 200, If(connected, "1", "0"))
             Case "receiverFetchImages" : StreamFrames(context, GetSession(key))
             Case "closingReceiver"
