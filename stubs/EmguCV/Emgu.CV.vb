@@ -370,25 +370,27 @@ Namespace Emgu.CV
             Dim isOuter = Function(x As Integer, y As Integer) x = 0 OrElse y = 0 OrElse x = w - 1 OrElse y = h - 1 OrElse
                 outside(y * w + x - 1) OrElse outside(y * w + x + 1) OrElse outside((y - 1) * w + x) OrElse outside((y + 1) * w + x)
             Dim seen(w * h - 1) As Boolean
-            For start = 0 To w * h - 1
-                If start Mod w < x0 OrElse start Mod w > x1 OrElse start \ w < y0 OrElse start \ w > y1 Then Continue For
-                If seen(start) OrElse Not fg(start Mod w, start \ w) Then Continue For
-                Dim contour As New VectorOfPoint()
-                stack.Push(start) : seen(start) = True
-                While stack.Count > 0
-                    Dim p = stack.Pop()
-                    Dim px = p Mod w, py = p \ w
-                    If isOuter(px, py) Then contour.Items.Add(New Point(px, py))
-                    For dy = -1 To 1
-                        For dx = -1 To 1
-                            Dim nx = px + dx, ny = py + dy
-                            If nx < 0 OrElse ny < 0 OrElse nx >= w OrElse ny >= h Then Continue For
-                            Dim n = ny * w + nx
-                            If Not seen(n) AndAlso fg(nx, ny) Then seen(n) = True : stack.Push(n)
+            For y = y0 To y1
+                For x = x0 To x1
+                    Dim start = y * w + x
+                    If seen(start) OrElse Not fg(x, y) Then Continue For
+                    Dim contour As New VectorOfPoint()
+                    stack.Push(start) : seen(start) = True
+                    While stack.Count > 0
+                        Dim p = stack.Pop()
+                        Dim px = p Mod w, py = p \ w
+                        If isOuter(px, py) Then contour.Items.Add(New Point(px, py))
+                        For dy = -1 To 1
+                            For dx = -1 To 1
+                                Dim nx = px + dx, ny = py + dy
+                                If nx < 0 OrElse ny < 0 OrElse nx >= w OrElse ny >= h Then Continue For
+                                Dim n = ny * w + nx
+                                If Not seen(n) AndAlso fg(nx, ny) Then seen(n) = True : stack.Push(n)
+                            Next
                         Next
-                    Next
-                End While
-                If contour.Size > 0 Then contours.Items.Add(contour)
+                    End While
+                    If contour.Size > 0 Then contours.Items.Add(contour)
+                Next
             Next
         End Sub
 
