@@ -17,10 +17,9 @@ Public Class InstallerTests
         Assert.That(CallPrivate("HasSwitch", args, "admin"), [Is].True)
         Assert.That(CallPrivate("HasSwitch", args, "silent"), [Is].False)
     End Sub
-    ' Repair restores a deleted file and rewrites an always-replaced one, and keeps every other
-    ' file that already exists (all subtrees are preserved).
+    ' Repair restores a deleted file and rewrites an always-replaced one and any other changed one.
     <Test>
-    Public Sub RepairRestoresMissingAndAlwaysReplacedFilesAndKeepsOthers()
+    Public Sub RepairRestoresMissingAlwaysReplacedAndChangedFiles()
         Dim dir = Path.Combine(Path.GetTempPath(), "repair-" & Guid.NewGuid().ToString("N"))
         Try
             CallPrivate("RepairFromPayload", dir, Nothing, False)
@@ -28,13 +27,13 @@ Public Class InstallerTests
             Dim other = Path.Combine(dir, "Emgu.CV.dll")
             Dim versionFile = Path.Combine(dir, "version.txt")
             Assert.That(File.Exists(exe) AndAlso File.Exists(other) AndAlso File.Exists(versionFile), [Is].True)
-            Dim exeBytes = File.ReadAllBytes(exe)
+            Dim exeBytes = File.ReadAllBytes(exe), otherBytes = File.ReadAllBytes(other)
             File.WriteAllText(exe, "changed")
             File.WriteAllText(other, "changed")
             File.Delete(versionFile)
             CallPrivate("RepairFromPayload", dir, Nothing, False)
             Assert.That(File.ReadAllBytes(exe), [Is].EqualTo(exeBytes))
-            Assert.That(File.ReadAllText(other), [Is].EqualTo("changed"))
+            Assert.That(File.ReadAllBytes(other), [Is].EqualTo(otherBytes))
             Assert.That(File.ReadAllText(versionFile).Trim(), [Is].EqualTo(CallPrivate("GetPackagedVersion")))
         Finally
             If Directory.Exists(dir) Then Directory.Delete(dir, True)

@@ -159,9 +159,11 @@ Module Installer
             ' The retry always starts as per-user.
             DesiredScope = InstallScope.PerUser
             ' ManualResetEventSlim stays set after the first click, so without Reset the next Wait
-            ' would return at once.
-            InstallerStartSignal.Reset()
-            InstallerStartSignal.Wait()
+            ' would return at once. A silent run has no splash to set it and retries at once.
+            If Not SilentMode Then
+                InstallerStartSignal.Reset()
+                InstallerStartSignal.Wait()
+            End If
 
             ' A second Nothing means the second attempt was also declined; the app ends without
             ' installing.
@@ -743,8 +745,11 @@ Module Installer
             Dim usersSid As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
             Dim adminsSid As New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing)
 
-            ' Root: Users RX, Administrators Modify
-            Dim rootSec = Directory.GetAccessControl(root)
+            ' Root: Users RX, Administrators Modify. The folder may have been made by a standard
+            ' user, so it starts from an empty rule set (no rule of the maker stays) and the
+            ' Administrators become its owner.
+            Dim rootSec As New DirectorySecurity()
+            rootSec.SetOwner(adminsSid)
             ' Drops inherited rules without copying them, so only the rules set below remain on
             ' the tree.
             rootSec.SetAccessRuleProtection(True, False) ' break inheritance
@@ -759,9 +764,23 @@ Module Installer
             InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit,
             PropagationFlags.None, AccessControlType.Allow))
             Directory.SetAccessControl(root, rootSec)
+            ' What is already inside gets the Administrators as owner and only the inherited rules.
+            For Each d In Directory.GetDirectories(root, "*", SearchOption.AllDirectories)
+                Dim dirSec As New DirectorySecurity()
+                dirSec.SetOwner(adminsSid)
+                dirSec.SetAccessRuleProtection(False, False)
+                Directory.SetAccessControl(d, dirSec)
+            Next
+            For Each f In Directory.GetFiles(root, "*", SearchOption.AllDirectories)
+                Dim fileSec As New FileSecurity()
+                fileSec.SetOwner(adminsSid)
+                fileSec.SetAccessRuleProtection(False, False)
+                File.SetAccessControl(f, fileSec)
+            Next
 
             ' Data: Users + Admins Modify (or tighten to Users RX if you don’t need runtime writes here)
-            Dim dataSec = Directory.GetAccessControl(dataDir)
+            Dim dataSec As New DirectorySecurity()
+            dataSec.SetOwner(adminsSid)
             ' Same pattern as the root; here Users get Modify so the app can write runtime data
             ' under Data without elevation.
             dataSec.SetAccessRuleProtection(True, False)
@@ -776,8 +795,9 @@ Module Installer
             InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit,
             PropagationFlags.None, AccessControlType.Allow))
             Directory.SetAccessControl(dataDir, dataSec)
-        Catch
-            ' best-effort; don’t fail install over ACL hardening
+        Catch ex As PlatformNotSupportedException
+            ' Only where the file system has no access lists (Mono) is the install done without
+            ' them; any other failure stops it, so no folder a user can change is installed into.
         End Try
     End Sub
 
@@ -787,7 +807,8 @@ Module Installer
     '''
     Private Function IsUnderPreservedDir(rel As String) As Boolean
         For Each pre In PreserveDirPrefixes
-            If rel.StartsWith(pre, StringComparison.OrdinalIgnoreCase) Then Return True
+            ' An empty entry is no subtree; every path would start with it.
+            If pre <> "" AndAlso rel.StartsWith(pre, StringComparison.OrdinalIgnoreCase) Then Return True
         Next
         Return False
     End Function
@@ -1232,6 +1253,13 @@ Module Installer
             '' ------------------------------------------------------------------
             DeleteStartMenuShortcut()
             If Not String.IsNullOrWhiteSpace(installDir) Then
+                ' Run from the Add/Remove entry, this exe is the copy inside the install dir. A
+                ' running exe cannot be deleted but can be moved, so it is moved to the temp folder
+                ' first and the folder can go.
+                Dim self = Path.GetFullPath(Assembly.GetExecutingAssembly().Location)
+                If self.StartsWith(Path.GetFullPath(installDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
+                    Try : File.Move(self, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".exe")) : Catch : End Try
+                End If
                 DeleteDirectorySafe(installDir)
             End If
             ' Always runs, so a per-user copy is removed too when the registered location was
@@ -1304,9 +1332,9 @@ Module Installer
                 Throw New InvalidOperationException("Embedded Assist.zip not found. Resources: " & String.Join(", ", names))
             End If
         Catch ex As Exception
-            ' The not-found exception thrown above is caught here, so no exception leaves this
-            ' function and its resource listing is never shown.
-            Return ""
+            ' The not-found exception thrown above, with its resource listing, goes on to the
+            ' caller.
+            Throw
         End Try
 
         Return found
