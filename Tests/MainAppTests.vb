@@ -63,6 +63,9 @@ Public Class MainAppTests
         Dim p = back.GetPixel(30, 20)
         Assert.That(Math.Abs(CInt(p.R) - 200) + Math.Abs(CInt(p.G) - 30) + Math.Abs(CInt(p.B) - 60), [Is].LessThan(30))
         Assert.That(DirectCast(webpModule.GetMethod("FromWebPAsync").Invoke(Nothing, {New Byte() {1, 2, 3, 4, 5}}), Task(Of System.Drawing.Bitmap)).Result, [Is].Null)
+        Dim preset = webpModule.GetMethod("WebPConfigPreset")
+        Dim config = {Activator.CreateInstance(preset.GetParameters()(0).ParameterType.GetElementType()), [Enum].ToObject(preset.GetParameters()(1).ParameterType, 0), 75.0F}
+        Assert.That(preset.Invoke(Nothing, config), [Is].Not.EqualTo(0))
     End Sub
     Friend Shared Function Member(target As Object, name As String) As Object
         Dim p = FormType.GetProperty(name, Flags)
@@ -254,7 +257,7 @@ Public Class MainAppTests
             Try
                 Dim reading = DirectCast(CallMember(receiver, "FetchClipboardAsync", "161803"), Task)
                 WaitFor(Function() False, 1)
-                Assert.That(Done(DirectCast(CallMember(sender, "SendTotalFileCountAsync", "161803", 2, 300012, CancellationToken.None, True), Task)), [Is].True)
+                Assert.That(Done(DirectCast(CallMember(sender, "SendTotalFileCountAsync", "161803", 2, 300012L, CancellationToken.None, True), Task)), [Is].True)
                 For Each f In {small, large}
                     Assert.That(Done(DirectCast(CallMember(sender, "UploadFileAsync", f, "161803", CancellationToken.None, True), Task)), [Is].True)
                 Next
@@ -290,6 +293,14 @@ Public Class MainAppTests
             Assert.That(param("https://h/assist-finish.html?assist_token=q#upn=a_b.no&assist_token=f1", "assist_token"), [Is].EqualTo("f1"))
             Assert.That(param("https://h/assist-finish.html?assist_token=q#upn=a_b.no", "assist_token"), [Is].EqualTo("q"))
             Assert.That(param("https://h/assist-finish.html#upn=a_b.no", "assist_token"), [Is].Null)
+            Assert.That(param("https://h/assist-finish.html#assist_token=a%2Bb+c", "assist_token"), [Is].EqualTo("a+b c"))
+        End Using
+        ' A plain address in the setting is used as it is.
+        Using plain As New GalteVex.Authenticate(), giveUp As New System.Windows.Forms.Timer With {.Interval = 20000}
+            plain.URL_Config = $"http://127.0.0.1:{Port}/azure.aspx"
+            AddHandler giveUp.Tick, Sub() plain.Close()
+            giveUp.Start()
+            Assert.That(plain.ShowDialog(), [Is].EqualTo(DialogResult.OK))
         End Using
     End Sub
 
@@ -340,7 +351,7 @@ Public Class MainAppTests
         Dim near = Function(found As System.Drawing.Rectangle) Math.Abs(found.X - 50) <= 4 AndAlso Math.Abs(found.Y - 40) <= 4 AndAlso Math.Abs(found.Right - 80) <= 4 AndAlso Math.Abs(found.Bottom - 60) <= 4
         Dim comparer As New GalteVex.BitmapComparer()
         Dim before = make(False), after = make(True), same = make(False)
-        Assert.That(near(comparer.GetChangedRegion(before, after)), [Is].True, "GetChangedRegion " & comparer.GetChangedRegion(before, after).ToString())
+        Assert.That(comparer.GetChangedRegion(before, after), [Is].EqualTo(changedArea))
         Assert.That(comparer.GetChangedRegion(before, same).IsEmpty, [Is].True)
         Assert.That(near(comparer.GetPreciseChangedRegionRectsEMGU(before, after)), [Is].True, "GetPreciseChangedRegionRectsEMGU " & comparer.GetPreciseChangedRegionRectsEMGU(before, after).ToString())
         Assert.That(comparer.GetPreciseChangedRegionRectsEMGU(before, same).IsEmpty, [Is].True)
@@ -397,6 +408,14 @@ Public Class MainAppTests
                 Clipboard.SetFileDropList(New Specialized.StringCollection From {Path.Combine(source, "note.txt")})
                 GetType(GalteVex.Explorer).GetMethod("PasteFilesAndFolders", ExplorerFlags).Invoke(window, {CancellationToken.None})
                 Assert.That(File.ReadAllText(Path.Combine(target, "note.txt")), [Is].EqualTo("new text"))
+                ' The drive list is no folder: Ctrl+V there pastes nothing (not into the working folder).
+                GetType(GalteVex.Explorer).GetMethod("ShowRootDirectories", ExplorerFlags).Invoke(window, Nothing)
+                GetType(GalteVex.Explorer).GetField("currentPath", ExplorerFlags).SetValue(window, "")
+                GetType(GalteVex.Explorer).GetMethod("ListViewFiles_KeyDown", ExplorerFlags).Invoke(window, {Nothing, New KeyEventArgs(Keys.Control Or Keys.V)})
+                Dim stray = Path.Combine(Environment.CurrentDirectory, "note.txt")
+                Dim pastedThere = File.Exists(stray)
+                If pastedThere Then File.Delete(stray)
+                Assert.That(pastedThere, [Is].False)
             End Using
         Finally
             Directory.Delete(source, True)
@@ -420,18 +439,116 @@ Public Class MainAppTests
         End Using
     End Sub
 
-    ' A usable screenshot is kept, a broken one is dropped, and a new one has the screen's size.
+    ' A usable screenshot is kept, a broken one is replaced by a new one, and a new one has the
+    ' screen's size.
     <Test>
-    Public Sub CaptureKeepsAValidShotDropsABrokenOneAndTakesTheScreen()
+    Public Sub CaptureKeepsAValidShotReplacesABrokenOneAndTakesTheScreen()
         Using form As New GalteVex.Form1()
             Dim capture = Function(existing As System.Drawing.Bitmap) Finished(DirectCast(CallMember(form, "TryCaptureValidScreenshotAsync", existing, 2, 10), Task(Of System.Drawing.Bitmap)))
             Dim good As New System.Drawing.Bitmap(10, 10)
             Assert.That(capture(good), [Is].SameAs(good))
             Dim broken As New System.Drawing.Bitmap(10, 10)
             broken.Dispose()
-            Assert.That(capture(broken), [Is].Null)
+            Assert.That(capture(broken).Size, [Is].EqualTo(Screen.PrimaryScreen.Bounds.Size))
             Dim shot = capture(Nothing)
             Assert.That(shot.Size, [Is].EqualTo(Screen.PrimaryScreen.Bounds.Size))
         End Using
+    End Sub
+
+    ' Clipboard text formats: an RTF picture gives its own bytes (hex or binary), CF_HTML offsets
+    ' count UTF-8 bytes both ways, Office w: tags go but their text stays, and file descriptor
+    ' lists give their names.
+    <Test>
+    Public Sub ClipboardFormatsGiveTheirPictureFragmentTextAndNames()
+        Dim form As New GalteVex.Form1()
+        Dim pict = Function(rtf As String) DirectCast(CallMember(form, "ExtractFirstRtfPict", rtf), Tuple(Of String, Byte())).Item2
+        Assert.That(pict("{\rtf1{\pict\wmetafile8\picw10\pich10 0102ab}}"), [Is].EqualTo(New Byte() {1, 2, &HAB}))
+        Assert.That(pict("{\rtf1{\pict\wmetafile8\bin3 " & ChrW(1) & ChrW(2) & ChrW(3) & "}}"), [Is].EqualTo(New Byte() {1, 2, 3}))
+        Dim built = Text.Encoding.UTF8.GetString(DirectCast(CallMember(form, "BuildCfHtmlBytesUtf8", "<b>blåbær</b>", "t"), Byte()))
+        Assert.That(CallMember(form, "ExtractHtmlFragment", built), [Is].EqualTo("<b>blåbær</b>"))
+        Dim wrapped = CStr(CallMember(form, "EnsureCfHtml", "<i>ø</i>"))
+        Assert.That(CallMember(form, "GetHeaderInt", wrapped, "EndHTML"), [Is].EqualTo(Text.Encoding.UTF8.GetByteCount(wrapped)))
+        Assert.That(CStr(CallMember(form, "ExtractHtmlFragment", wrapped)), Does.EndWith("<i>ø</i></body></html>"))
+        Assert.That(CallMember(form, "ReplaceImagesWithPlaceholderVMLAware", "<p><w:sdt id=""1"">Hei</w:sdt> og <w:r>hallo</w:r></p>", "[x]"), [Is].EqualTo("<p>Hei og hallo</p>"))
+        ' Two records each: wide names at offset 72 of 592 bytes, ANSI names at 72 of 332.
+        For Each descriptor In {New With {.Name = "ParseFileGroupDescriptorW", .Size = 592, .Enc = Text.Encoding.Unicode},
+                            New With {.Name = "ParseFileGroupDescriptorA", .Size = 332, .Enc = Text.Encoding.ASCII}}
+            Dim data = New Byte(4 + 2 * descriptor.Size - 1) {}
+            data(0) = 2
+            For i = 0 To 1
+                Dim name = descriptor.Enc.GetBytes({"first.txt", "second.doc"}(i))
+                Array.Copy(name, 0, data, 4 + i * descriptor.Size + 72, name.Length)
+            Next
+            Assert.That(DirectCast(CallMember(form, descriptor.Name, New MemoryStream(data)), IEnumerable(Of String)), [Is].EqualTo({"first.txt", "second.doc"}), descriptor.Name)
+        Next
+    End Sub
+
+    ' Pictures: a gray 8-bit copy keeps each pixel's gray level, a DIB with a palette decodes to
+    ' its pixels, and an unreadable picture gives way to the HTML copy.
+    <Test>
+    Public Sub PicturesDecodeFromGrayCopiesDibsAndTheHtmlFallback()
+        Dim form As New GalteVex.Form1()
+        Dim source As New System.Drawing.Bitmap(4, 2)
+        source.SetPixel(1, 1, System.Drawing.Color.FromArgb(200, 200, 200))
+        Dim gray = form.ReduceTo8bppIndexed(source)
+        Assert.That(gray.PixelFormat, [Is].EqualTo(System.Drawing.Imaging.PixelFormat.Format8bppIndexed))
+        Assert.That(gray.GetPixel(1, 1).R, [Is].EqualTo(200))
+        Assert.That(gray.GetPixel(0, 0).R, [Is].EqualTo(0))
+        Dim bmpFile As New MemoryStream()
+        gray.Save(bmpFile, System.Drawing.Imaging.ImageFormat.Bmp)
+        Dim fromDib = DirectCast(CallMember(form, "DIBToBitmap", bmpFile.ToArray().Skip(14).ToArray()), System.Drawing.Bitmap)
+        Assert.That(fromDib.GetPixel(1, 1).R, [Is].EqualTo(200))
+        Assert.That(fromDib.GetPixel(2, 1).R, [Is].EqualTo(0))
+        Dim png As New MemoryStream()
+        source.Save(png, System.Drawing.Imaging.ImageFormat.Png)
+        Dim broken = png.ToArray().Take(40).ToArray()
+        Dim html = "<img src=""data:image/png;base64," & Convert.ToBase64String(png.ToArray()) & """>"
+        Dim webp = Finished(DirectCast(CallMember(form, "EnsureWebPBytesAsync", broken, "image/png", Nothing, html, 80), Task(Of Tuple(Of Byte(), String))))
+        Assert.That(webp, [Is].Not.Null, "HTML copy")
+    End Sub
+
+    ' Received file data: when a later part of the buffer fails to decode, what was written
+    ' before it is not written again.
+    <Test>
+    Public Sub Base64PartWrittenBeforeABadPartIsNotWrittenAgain()
+        Dim form As New GalteVex.Form1()
+        Dim file = Path.GetTempFileName()
+        Try
+            Using fs As New FileStream(file, FileMode.Create)
+                Dim buffer As New Text.StringBuilder(New String("A"c, 1024 * 1024) & "!!!!")
+                Dim write = DirectCast(CallMember(form, "ProcessBase64BufferChunkAsync", buffer, fs, False), Task(Of Long))
+                WaitFor(Function() write.IsCompleted, 30)
+                Assert.That(write.IsFaulted, [Is].True)
+                Assert.That(buffer.ToString(), [Is].EqualTo("!!!!"))
+            End Using
+            Assert.That(New FileInfo(file).Length, [Is].EqualTo(786432))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    ' Desktop effects: each switch changes only its own bit of UserPreferencesMask.
+    <Test>
+    Public Sub VisualEffectSwitchesChangeOnlyTheirOwnBits()
+        Dim before = Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Control Panel\Desktop", "UserPreferencesMask", Nothing)
+        Try
+            Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Desktop", "UserPreferencesMask", New Byte() {&H9E, &H3E, &H7, &H80})
+            Dim manager = Activator.CreateInstance(FormType.Assembly.GetType("GalteVex.VisualEffectsManager"))
+            Dim mask = DirectCast(manager.GetType().GetMethod("SetFadeSlideMenusIntoView").Invoke(manager, {False}), Byte())
+            Assert.That(mask, [Is].EqualTo(New Byte() {&H9C, &H3E, &H7, &H80}))
+            mask = DirectCast(manager.GetType().GetMethod("SetFadeSlideToolTipsAndMenuFade").Invoke(manager, {False, False}), Byte())
+            Assert.That(mask, [Is].EqualTo(New Byte() {&H9C, &H34, &H7, &H80}))
+        Finally
+            If before IsNot Nothing Then Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Desktop", "UserPreferencesMask", before)
+        End Try
+    End Sub
+
+    ' A folder counts as the user's own only inside the profile, not beside it under a longer name.
+    <Test>
+    Public Sub UserWritableMeansInsideTheProfileNotBesideIt()
+        Dim check = Function(folder As String) CBool(FormType.Assembly.GetType("GalteVex.InstallSecurity").GetMethod("IsUnderUserWritableLocation", Flags).Invoke(Nothing, {folder}))
+        Dim profile = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile).TrimEnd(Path.DirectorySeparatorChar)
+        Assert.That(check(Path.Combine(profile, "app")), [Is].True)
+        Assert.That(check(profile & "-other" & Path.DirectorySeparatorChar & "app"), [Is].False)
     End Sub
 End Class

@@ -63,8 +63,8 @@ Public Class Authenticate
     Private Function ParseKv(kv As String, key As String) As String
         If String.IsNullOrEmpty(kv) Then Return Nothing
         Dim qs = HttpUtility.ParseQueryString(kv)
-        Dim v = qs(key)
-        Return If(v Is Nothing, Nothing, HttpUtility.UrlDecode(v))
+        ' ParseQueryString has already decoded the value once.
+        Return qs(key)
     End Function
 
     ''' <summary>
@@ -98,8 +98,11 @@ Public Class Authenticate
 
             Dim url As String
 
-            If URL_Config <> "" Then
+            ' A setting with "://" is a plain address; only other values are decrypted.
+            If URL_Config <> "" AndAlso InStr(URL_Config, "://") = 0 Then
                 url = EncryptionHelper.DecryptStringLOCAL(URL_Config)
+            ElseIf URL_Config <> "" Then
+                url = URL_Config
             Else
                 url = "https://portal.example"
             End If

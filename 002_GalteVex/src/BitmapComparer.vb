@@ -644,8 +644,9 @@ Public Class BitmapComparer
                     Next
                 Next
 
-                ' Create a rectangle for the changed region - containing all the points.
-                Return New Rectangle(minX, minY, maxX - minX, maxY - minY)
+                ' Create a rectangle for the changed region - containing all the points. The
+                ' bounds are pixels themselves, so the size is one more than their difference.
+                Return New Rectangle(minX, minY, maxX - minX + 1, maxY - minY + 1)
             Else
                 Return Rectangle.Empty
             End If

@@ -54,6 +54,8 @@ Public Class Download
             CANCEL_Button.Font = New Drawing.Font("Segoe UI", 10)
             CANCEL_Button.ForeColor = ColorTranslator.FromHtml("#8379C1")
             CANCEL_Button.Enabled = True
+            ' The Handles clause already attaches it; removed first so a click runs it once.
+            RemoveHandler CANCEL_Button.Click, AddressOf CANCEL_Button_Click
             AddHandler CANCEL_Button.Click, AddressOf CANCEL_Button_Click
             progressPictureBox.Controls.Add(CANCEL_Button)
 
@@ -71,12 +73,15 @@ Public Class Download
             ' Width and height are reduced by 1 so the right and bottom edges fall inside the
             ' control.
             e.Graphics.DrawRectangle(borderPen, 0, 0, pb.Width - 1, pb.Height - 1)
+            borderPen.Dispose()
             Dim image As Image = My.Resources.file_transfer
             Dim x As Integer = 20 ' X coordinate
             Dim y As Integer = 20 ' Y coordinate
             Dim width As Integer = 32 ' Width of the image
             Dim height As Integer = 32 ' Height of the image
             e.Graphics.DrawImage(image, New Rectangle(x, y, width, height))
+            ' The resource property makes a new image on every read.
+            image.Dispose()
         Catch ex As Exception
             DebugLogger.AppendDebugMessage("ProgressPictureBox_Paint: " & ex.Message & " | " & ex.StackTrace)
         End Try

@@ -263,7 +263,9 @@ Public Class Explorer
             Dim y As Integer = CInt((btn.Height - img.Height) / 2)
 
             ' Draw the grayscale image
-            e.Graphics.DrawImage(ConvertToGrayscale(img), x, y)
+            Using gray = ConvertToGrayscale(img)
+                e.Graphics.DrawImage(gray, x, y)
+            End Using
         End If
     End Sub
 
@@ -285,11 +287,12 @@ Public Class Explorer
                 New Single() {0, 0, 0, 0, 1}
             })
 
-                Dim attributes As New Imaging.ImageAttributes()
+                Using attributes As New Imaging.ImageAttributes()
                 attributes.SetColorMatrix(grayMatrix)
 
                 ' Draw the original bitmap onto the new grayscale bitmap
                 g.DrawImage(original, New Rectangle(0, 0, grayscale.Width, grayscale.Height), 0, 0, original.Width, original.Height, GraphicsUnit.Pixel, attributes)
+                End Using
             End Using
         Catch ex As Exception
         End Try
@@ -531,6 +534,7 @@ Public Class Explorer
                     ' Drive dates are formatted in nb-NO explicitly, while folder and file dates
                     ' use the current culture's "G".
                     item.SubItems.Add(drive.RootDirectory.LastWriteTime.ToString("G", CultureInfo.CreateSpecificCulture("nb-NO"))) ' Date Modified in Norwegian format
+                    item.SubItems.Add("") ' Type, so every row has the fourth column
                     ' Instead of directly setting the image, use an image key
                     Dim driveIcon As Icon = SystemIcons.WinLogo
                     imageListIcons.Images.Add(drive.Name, driveIcon)
@@ -618,7 +622,8 @@ Public Class Explorer
                 If Not imageListIcons.Images.ContainsKey(key) Then
                     Dim itemIcon As Icon = GetIcon(dirPath, False)
                     If itemIcon IsNot Nothing Then
-                        imageListIcons.Images.Add(key, itemIcon)
+                        ' The image list belongs to the UI thread, which paints from it.
+                        ListViewFiles.Invoke(Sub() imageListIcons.Images.Add(key, itemIcon))
                     End If
                 End If
                 item.ImageKey = key
@@ -660,7 +665,8 @@ Public Class Explorer
                 If Not imageListIcons.Images.ContainsKey(key) Then
                     Dim itemIcon As Icon = GetIcon(filePath, False)
                     If itemIcon IsNot Nothing Then
-                        imageListIcons.Images.Add(key, itemIcon)
+                        ' The image list belongs to the UI thread, which paints from it.
+                        ListViewFiles.Invoke(Sub() imageListIcons.Images.Add(key, itemIcon))
                     End If
                 End If
                 item.ImageKey = key
@@ -955,13 +961,13 @@ Public Class Explorer
             ' Special handling for .exe files
             Try
                 DebugLogger.AppendDebugMessage("Filepath: " & filePath)
-                ' Started without the shell, with no window and with output and error redirected.
-                ' The working directory is chosen below.
+                ' Started without the shell, with its own window and its output shown there. The
+                ' working directory is chosen below.
                 Dim startInfo As New ProcessStartInfo(filePath) With {
                 .UseShellExecute = False,
-                .RedirectStandardOutput = True,
-                .RedirectStandardError = True,
-                .CreateNoWindow = True
+                .RedirectStandardOutput = False,
+                .RedirectStandardError = False,
+                .CreateNoWindow = False
             }
 
                 startInfo.WorkingDirectory = If(isAdmin, Path.GetDirectoryName(startInfo.FileName), Environment.GetFolderPath(Environment.SpecialFolder.UserProfile))
@@ -1235,8 +1241,9 @@ Public Class Explorer
                 e.Handled = True
             End If
 
-            ' Delete key - Prompt before deleting selected items
-            If e.KeyCode = Keys.Delete Then
+            ' Delete key - Prompt before deleting selected items. Not in the drive list, where a
+            ' row is a whole drive.
+            If e.KeyCode = Keys.Delete AndAlso Not String.IsNullOrEmpty(currentPath) Then
                 ' The prompt defaults to No, so pressing Enter on it cancels.
                 If MessageBox.Show("Er du sikker på at du vil slette valgte elementer?", "Bekreft sletting", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
                     DeleteSelectedItems(cts.Token)
@@ -1262,8 +1269,8 @@ Public Class Explorer
                 RefreshCurrentDirectory(cts.Token)
             End If
 
-            ' Ctrl + V
-            If e.Control AndAlso e.KeyCode = Keys.V Then
+            ' Ctrl + V, only into a folder (the drive list has none)
+            If e.Control AndAlso e.KeyCode = Keys.V AndAlso Not String.IsNullOrEmpty(currentPath) Then
                 PasteFilesAndFolders(cts.Token)
             End If
         Catch
@@ -1736,7 +1743,7 @@ Public Class Explorer
             ' Split items into file and folder items
             Dim folderItems As List(Of ListViewItem) = ListViewFiles.Items.Cast(Of ListViewItem)().Where(Function(item) item.SubItems(3).Text = "Filmappe").ToList()
             ' Folder and file rows are told apart by the "Filmappe" text in the fourth column,
-            ' which every row from LoadDirectoryItems has.
+            ' which every row has (drive rows leave it empty and sort with the files).
             Dim fileItems As List(Of ListViewItem) = ListViewFiles.Items.Cast(Of ListViewItem)().Where(Function(item) item.SubItems(3).Text <> "Filmappe").ToList()
 
             ' Sort folders by name, files by the current sorting criteria
@@ -2117,12 +2124,18 @@ Public Class Explorer
         Dim itemCount As Integer
         ' The entry count is taken before anything is cleared. An access error here therefore
         ' leaves the current listing, path and image list untouched, and the method returns early.
-        ' Only UnauthorizedAccessException is caught here; other errors, such as a folder that no
-        ' longer exists, reach the caller.
+        ' Only UnauthorizedAccessException and a folder that no longer exists are caught here;
+        ' other errors reach the caller.
         Try
             itemCount = Directory.EnumerateFileSystemEntries(folderPath, "*", SearchOption.TopDirectoryOnly).Count()
         Catch ex As UnauthorizedAccessException
             MessageBox.Show("Du har ikke tilgang til " & folderPath, "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            SetProgressBarVisibility(False)
+            Cursor = Cursors.Default
+            Exit Function
+        Catch ex As DirectoryNotFoundException
+            ' The folder was deleted or renamed since it was shown.
+            MessageBox.Show(ex.Message, "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Information)
             SetProgressBarVisibility(False)
             Cursor = Cursors.Default
             Exit Function

@@ -46,6 +46,9 @@ Partial Public Class Form1
             Dim base64Size As Long = 0
             ' Only logged. Nothing compares it with base64Size.
             Dim writtenBytes As Long = 0
+            ' Set when a part of the current file failed to decode or write; such a file is not
+            ' committed.
+            Dim fileFailed As Boolean = False
 
             ' The stream is created on fileReady and used by the fileData handler
             ' until fileEnd flushes and disposes it.
@@ -187,8 +190,9 @@ Partial Public Class Form1
                                                         Dim written = Await ProcessBase64BufferChunkAsync(sb, fs, False).ConfigureAwait(False)
                                                         writtenBytes += written
                                                     Catch ex As Exception
-                                                        ' A failed chunk is only logged. The file is still
+                                                        ' A failed chunk keeps the file from being
                                                         ' committed at fileEnd.
+                                                        fileFailed = True
                                                         DebugLogger.AppendDebugMessage("[fileData] decode/write failed: " & ex.Message)
                                                     End Try
                                                 End If
@@ -538,6 +542,7 @@ Partial Public Class Form1
                                         End If
 
                                         ' Reset chunk progress counters for the new file
+                                        fileFailed = False
                                         chunksTransferredSoFar = 0
                                         ' Reset before parsing, so a failed fileReady leaves them
                                         ' at 0.
@@ -639,6 +644,9 @@ Partial Public Class Form1
                                                     Await fs.FlushAsync().ConfigureAwait(False)
                                                 Catch
                                                 End Try
+                                            Catch exFlush As Exception
+                                                fileFailed = True
+                                                DebugLogger.AppendDebugMessage("[fileEnd] decode/write failed: " & exFlush.Message)
                                             Finally
                                                 Try
                                                     fs.Dispose()
@@ -668,7 +676,7 @@ Partial Public Class Form1
                                             End Try
                                         End If
 
-                                        Dim committed As Boolean = CommitTempFile(partialFilePath, finalFilePath)
+                                        Dim committed As Boolean = Not fileFailed AndAlso CommitTempFile(partialFilePath, finalFilePath)
 
                                         ' A failed commit is not added to expectedFiles. The batch
                                         ' count can then not reach expectedTotal for that batch.
@@ -764,8 +772,13 @@ Partial Public Class Form1
                     ' Reset file copy cancel state and unlock the UI
                     Volatile.Write(isFileCopyingCancelled, False)
                     ' Runs on every exit after the request started, including EOF, cancellation
-                    ' and errors.
-                    Invoke(Sub() ReceiverSideExpectedFilesReceivedCancelled())
+                    ' and errors. Without a window handle (app closing) the open file below is
+                    ' still handed on.
+                    Try
+                        Invoke(Sub() ReceiverSideExpectedFilesReceivedCancelled())
+                    Catch exForm As InvalidOperationException
+                        DebugLogger.AppendDebugMessage("InvalidOperationException when invoking ReceiverSideExpectedFilesReceivedCancelled: " & exForm.Message)
+                    End Try
 
                     ' Unconditionally hide the mouseOverlayForm
                     Try

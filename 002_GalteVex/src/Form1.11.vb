@@ -97,7 +97,7 @@ Partial Public Class Form1
         ' Validate existing screenshot first
         If existingScreenshot IsNot Nothing Then
             ' On success, the same instance is returned and the caller keeps ownership. On
-            ' failure, the bitmap is disposed here.
+            ' failure, the bitmap is disposed here and a new one is captured below.
             Try
                 Dim clone As Bitmap = Nothing
                 Dim width As Integer = 0
@@ -115,7 +115,6 @@ Partial Public Class Form1
                     InitializeScreenCapture(Volatile.Read(GlobalVars.selectedScreenIndex))
                     DebugLogger.AppendDebugMessage("Initial screenshot validation failed: " & ex.Message)
                     existingScreenshot.Dispose()
-                    Return Nothing
                 End Try
             Catch ex As Exception
                 Volatile.Write(ScreenCaptureHelper._initializedMain, 0)

@@ -124,6 +124,7 @@ Partial Public Class Form1
         Return True
 
 E2:     DebugLogger.AppendDebugMessage("Sender is not connected!")
+        If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
         Return False
 
     End Function
@@ -136,7 +137,7 @@ E2:     DebugLogger.AppendDebugMessage("Sender is not connected!")
     Private Async Function GetReceiverIsSystemsUser(sessionKey As String, serverUrl As String, token As CancellationToken, useremail As String) As Task(Of Boolean)
 
         Try
-            Dim apiUrl As String = $"{serverUrl}/Assist_Relay.ashx?action=getReceiverIsSystemsUser&sessionKey={sessionKey}&usereMail={useremail}&token={PK}"
+            Dim apiUrl As String = $"{serverUrl}/Assist_Relay.ashx?action=getReceiverIsSystemsUser&sessionKey={sessionKey}&usereMail={Uri.EscapeDataString(useremail)}&token={PK}"
             Dim response = Await httpClient.GetAsync(apiUrl, token)
             If response.IsSuccessStatusCode Then
                 Return True

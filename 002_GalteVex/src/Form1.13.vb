@@ -36,7 +36,7 @@ Partial Public Class Form1
 
     Private Async Function GetSenderEmailList(sessionKey As String, serverUrl As String) As Task(Of Boolean)
         Try
-            Dim url As String = $"{serverUrl}/Assist_Relay.ashx?action=getSenderEmailList&sessionKey={sessionKey}&email={userEmail}"
+            Dim url As String = $"{serverUrl}/Assist_Relay.ashx?action=getSenderEmailList&sessionKey={sessionKey}&email={Uri.EscapeDataString(userEmail)}"
             Dim response As HttpResponseMessage = Await httpClient.GetAsync(url)
 
             If response.IsSuccessStatusCode Then
@@ -107,6 +107,8 @@ Partial Public Class Form1
     Private Async Sub InitializeAsync(shash As String, sUniqueID As String)
         Try
             Dim uniqueID = Await CheckUniqueID(shash, sUniqueID, "0")
+            ' Nothing (no answer) or "000000" (refused): the ID is neither shown nor used.
+            If String.IsNullOrEmpty(uniqueID) OrElse uniqueID = "000000" Then Return
             If (uniqueIDLabel.InvokeRequired) Then
                 uniqueIDLabel.Invoke(Sub() uniqueIDLabel.Text = sUniqueID)
             Else
@@ -121,7 +123,7 @@ Partial Public Class Form1
     Private Async Sub InitializeAsync2()
         Try
             Dim sUniqueID = Await CheckUniqueID(UniqueIDGenerator.GetUniqueHardwareHash(), getRandom(), "1")
-            If sUniqueID <> "000000" Then
+            If Not String.IsNullOrEmpty(sUniqueID) AndAlso sUniqueID <> "000000" Then
 
                 If (sessionText.InvokeRequired) Then
                     sessionText.Invoke(Sub() sessionText.Text = sUniqueID)

@@ -100,7 +100,7 @@ Partial Public Class Form1
                 DebugLogger.AppendDebugMessage($"CheckUniqueID: Server is down or unreachable. {ex.Message}")
                 ShowInfoMessage($"{msgNoConnection}")
 
-            Catch ex As TaskCanceledException When Not cts.Token.IsCancellationRequested
+            Catch ex As TaskCanceledException When cts.Token.IsCancellationRequested
                 DebugLogger.AppendDebugMessage("CheckUniqueID: Request timed out.")
                 ShowInfoMessage($"{msgNoConnection}")
 
@@ -111,6 +111,7 @@ Partial Public Class Form1
 
         Finally
             Volatile.Write(inCheckUinqueID, False)
+            cts.Dispose()
         End Try
 
         Return Nothing

@@ -49,7 +49,7 @@ Partial Public Class Form1
             End Sub
         )
         Dim Url = $"{fpn}/Assist_Relay.ashx?" &
-        $"action=receiverFetchImages&sessionKey={sessionKey}&token={PK}&email={userEmail}&uniqueid={uniqueID}&JWT=1&GUID={Volatile.Read(sGUID)}"
+        $"action=receiverFetchImages&sessionKey={sessionKey}&token={PK}&email={Uri.EscapeDataString(userEmail)}&uniqueid={uniqueID}&JWT=1&GUID={Volatile.Read(sGUID)}"
 
         Dim destBuffer As Byte() = ArrayPool(Of Byte).Shared.Rent(61)
         Dim addBytes As String = ",12121212121212121212121212121212"
@@ -105,8 +105,8 @@ Partial Public Class Form1
                         Using receiveStream As Stream = Await HttpResponseMsg.Content.ReadAsStreamAsync().ConfigureAwait(False)
 
                             ' An exception inside one pass is logged and the loop moves on to the
-                            ' next header read. Only cancellation or an Exit While leaves the
-                            ' loop.
+                            ' next header read. A broken connection and cancellation go on to the
+                            ' outer handlers, and an Exit While also leaves the loop.
                             While receiveStream.CanRead AndAlso Not cancellationToken.IsCancellationRequested
                                 Try
 
@@ -262,11 +262,14 @@ Partial Public Class Form1
 
                                 Catch ex As HttpRequestException
                                     DebugLogger.AppendDebugMessage($"FetchImagesAsync -HttpRequestException")
+                                    Throw
                                 Catch ex As IOException
                                     DebugLogger.AppendDebugMessage($"FetchImagesAsync -IOException")
+                                    Throw
                                 Catch ex As SocketException
                                     DebugLogger.AppendDebugMessage($"FetchImagesAsync -SocketException")
-                                Catch ex As Exception
+                                    Throw
+                                Catch ex As Exception When Not TypeOf ex Is OperationCanceledException
                                     DebugLogger.AppendDebugMessage("FetchImagesAsync Error: " & ex.Message)
                                 End Try
                             End While

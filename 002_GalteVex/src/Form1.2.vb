@@ -86,6 +86,8 @@ Partial Public Class Form1
             Else
                 DebugLogger.AppendDebugMessage("Failed to load one or both images.")
             End If
+            bmp1?.Dispose()
+            bmp2?.Dispose()
         Catch ex As Exception
             DebugLogger.AppendDebugMessage("CompareBitmapsFromFile: " & ex.Message)
         End Try
@@ -215,14 +217,13 @@ Partial Public Class Form1
                     CONNECT_Button.PerformClick()
                 End If
 
-                ' userEmail is cleared only when CONNECT_Button is visible. In the sharing layout
-                ' the address stays set.
                 linkLabel_Click(linkLabel, EventArgs.Empty)
 
-                userEmail = ""
-                yourUserEmail.Text = ""
-
             End If
+
+            ' Cleared in either layout.
+            userEmail = ""
+            yourUserEmail.Text = ""
 
         Catch ex As Exception
             DebugLogger.AppendDebugMessage($"{ex.Message}")
@@ -363,9 +364,10 @@ Partial Public Class Form1
 
         Using ms As New MemoryStream()
             Dim fileType As UShort = 19778 ' "BM"
-            ' 54 is the 14-byte file header plus a 40-byte info header, with no palette or mask
-            ' bytes.
-            Dim pixelOffset As UInteger = 54UI
+            ' The pixels follow the 14-byte file header, the info header and any palette, or the
+            ' BI_BITFIELDS masks that follow a 40-byte header.
+            Dim headerSize As Integer = BitConverter.ToInt32(dib, 0), bitCount As Integer = BitConverter.ToUInt16(dib, 14), colorsUsed As Integer = BitConverter.ToInt32(dib, 32)
+            Dim pixelOffset As UInteger = CUInt(14 + headerSize + If(bitCount <= 8, If(colorsUsed = 0, 1 << bitCount, colorsUsed) * 4, If(BitConverter.ToInt32(dib, 16) = 3 AndAlso headerSize = 40, 12, 0)))
             ' leaveOpen True keeps ms usable after the writer is disposed.
             Using writer As New BinaryWriter(ms, Encoding.ASCII, True)
                 writer.Write(fileType)
@@ -382,7 +384,10 @@ Partial Public Class Form1
                 writer.Write(fileSize)
             End Using
             ms.Position = 0
-            Return DirectCast(Image.FromStream(ms), Bitmap)
+            ' A copy, since a bitmap read from a stream needs the stream for its whole life.
+            Using fromStream As Image = Image.FromStream(ms)
+                Return New Bitmap(fromStream)
+            End Using
         End Using
     End Function
 
@@ -428,6 +433,10 @@ Partial Public Class Form1
             End If
         End If
 
+        ' CF_HTML offsets count UTF-8 bytes; the header before them is ASCII.
+        endHtml = Encoding.UTF8.GetByteCount(result)
+        startFragment = Encoding.UTF8.GetByteCount(result.Substring(0, startFragment))
+        endFragment = Encoding.UTF8.GetByteCount(result.Substring(0, endFragment))
         result = result.Replace("StartHTML:##########", "StartHTML:" & startHtml.ToString("D10")).Replace("EndHTML:##########", "EndHTML:" & endHtml.ToString("D10")).Replace("StartFragment:##########", "StartFragment:" & startFragment.ToString("D10")).Replace("EndFragment:##########", "EndFragment:" & endFragment.ToString("D10"))
 
         Return result
@@ -459,9 +468,9 @@ Partial Public Class Form1
                             colorsUsed = 1 << bitCount
                         End If
                         paletteSize = colorsUsed * 4
-                    ElseIf compression = 3 Then
-                        ' Compression 3 is BI_BITFIELDS: three 4-byte colour masks follow the
-                        ' header.
+                    ElseIf compression = 3 AndAlso headerSize = 40 Then
+                        ' Compression 3 is BI_BITFIELDS: three 4-byte colour masks follow a
+                        ' 40-byte header (V4 and V5 headers hold them).
                         paletteSize = 12
                     End If
 
@@ -516,16 +525,18 @@ Partial Public Class Form1
         Try
             Dim startFragment As Integer = GetHeaderInt(cfHtml, "StartFragment")
             Dim endFragment As Integer = GetHeaderInt(cfHtml, "EndFragment")
-            ' The bounds checks keep Substring from throwing on bad header values. Fragment
+            ' The offsets count UTF-8 bytes, so they are applied to the text's bytes.
+            Dim bytes As Byte() = Encoding.UTF8.GetBytes(cfHtml)
+            ' The bounds checks keep GetString from throwing on bad header values. Fragment
             ' offsets win, then StartHTML/EndHTML, then the whole string.
-            If startFragment >= 0 AndAlso endFragment > startFragment AndAlso endFragment <= cfHtml.Length Then
-                Return cfHtml.Substring(startFragment, endFragment - startFragment)
+            If startFragment >= 0 AndAlso endFragment > startFragment AndAlso endFragment <= bytes.Length Then
+                Return Encoding.UTF8.GetString(bytes, startFragment, endFragment - startFragment)
             End If
 
             Dim startHtml As Integer = GetHeaderInt(cfHtml, "StartHTML")
             Dim endHtml As Integer = GetHeaderInt(cfHtml, "EndHTML")
-            If startHtml >= 0 AndAlso endHtml > startHtml AndAlso endHtml <= cfHtml.Length Then
-                Return cfHtml.Substring(startHtml, endHtml - startHtml)
+            If startHtml >= 0 AndAlso endHtml > startHtml AndAlso endHtml <= bytes.Length Then
+                Return Encoding.UTF8.GetString(bytes, startHtml, endHtml - startHtml)
             End If
 
             Return cfHtml
@@ -701,7 +712,8 @@ Partial Public Class Form1
         Dim data As Byte() = Nothing
 
         ' Binary data given with \binN
-        Dim binMatch As Match = Regex.Match(pict, "\\bin\s+(\d+)\s")
+        ' The length follows the keyword directly, and one space ends the control word.
+        Dim binMatch As Match = Regex.Match(pict, "\\bin(\d+) ?")
         If binMatch.Success Then
             Dim binLength As Integer = Integer.Parse(binMatch.Groups(1).Value)
             Dim dataStart As Integer = binMatch.Index + binMatch.Length
@@ -719,9 +731,9 @@ Partial Public Class Form1
 
         ' Hex encoded data
         If data Is Nothing Then
-            ' This keeps every hex character in the group, control-word letters included. An odd
-            ' count drops the last digit.
-            Dim hexDigits As String = Regex.Replace(pict, "[^0-9A-Fa-f]", "")
+            ' Control words and their numbers are taken out first, so only the picture's hex
+            ' digits are kept. An odd count drops the last digit.
+            Dim hexDigits As String = Regex.Replace(Regex.Replace(pict, "\\[A-Za-z]+-?\d*", ""), "[^0-9A-Fa-f]", "")
             If hexDigits.Length >= 2 Then
                 Dim count As Integer = hexDigits.Length \ 2
                 Dim decoded(count - 1) As Byte

@@ -338,10 +338,11 @@ Partial Public Class Form1
             html = System.Text.RegularExpressions.Regex.Replace(html, "<v:shapetype\b[^>]*>.*?</v:shapetype>", "", opts)
             html = System.Text.RegularExpressions.Regex.Replace(html, "<v:shape\b[^>]*>.*?</v:shape>", placeholder, opts)
             html = System.Text.RegularExpressions.Regex.Replace(html, "<v:imagedata\b[^>]*>", placeholder, opts)
-            ' Office o: and w: elements are removed without a placeholder. The optional group also
-            ' removes an opening tag alone when no closing tag follows.
+            ' Office o: elements are removed without a placeholder. The optional group also
+            ' removes an opening tag alone when no closing tag follows. Of w: elements only the
+            ' tags go, since content controls hold the user's text.
             html = System.Text.RegularExpressions.Regex.Replace(html, "<o:[a-z0-9]+\b[^>]*>(?:.*?</o:[a-z0-9]+>)?", "", opts)
-            html = System.Text.RegularExpressions.Regex.Replace(html, "<w:[a-z0-9]+\b[^>]*>(?:.*?</w:[a-z0-9]+>)?", "", opts)
+            html = System.Text.RegularExpressions.Regex.Replace(html, "</?w:[a-z0-9]+\b[^>]*>", "", opts)
 
             html = System.Text.RegularExpressions.Regex.Replace(html, "<picture\b[^>]*>.*?</picture>", placeholder, opts)
             html = System.Text.RegularExpressions.Regex.Replace(html, "<figure\b[^>]*>.*?</figure>", placeholder, opts)

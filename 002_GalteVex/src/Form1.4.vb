@@ -197,6 +197,7 @@ Partial Public Class Form1
                                     GhostShowAt(gx, gy, winT, fsx, fsy, hs)
                                 End Sub))
 
+                            SafeReturnBuffer(frameData)
                             Continue For ' done; don't keep frameData ⇒ head-chasing at its best
                         End If
 
@@ -357,9 +358,11 @@ Partial Public Class Form1
                     ' Serializes as [{"X":120,"Y":45,"MD":1,"BTN":1}]; MD = 1 marks a press.
                     coordinates.Add(New With {.X = DXPoint, .Y = DYPoint, .MD = 1, .BTN = buttonCode})
                     Dim json As String = JsonSerializer.Serialize(coordinates)
-                    Dim RC_content = New StringContent(json, Encoding.UTF8, "application/json") ' JSON data as string
-                    ' Handle MouseDown: queued updates and position tracking
-                    Await HttpClientMouse.PostAsync($"{URL_Config}/Assist_Mouse.ashx?sessionKey={sessionKeyValue}&token={PK}&action=mouseupdown", RC_content).ConfigureAwait(False)
+                    Using RC_content = New StringContent(json, Encoding.UTF8, "application/json") ' JSON data as string
+                        ' Handle MouseDown: queued updates and position tracking
+                        Using response = Await HttpClientMouse.PostAsync($"{URL_Config}/Assist_Mouse.ashx?sessionKey={sessionKeyValue}&token={PK}&action=mouseupdown", RC_content).ConfigureAwait(False)
+                        End Using
+                    End Using
                 End If
             Catch ex As Exception
                 DebugLogger.AppendDebugMessage("PictureBox_MouseDown - " & ex.Message & " | Stack Trace: " & ex.StackTrace)

@@ -40,16 +40,17 @@ Partial Public Class Form1
             ' Connected side reports closingReceiver and tears down its threads. Otherwise the
             ' desktop settings are restored and closingSender is reported.
             If connectionSuccessful Then
+                ' Cancel form closing until all processes are successful
+                ' The form will close by itself when these steps are processed. Set before the
+                ' first Await, since the close goes on as soon as this handler returns.
+                e.Cancel = True
+
                 SendReceiverClose()
                 ' SendReceiverClose is Async Sub and cannot be awaited, so this fixed wait is the
                 ' only thing giving its POST time to go out. After ConfigureAwait(False), the rest
                 ' may run off the UI thread.
                 Await Task.Delay(1000).ConfigureAwait(False) ' Delay to ensure the close request is sent
                 Interlocked.Exchange(doStartRunning, 0)
-
-                ' Cancel form closing until all processes are successful
-                ' The form will close by itself when these steps are processed
-                e.Cancel = True
 
                 ' Cleared before Close() below, so a repeated closing pass takes the else branch
                 ' and does not send closingReceiver or join the threads again.
@@ -114,8 +115,9 @@ Partial Public Class Form1
             DebugLogger.AppendDebugMessage("APP CLOSE: " & ex.Message & " | " & ex.StackTrace)
         End Try
 
-        ' Close DOWNLOAD FOLDER OF CLIENT
-        Dim toDeleteSession As String = sessionCODE.Text
+        ' Close DOWNLOAD FOLDER OF CLIENT. After a connection this runs off the UI thread, so the
+        ' control is read there.
+        Dim toDeleteSession As String = If(InvokeRequired, CStr(Invoke(Function() sessionCODE.Text)), sessionCODE.Text)
         ' With no session code there is no per-session folder to remove.
         If toDeleteSession <> "" Then
             Try
@@ -126,7 +128,7 @@ Partial Public Class Form1
         End If
 
         Await Task.Delay(200).ConfigureAwait(False) ' Short delay to ensure the UI updates
-        Close()
+        If InvokeRequired Then Invoke(New MethodInvoker(AddressOf Close)) Else Close()
         kobleFra = False
     End Sub
 

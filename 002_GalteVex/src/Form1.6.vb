@@ -19,7 +19,7 @@ Partial Public Class Form1
         sw = New Stopwatch()
 
         Dim bufferSize As Integer = 1024
-        Dim client As HttpClient = CreateHttpClient(System.Security.Authentication.SslProtocols.Tls12, bufferSize, bufferSize, False)
+        Using client As HttpClient = CreateHttpClient(System.Security.Authentication.SslProtocols.Tls12, bufferSize, bufferSize, False)
 
         ' Set reasonable timeout
         client.Timeout = TimeSpan.FromSeconds(5)
@@ -54,7 +54,7 @@ Partial Public Class Form1
         ' unchanged.
         sw.Stop()
 
-        client.Dispose()
+        End Using
     End Function
 
 
@@ -219,7 +219,7 @@ Partial Public Class Form1
             ' GetCursorInfo requires cbSize to hold the structure size before the call.
             currentCursor.cbSize = Marshal.SizeOf(currentCursor)
             If GetCursorInfo(currentCursor) Then
-                Dim cursorBitmap As Bitmap = GetCursorBitmap(currentCursor.hCursor)
+                Using cursorBitmap As Bitmap = GetCursorBitmap(currentCursor.hCursor)
                 If cursorBitmap IsNot Nothing Then
                     ' An unchanged cursor image sends nothing.
                     If lastCursorBitmap IsNot Nothing AndAlso AreBitmapsEqual(cursorBitmap, lastCursorBitmap) Then
@@ -259,9 +259,13 @@ Partial Public Class Form1
                                 ' of (5,3) it is "-2,-2,5,3".
                                 Await SendImageCursorAsync(byteArray, url, sessionKey, "-2,-2," & hotspotX & "," & hotspotY)
                             End If
+                            ' The icon info call hands over its two bitmaps, which are deleted here.
+                            If iconData.hbmMask <> IntPtr.Zero Then DeleteObject(iconData.hbmMask)
+                            If iconData.hbmColor <> IntPtr.Zero Then DeleteObject(iconData.hbmColor)
                         End Using
                     End If
                 End If
+                End Using
             End If
         Catch ex As Exception
             InSendCursor = False

@@ -15,10 +15,11 @@ Partial Public Class Form1
             If imgBytes IsNot Nothing AndAlso imgBytes.Length > 0 Then
                 Dim mime = SniffImageMime(imgBytes)
                 If mime = "image/png" OrElse mime = "image/jpeg" OrElse mime = "image/gif" OrElse mime = "image/bmp" OrElse mime = "image/tiff" Then
+                    Try
                     Using ms = New MemoryStream(imgBytes, False)
                         ' validateImageData is True, so corrupt data throws here rather than at
-                        ' first use. From the first source that reaches the outer Catch, so the
-                        ' HTML and RTF fallbacks are not tried.
+                        ' first use. The Catch below logs it, and the HTML and RTF fallbacks are
+                        ' tried next.
                         Using src = Image.FromStream(ms, True, True)
                             ' GDI+ needs the source stream open for the whole life of an image
                             ' made by FromStream. Copying into a new bitmap lets img outlive ms
@@ -32,6 +33,11 @@ Partial Public Class Form1
                             End Using
                         End Using
                     End Using
+                    Catch ex As Exception
+                        DebugLogger.AppendDebugMessage("Clipboard image decode failed: " & ex.Message)
+                        img?.Dispose()
+                        img = Nothing
+                    End Try
                 Else
                     ' Bytes whose format is not one of those above are tried as a DIB.
                     img = TryDecodeDibToBitmap(imgBytes)

@@ -131,6 +131,8 @@ Partial Public Class Form1
                 ' Gets the unstripped RTF and HTML. Returns Nothing when there is no picture,
                 ' otherwise a pair of image bytes (Item1) and MIME type (Item2).
                 Dim bitmapAsWebp = Await EnsureWebPBytesAsync(ImageToPngBytes(If(pngImage, bmpImage)), "image/png", rtfText, htmlText, Form1.EarlyFlagResetMs)
+                pngImage?.Dispose()
+                bmpImage?.Dispose()
 
                 ' Determine if there's no text in any format, but we do have an image (bitmapAsWebp):
                 Dim emptyText As Boolean = [String].IsNullOrEmpty(unicodeText) AndAlso [String].IsNullOrEmpty(rtfText_Fixed) AndAlso [String].IsNullOrEmpty(htmlFragment)
@@ -278,7 +280,7 @@ Partial Public Class Form1
 
                 ' The count and size go out before any upload, so the other side knows what to
                 ' expect.
-                Await SendTotalFileCountAsync(sessionKey, totalFileCount, CInt(totalSize), token, sendToReceiver)
+                Await SendTotalFileCountAsync(sessionKey, totalFileCount, totalSize, token, sendToReceiver)
                 DebugLogger.AppendDebugMessage("Total file size sent.")
 
                 If fileList IsNot Nothing Then
@@ -314,6 +316,9 @@ Partial Public Class Form1
 
             ElseIf hasImage Then
                 DebugLogger.AppendDebugMessage("Clipboard contains image")
+                ' This branch reads the image again, so the copies made above are not needed.
+                pngImage?.Dispose()
+                bmpImage?.Dispose()
                 Dim item_l As Byte() = Nothing
                 Try
                     Dim img As Image = Nothing

@@ -16,7 +16,8 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Decodes whole four-character groups from buffer into fs and removes them from buffer.
-    ''' Returns bytes written before any error; null or empty input returns 0.
+    ''' Returns the bytes written; null or empty input returns 0. On an error the part already
+    ''' written is removed from buffer and the error is passed on.
     ''' </summary>
     Private Async Function ProcessBase64BufferChunkAsync(buffer As StringBuilder, fs As IO.FileStream, Optional flushAll As Boolean = False) As Task(Of Long)
         ' Build chunks of 4-char groups; ensure we only decode full groups unless flushAll=true
@@ -77,8 +78,12 @@ Partial Public Class Form1
                 buffer.Clear()
             End If
         Catch ex As Exception
-            ' The error is logged, not rethrown, so callers see only the shorter count.
+            ' The chunks already written are not written again by the next call, and the caller
+            ' learns that the file misses data.
             DebugLogger.AppendDebugMessage("ProcessBase64BufferChunkAsync: " & ex.Message & " | " & ex.StackTrace)
+            ' (Past the loop the processed part was already removed.)
+            If offset < toProcess Then buffer.Remove(0, offset)
+            Throw
         End Try
 
         Return written

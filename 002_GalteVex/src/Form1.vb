@@ -433,6 +433,7 @@ Partial Public Class Form1
     <DllImport("user32.dll")> Private Shared Function UnhookWinEvent(hWinEventHook As IntPtr) As Boolean : End Function
     <DllImport("user32.dll", SetLastError:=True, EntryPoint:="GetCursorInfo")> Private Shared Function GetCursorInfoNative(ByRef pci As CURSORINFO) As Boolean : End Function
     <DllImport("user32.dll", SetLastError:=True, EntryPoint:="GetIconInfo")> Private Shared Function GetIconInfoNative(hIcon As IntPtr, ByRef piconinfo As ICONINFO) As Boolean : End Function
+    <DllImport("gdi32.dll")> Private Shared Function DeleteObject(hObject As IntPtr) As Boolean : End Function
 
     <StructLayout(LayoutKind.Sequential)>
     Private Structure CURSORINFO
@@ -740,16 +741,17 @@ Partial Public Class Form1
             Using br As New System.IO.BinaryReader(ms, Encoding.Unicode, True)
                 ' Header: uint count
                 Dim count As Integer = CInt(br.ReadUInt32())
-                ' Descriptor stride 716 bytes; name read at offset 76, 520 bytes
-                Dim descSize As Integer = 716
+                ' Descriptor stride 592 bytes (72 bytes of fields, then the name); name read at
+                ' offset 72, 520 bytes
+                Dim descSize As Integer = 592
                 For i As Integer = 0 To count - 1
-                    ' Example: record i = 1 starts at 4 + 716 = 720, and its name is read from
-                    ' 796.
+                    ' Example: record i = 1 starts at 4 + 592 = 596, and its name is read from
+                    ' 668.
                     Dim baseOffset As Integer = 4 + (i * descSize)
                     ' A record that would run past the end of the stream stops the loop, so a
                     ' truncated stream gives only its complete records.
-                    If baseOffset + 76 + 520 > ms.Length Then Exit For
-                    ms.Position = baseOffset + 76
+                    If baseOffset + 72 + 520 > ms.Length Then Exit For
+                    ms.Position = baseOffset + 72
                     Dim chars() As Char = br.ReadChars(260) ' 260 UTF-16 chars
                     ' Padding NULs after the name are removed.
                     Dim name As String = New String(chars).TrimEnd(ChrW(0))
@@ -767,12 +769,12 @@ Partial Public Class Form1
             ' Reader errors are swallowed and the names read so far are returned.
             Using br As New System.IO.BinaryReader(ms, Encoding.ASCII, True)
                 Dim count As Integer = CInt(br.ReadUInt32())
-                ' Descriptor stride 700 bytes; name read at offset 260, 260 bytes (ANSI)
-                Dim descSize As Integer = 700
+                ' Descriptor stride 332 bytes; name read at offset 72, 260 bytes (ANSI)
+                Dim descSize As Integer = 332
                 For i As Integer = 0 To count - 1
                     Dim baseOffset As Integer = 4 + (i * descSize)
-                    If baseOffset + 260 + 260 > ms.Length Then Exit For
-                    ms.Position = baseOffset + 260
+                    If baseOffset + 72 + 260 > ms.Length Then Exit For
+                    ms.Position = baseOffset + 72
                     Dim raw() As Byte = br.ReadBytes(260)
                     ' Encoding.ASCII turns bytes above 127 into "?". Trailing NULs and spaces are
                     ' removed.
@@ -820,11 +822,17 @@ Partial Public Class Form1
         ' The Palette property returns a copy, so the edited palette has to be assigned back.
         new8bppBitmap.Palette = grayscale
 
-        'Using new 8bppIndexed Bitmap as Graphics object...
-        Using g As Graphics = Graphics.FromImage(new8bppBitmap)
-            'Draw original bitmap onto new 8bppIndexed.
-            g.DrawImage(bmp, New Rectangle(0, 0, bmp.Width, bmp.Height))
-        End Using
+        'An indexed bitmap takes no Graphics, so each pixel's gray level is written as its palette index.
+        Dim data = new8bppBitmap.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), Imaging.ImageLockMode.WriteOnly, Imaging.PixelFormat.Format8bppIndexed)
+        Dim row(data.Stride - 1) As Byte
+        For y As Integer = 0 To bmp.Height - 1
+            For x As Integer = 0 To bmp.Width - 1
+                Dim p = bmp.GetPixel(x, y)
+                row(x) = CByte((p.R * 299 + p.G * 587 + p.B * 114) \ 1000)
+            Next
+            Marshal.Copy(row, 0, data.Scan0 + y * data.Stride, data.Stride)
+        Next
+        new8bppBitmap.UnlockBits(data)
 
         Return new8bppBitmap
     End Function
@@ -1819,7 +1827,7 @@ Partial Public Class Form1
         Return PostToRelayAsync(url, content)
     End Function
 
-    Private Function SendTotalFileCountAsync(sessionKey As String, totalFiles As Integer, totalFileSize As Integer, token As CancellationToken, toReceiver As Boolean) As Task(Of Boolean)
+    Private Function SendTotalFileCountAsync(sessionKey As String, totalFiles As Integer, totalFileSize As Long, token As CancellationToken, toReceiver As Boolean) As Task(Of Boolean)
         Return PostToRelayAsync(ClipboardUrl("fileCount", sessionKey, toReceiver) & $"&totalFiles={totalFiles}&totalFileSize={totalFileSize}", New StringContent(""))
     End Function
 

@@ -127,10 +127,12 @@ Public Module InstallSecurity
         Dim userProfile As String = Path.GetFullPath(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)).TrimEnd(Path.DirectorySeparatorChar)
         Dim tempFolder As String = Path.GetFullPath(Path.GetTempPath()).TrimEnd(Path.DirectorySeparatorChar)
 
-        Return full.StartsWith(localAppData, StringComparison.OrdinalIgnoreCase) _
-            OrElse full.StartsWith(appData, StringComparison.OrdinalIgnoreCase) _
-            OrElse full.StartsWith(userProfile, StringComparison.OrdinalIgnoreCase) _
-            OrElse full.StartsWith(tempFolder, StringComparison.OrdinalIgnoreCase)
+        ' The separator after each side keeps a sibling such as C:\Users\Ann2 from matching C:\Users\Ann.
+        Dim sep As Char = Path.DirectorySeparatorChar
+        Return (full & sep).StartsWith(localAppData & sep, StringComparison.OrdinalIgnoreCase) _
+            OrElse (full & sep).StartsWith(appData & sep, StringComparison.OrdinalIgnoreCase) _
+            OrElse (full & sep).StartsWith(userProfile & sep, StringComparison.OrdinalIgnoreCase) _
+            OrElse (full & sep).StartsWith(tempFolder & sep, StringComparison.OrdinalIgnoreCase)
     End Function
 
 End Module

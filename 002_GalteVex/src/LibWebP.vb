@@ -157,9 +157,12 @@ Module LibWebP
        ByVal preset As WebPPreset, ByVal quality As Single, ByVal version As Integer) As Integer
     End Function
 
-    <DllImport(WEBP_DLL, CallingConvention:=CallingConvention.Cdecl)>
+    ' The library's header defines this one inline (it exports only the Internal entry point),
+    ' with the encoder ABI version of the libwebp 1.x headers.
+    Private Const WEBP_ENCODER_ABI_VERSION As Integer = &H20F
     Public Function WebPConfigPreset(ByRef config As WebPConfig,
        ByVal preset As WebPPreset, ByVal quality As Single) As Integer
+        Return WebPConfigInitInternal(config, preset, quality, WEBP_ENCODER_ABI_VERSION)
     End Function
 
     <DllImport(WEBP_DLL, CallingConvention:=CallingConvention.Cdecl)>

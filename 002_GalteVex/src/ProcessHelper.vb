@@ -10,6 +10,8 @@ Public Class ProcessHelper
             Try
                 ' Check if this process belongs to the specified user
                 Dim owner = GetProcessOwner(proc)
+                ' With no domain given, only the user part of DOMAIN\Username is compared.
+                If String.IsNullOrEmpty(domain) AndAlso owner IsNot Nothing Then owner = owner.Substring(owner.IndexOf("\"c) + 1)
                 Dim fullUserName = If(String.IsNullOrEmpty(domain), username, $"{domain}\{username}")
                 AppendDebugMessage("ProcessHelper: " & fullUserName)
                 ' Compare with full username in DOMAIN\Username format

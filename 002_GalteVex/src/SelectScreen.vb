@@ -44,6 +44,13 @@ Public Class SelectScreen
 
     Private Sub SelectScreen_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         Try
+            ' The controls and the thumbnails go with the dialog.
+            For Each pb In pictureBoxes
+                pb.Image?.Dispose()
+            Next
+            For Each c In Controls.Cast(Of Control)().ToArray()
+                c.Dispose()
+            Next
             Controls.Clear()
             pictureBoxes.Clear()
             selectedPictureBoxIndex = -1
@@ -81,6 +88,7 @@ Public Class SelectScreen
                 Dim thumbnail As Bitmap = CaptureScreenImage(screen)
                 Dim pictureBox As New PictureBox()
                 Dim resizedThumbnail As Bitmap = ResizeImage(thumbnail, thumbnailWidth, thumbnailHeight)
+                thumbnail.Dispose()
                 pictureBox.Image = resizedThumbnail
                 pictureBox.SizeMode = PictureBoxSizeMode.StretchImage
                 pictureBox.Size = New Size(thumbnailWidth, thumbnailHeight)

@@ -54,7 +54,7 @@ Public Class VisualEffectsManager
     End Sub
 
     ''' <summary>
-    ''' Only bit &amp;H4 of byte 1 of UserPreferencesMask changes; every other bit is written
+    ''' Only bit &amp;H2 (menu animation) of byte 0 of UserPreferencesMask changes; every other bit is written
     ''' back as read. Returns the mask written, or Nothing if the key is missing or any step
     ''' throws. Nothing is broadcast here.
     ''' </summary>
@@ -67,11 +67,11 @@ Public Class VisualEffectsManager
             If key IsNot Nothing Then
                 Dim mask As Byte() = CType(key.GetValue("UserPreferencesMask"), Byte())
                 If enable Then
-                    ' With byte 1 = &H9A, Or &H4 gives &H9E, and And Not &H4 turns &H9E back
-                    ' into &H9A.
-                    mask(1) = mask(1) Or CType(&H4, Byte)
+                    ' With byte 0 = &H9C, Or &H2 gives &H9E, and And Not &H2 turns &H9E back
+                    ' into &H9C.
+                    mask(0) = mask(0) Or CType(&H2, Byte)
                 Else
-                    mask(1) = mask(1) And Not CType(&H4, Byte)
+                    mask(0) = mask(0) And Not CType(&H2, Byte)
                 End If
                 key.SetValue("UserPreferencesMask", mask)
                 result = mask
@@ -85,7 +85,7 @@ Public Class VisualEffectsManager
 
     ''' <summary>
     ''' Both flags live in byte 1 and go back in one SetValue. With &amp;H00, enabling both
-    ''' gives &amp;H28.
+    ''' gives &amp;H0A.
     ''' </summary>
     Public Function SetFadeSlideToolTipsAndMenuFade(enableToolTips As Boolean, enableMenuFade As Boolean) As Byte()
         Dim result As Byte() = Nothing
@@ -100,9 +100,9 @@ Public Class VisualEffectsManager
                     userPreferencesMask(1) = userPreferencesMask(1) And Not &H8 ' Disable tooltip fade
                 End If
                 If enableMenuFade Then
-                    userPreferencesMask(1) = userPreferencesMask(1) Or &H20 ' Enable menu fade
+                    userPreferencesMask(1) = userPreferencesMask(1) Or &H2 ' Enable menu fade
                 Else
-                    userPreferencesMask(1) = userPreferencesMask(1) And Not &H20 ' Disable menu fade
+                    userPreferencesMask(1) = userPreferencesMask(1) And Not &H2 ' Disable menu fade
                 End If
                 key.SetValue("UserPreferencesMask", userPreferencesMask)
                 result = userPreferencesMask
