@@ -331,6 +331,9 @@ Public Class MainAppTests
             CallMember(form, "linkLabel_Click", Nothing, EventArgs.Empty)
             Assert.That(visible("ALLOW_Button") AndAlso visible("sessionCODE") AndAlso Not visible("CONNECT_Button"), [Is].True)
             Assert.That(DirectCast(Member(form, "linkLabel"), Label).Text, [Is].EqualTo("Jeg vil fjernstyre en annen PC"))
+            ' Signing out from the sharing layout signs the user out too.
+            CallMember(form, "yourUserEmail_Click", Nothing, EventArgs.Empty)
+            Assert.That(form.userEmail, [Is].Empty)
         End Using
     End Sub
     ' Each compare method finds the one rectangle in which two frames differ, and nothing for

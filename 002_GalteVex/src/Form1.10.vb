@@ -784,7 +784,8 @@ Partial Public Class Form1
                     Try
                         ' Invoke throws InvalidOperationException when the form's handle is gone
                         ' or not yet created.
-                        Invoke(Sub() mouseOverlayForm.Visible = False)
+                        ' The overlay exists only once it has been shown (not on the controlling side).
+                        Invoke(Sub() If mouseOverlayForm IsNot Nothing Then mouseOverlayForm.Visible = False)
                     Catch exForm As InvalidOperationException
                         DebugLogger.AppendDebugMessage("InvalidOperationException when invoking mouseOverlayForm: " & exForm.Message)
                     End Try
