@@ -132,6 +132,20 @@ Public Class MainAppTests
         Using cut As New MemoryStream(frame.Take(20).ToArray())
             Assert.That(DirectCast(CallMember(form, "TryResyncToNextHeaderAsync", cut, CancellationToken.None, 1000), Task(Of Byte())).Result, [Is].Null)
         End Using
+        ' Stopped while it looks for the first header, the reader ends as cancelled, not as connected.
+        Using client As New Net.Http.HttpClient(), stopReading As New CancellationTokenSource()
+            form.Show()
+            FormType.GetField("sessionKeyValue", Flags).SetValue(form, "141421")
+            Dim connected As New TaskCompletionSource(Of Boolean)()
+            Dim reading = DirectCast(CallMember(form, "FetchImagesAsync", stopReading.Token, connected), Task)
+            WaitFor(Function() False, 1)
+            client.PostAsync($"http://127.0.0.1:{Port}/Assist_Relay.ashx?action=senderFrame&sessionKey=141421", New Net.Http.ByteArrayContent({1, 2, 3, 4, 5})).Wait()
+            WaitFor(Function() False, 1)
+            stopReading.Cancel()
+            Assert.That(WaitFor(Function() reading.IsCompleted, 15), [Is].True)
+            Assert.That(connected.Task.IsCanceled, [Is].True)
+        End Using
+        form.Dispose()
     End Sub
     ' Answers every password dialog that CheckPassword shows with the given text.
     Private Shared Function AnswerPasswordDialogs(password As String, counter As Action) As System.Windows.Forms.Timer
