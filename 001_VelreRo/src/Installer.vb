@@ -224,7 +224,7 @@ Module Installer
                     StopRunningAppIfAny(installDir)
 
                     ' --- Stop the service if it is running ---
-                    Dim serviceWasRestarted As Boolean = False
+                    Dim serviceWasStopped As Boolean = False
                     ' Service control is attempted only when elevated; in a non-elevated run the
                     ' service stays in whatever state it has.
                     If IsAdmin() Then
@@ -232,7 +232,7 @@ Module Installer
                         ' True only when the service was active and this call stopped it. A stop
                         ' that times out returns False, so the service is then not restarted
                         ' below.
-                        serviceWasRestarted = StopServiceIfRunning("Wellenia Assist", 15, Sub(msg) If splashForm IsNot Nothing Then splashForm.ReportStatus(msg))
+                        serviceWasStopped = StopServiceIfRunning("Wellenia Assist", 15, Sub(msg) If splashForm IsNot Nothing Then splashForm.ReportStatus(msg))
                         Threading.Thread.Sleep(1000)
                     End If
                     If splashForm IsNot Nothing Then splashForm.ReportStatus("Kopierer filer…")
@@ -260,7 +260,7 @@ Module Installer
                     End Try
 
                     ' Restart Windows service if it was stopped earlier
-                    If serviceWasRestarted AndAlso IsAdmin() Then
+                    If serviceWasStopped AndAlso IsAdmin() Then
                         ' Restarts only what this run stopped; a failure is reported but does not
                         ' fail the install.
                         If Not StartServiceIfInstalled("Wellenia Assist", 20, Sub(msg) If splashForm IsNot Nothing Then splashForm.ReportStatus(msg)) Then
@@ -1322,20 +1322,14 @@ Module Installer
         ' Look for any resource that ends with your zip; tweak the filename to match exactly.
         Dim found As String = names.FirstOrDefault(Function(n) n.EndsWith(".Assist.zip", StringComparison.OrdinalIgnoreCase) OrElse
                                                        n.EndsWith("Assist.zip", StringComparison.OrdinalIgnoreCase))
-        Try
-            ' Optional fallback: allow versioned names like Wellenia_Assist_1.7.0.23.zip
-            If found Is Nothing Then
-                found = names.FirstOrDefault(Function(n) n.EndsWith(".zip", StringComparison.OrdinalIgnoreCase))
-            End If
+        ' Optional fallback: allow versioned names like Wellenia_Assist_1.7.0.23.zip
+        If found Is Nothing Then
+            found = names.FirstOrDefault(Function(n) n.EndsWith(".zip", StringComparison.OrdinalIgnoreCase))
+        End If
 
-            If found Is Nothing Then
-                Throw New InvalidOperationException("Embedded Assist.zip not found. Resources: " & String.Join(", ", names))
-            End If
-        Catch ex As Exception
-            ' The not-found exception thrown above, with its resource listing, goes on to the
-            ' caller.
-            Throw
-        End Try
+        If found Is Nothing Then
+            Throw New InvalidOperationException("Embedded Assist.zip not found. Resources: " & String.Join(", ", names))
+        End If
 
         Return found
     End Function
