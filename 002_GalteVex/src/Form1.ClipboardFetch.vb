@@ -74,7 +74,7 @@ Partial Public Class Form1
 
                 ' ResponseHeadersRead returns once headers arrive. Otherwise the client would try
                 ' to buffer an event stream that never ends.
-                Using response = Await httpClientWithInfiniteTimeout2 _
+                Using response = Await httpClientClipboard _
                                      .SendAsync(request, HttpCompletionOption.ResponseHeadersRead) _
                                      .ConfigureAwait(False)
 

@@ -28,14 +28,12 @@ Partial Public Class Form1
     Inherits Form
 
     ''' <summary>
-    ''' These are Win32 values: GetSystemMetrics indexes, a window message and hit-test codes. They
+    ''' These are Win32 values: GetSystemMetrics indexes and a window message. They
     ''' must keep the Windows header numbers.
     ''' </summary>
     Public Const SM_CXVIRTUALSCREEN As Integer = 78
     Public Const SM_YVIRTUALSCREEN As Integer = 77
     Private Const WM_CANCELMODE As Integer = 31
-    Private Const HTLEFT As Integer = 10
-    Private Const HTTOPRIGHT As Integer = 14
     Private Const SM_CXSIZEFRAME As Integer = 32
 
     Private WithEvents copyTextIcon As PictureBox

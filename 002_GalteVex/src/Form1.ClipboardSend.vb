@@ -123,19 +123,19 @@ Partial Public Class Form1
                     htmlFragment = ExtractHtmlFragment(htmlText)
                     htmlFragment = StripHtmlDataUris(htmlFragment)
                 End If
-                Dim rtfText_Fixed As String = Nothing
+                Dim rtfWithoutPictures As String = Nothing
                 If Not [String].IsNullOrEmpty(rtfText) Then
-                    rtfText_Fixed = StripRtfPict(rtfText)
+                    rtfWithoutPictures = StripRtfPict(rtfText)
                 End If
 
                 ' Gets the unstripped RTF and HTML. Returns Nothing when there is no picture,
                 ' otherwise a pair of image bytes (Item1) and MIME type (Item2).
-                Dim bitmapAsWebp = Await EnsureWebPBytesAsync(ImageToPngBytes(If(pngImage, bmpImage)), "image/png", rtfText, htmlText, Form1.EarlyFlagResetMs)
+                Dim bitmapAsWebp = Await EnsureWebPBytesAsync(ImageToPngBytes(If(pngImage, bmpImage)), "image/png", rtfText, htmlText, 50)
                 pngImage?.Dispose()
                 bmpImage?.Dispose()
 
                 ' Determine if there's no text in any format, but we do have an image (bitmapAsWebp):
-                Dim emptyText As Boolean = [String].IsNullOrEmpty(unicodeText) AndAlso [String].IsNullOrEmpty(rtfText_Fixed) AndAlso [String].IsNullOrEmpty(htmlFragment)
+                Dim emptyText As Boolean = [String].IsNullOrEmpty(unicodeText) AndAlso [String].IsNullOrEmpty(rtfWithoutPictures) AndAlso [String].IsNullOrEmpty(htmlFragment)
                 ' Reached when stripping left RTF and HTML empty, there is no Unicode text and no
                 ' picture. unicodeText is empty here, so Base64 of zero bytes ("") goes out on the
                 ' plain path.
@@ -165,8 +165,8 @@ Partial Public Class Form1
                 If Not [String].IsNullOrEmpty(unicodeText) Then
                     jsonData("utf8Raw") = unicodeText
                 End If
-                If Not [String].IsNullOrEmpty(rtfText_Fixed) Then
-                    jsonData("rtfRaw") = rtfText_Fixed
+                If Not [String].IsNullOrEmpty(rtfWithoutPictures) Then
+                    jsonData("rtfRaw") = rtfWithoutPictures
                 End If
                 If Not [String].IsNullOrEmpty(htmlFragment) Then
                     jsonData("htmlRaw") = htmlFragment
@@ -183,22 +183,22 @@ Partial Public Class Form1
                 End If
 
                 ' 2) Compute the approximate payload size
-                Dim hasImage_byte As Boolean = (imgB64 IsNot Nothing)
+                Dim hasImageBase64 As Boolean = (imgB64 IsNot Nothing)
                 ' Rough size estimate: text counts as UTF-8 bytes, the image as its Base64 length,
                 ' plus 256 for JSON overhead. Example: 60,000 text bytes + 250,000 Base64 chars +
                 ' 256 = 310,256, which is over 300,000, so the image is split off.
                 Dim byteTotalSize = 0
                 byteTotalSize += If(unicodeText IsNot Nothing, Encoding.UTF8.GetByteCount(unicodeText), 0)
-                byteTotalSize += If(rtfText_Fixed IsNot Nothing, Encoding.UTF8.GetByteCount(rtfText_Fixed), 0)
+                byteTotalSize += If(rtfWithoutPictures IsNot Nothing, Encoding.UTF8.GetByteCount(rtfWithoutPictures), 0)
                 byteTotalSize += If(htmlFragment IsNot Nothing, Encoding.UTF8.GetByteCount(htmlFragment), 0)
-                byteTotalSize += If(hasImage_byte, imgB64.Length, 0)
+                byteTotalSize += If(hasImageBase64, imgB64.Length, 0)
 
                 ' Add overhead for base64 expansions and JSON structure
                 byteTotalSize += 256
 
                 ' 3) If the total is over ~300k and we have an image, strip out the image from JSON,
                 '    then send the image alone as raw bytes (octet-stream).
-                If hasImage_byte AndAlso byteTotalSize > 300000 Then
+                If hasImageBase64 AndAlso byteTotalSize > 300000 Then
                     ' The image endpoint takes raw bytes, so the Base64 is decoded back. The image
                     ' is sent before the text JSON.
                     Dim rawImg As Byte() = Convert.FromBase64String(imgB64)
@@ -217,7 +217,7 @@ Partial Public Class Form1
                     Await SendClipboardImageAsync(rawImg, sendUrl, "image/webp")
 
                     ' Disable the boolean so we do not embed image in JSON anymore
-                    hasImage_byte = False
+                    hasImageBase64 = False
                 End If
 
                 ' 4) Serialize the (potentially text-only) dictionary into JSON, Base64-encode
@@ -319,7 +319,7 @@ Partial Public Class Form1
                 ' This branch reads the image again, so the copies made above are not needed.
                 pngImage?.Dispose()
                 bmpImage?.Dispose()
-                Dim item_l As Byte() = Nothing
+                Dim webpImage As Byte() = Nothing
                 Try
                     Dim img As Image = Nothing
 
@@ -332,18 +332,18 @@ Partial Public Class Form1
 
                     If img IsNot Nothing Then
                         ' DirectCast throws if the clipboard image is not a Bitmap. The Catch
-                        ' below then leaves item_l as Nothing, and nothing is sent.
-                        item_l = Await ToWebPAsync(DirectCast(img, Bitmap), EarlyFlagResetMs)
+                        ' below then leaves webpImage as Nothing, and nothing is sent.
+                        webpImage = Await ToWebPAsync(DirectCast(img, Bitmap), 50)
                         img.Dispose()
                     End If
                 Catch ex As Exception
                     DebugLogger.AppendDebugMessage("CheckReceiverClipboardForChanges (image): " & ex.Message)
                 End Try
 
-                If item_l IsNot Nothing Then
+                If webpImage IsNot Nothing Then
                     ' Same 5 MiB limit, checked here against the encoded WebP bytes.
-                    If item_l.Length > 5242880 Then
-                        DebugLogger.AppendDebugMessage($"Clipboard image too large to transfer {item_l.Length}")
+                    If webpImage.Length > 5242880 Then
+                        DebugLogger.AppendDebugMessage($"Clipboard image too large to transfer {webpImage.Length}")
                         MessageBox.Show(Me, "Bildet er for stort til å overføres. Maksimum størrelse er 5Mb (komprimert).", "Wellenia Assist", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Return ""
                     End If
@@ -353,7 +353,7 @@ Partial Public Class Form1
                         sendUrl = $"{Form1.URL_Config}/Assist_Clipboard.ashx?sessionKey={sessionKey}&action=clipboardImageReceiver&token={Form1.PK}"
                     End If
 
-                    Await SendClipboardImageAsync(item_l, sendUrl, "image/webp")
+                    Await SendClipboardImageAsync(webpImage, sendUrl, "image/webp")
                 End If
 
             End If

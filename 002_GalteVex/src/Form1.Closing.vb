@@ -30,7 +30,7 @@ Partial Public Class Form1
             End Try
 
             ' === CLEANUP CLIPBOARD HANDLER ===
-            Invoke(AddressOf ka_ClipboardHandler)
+            Invoke(AddressOf StopClipboardTimer)
 
             DebugLogger.AppendDebugMessage("APP CLOSING")
 
@@ -90,7 +90,7 @@ Partial Public Class Form1
 
                 ' Marshalled with Invoke because the code after the ConfigureAwait(False) await
                 ' may be on a thread-pool thread.
-                Invoke(AddressOf ka_EndDravozo)
+                Invoke(AddressOf StopSessionTimers)
 
             Else
                 If originalMenuSettings IsNot Nothing Then
@@ -101,7 +101,7 @@ Partial Public Class Form1
                     key.Close()
                 End If
 
-                If Volatile.Read(isShowWindowContenDragging) Then
+                If Volatile.Read(isShowWindowContentsWhileDragging) Then
                     ' Restore window content display during drag operations
                     visualEffectsManager.EnableShowWindowContentsWhileDragging(True)
                 End If
@@ -199,10 +199,10 @@ Partial Public Class Form1
 
             DebugLogger.AppendDebugMessage("CONNECTION CLOSING")
 
-            Invoke(AddressOf ka_DisconnectedDravozo)
+            Invoke(AddressOf ShowDisconnectedLayout)
 
             ' Once cancelAllTasks is 1, later calls still reset the checkboxes and run
-            ' ka_DisconnectedDravozo, then stop here. The Finally still clears the guard flag.
+            ' ShowDisconnectedLayout, then stop here. The Finally still clears the guard flag.
             If Volatile.Read(cancelAllTasks) = 1 Then
                 Return
             End If

@@ -171,13 +171,13 @@ Partial Public Class Form1
                             Dim yy As Integer = BitConverter.ToInt16(frameData, 4)
                             Dim ww As Integer = BitConverter.ToInt16(frameData, 6)
                             Dim hh As Integer = BitConverter.ToInt16(frameData, 8)
-                            ' The source point is read only when the frame is at least HTTOPRIGHT
-                            ' bytes long; otherwise it stays 0,0 and hs is False.
-                            Dim hasSrc As Boolean = (frameData.Length >= HTTOPRIGHT)
-                            Dim sxv As Integer = 0, syv As Integer = 0
+                            ' The source point is read only when the frame is at least 14 bytes
+                            ' long; otherwise it stays 0,0 and hasSrc is False.
+                            Dim hasSrc As Boolean = (frameData.Length >= 14)
+                            Dim srcX As Integer = 0, srcY As Integer = 0
                             If hasSrc Then
-                                sxv = BitConverter.ToInt16(frameData, HTLEFT)
-                                syv = BitConverter.ToInt16(frameData, 12)
+                                srcX = BitConverter.ToInt16(frameData, 10)
+                                srcY = BitConverter.ToInt16(frameData, 12)
                             End If
 
                             ' Marshal to UI thread and return immediately (no base64, no buffers kept)
@@ -189,12 +189,7 @@ Partial Public Class Form1
                                         ' Dropping image deltas in Web drag
                                         Return
                                     End If
-                                    Dim gx As Integer = xx, gy As Integer = yy, gw As Integer = ww, gh As Integer = hh
-                                    Dim hs As Boolean = hasSrc
-                                    Dim fsx As Integer = sxv, fsy As Integer = syv
-                                    Dim winT As Integer = 1
-
-                                    GhostShowAt(gx, gy, winT, fsx, fsy, hs)
+                                    GhostShowAt(xx, yy, 1, srcX, srcY, hasSrc)
                                 End Sub))
 
                             SafeReturnBuffer(frameData)

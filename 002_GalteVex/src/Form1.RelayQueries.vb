@@ -104,7 +104,7 @@ Partial Public Class Form1
     End Function
 
 
-    Private Async Sub InitializeAsync(shash As String, sUniqueID As String)
+    Private Async Sub InitializePermanentIDAsync(shash As String, sUniqueID As String)
         Try
             Dim uniqueID = Await CheckUniqueID(shash, sUniqueID, "0")
             ' Nothing (no answer) or "000000" (refused): the ID is neither shown nor used.
@@ -116,11 +116,11 @@ Partial Public Class Form1
             End If
             SendAssistID(sUniqueID)
         Catch ex As Exception
-            DebugLogger.AppendDebugMessage($"InitializeAsync: {ex.Message}")
+            DebugLogger.AppendDebugMessage($"InitializePermanentIDAsync: {ex.Message}")
         End Try
     End Sub
 
-    Private Async Sub InitializeAsync2()
+    Private Async Sub GenerateSessionCodeAsync()
         Try
             Dim sUniqueID = Await CheckUniqueID(UniqueIDGenerator.GetUniqueHardwareHash(), getRandom(), "1")
             If Not String.IsNullOrEmpty(sUniqueID) AndAlso sUniqueID <> "000000" Then
@@ -132,11 +132,11 @@ Partial Public Class Form1
                 End If
                 DebugLogger.AppendDebugMessage($"New Session ID Generated: {sUniqueID}")
 
-                ShowInfoMessage2($"{sUniqueID} oppgis i Wellenia Assist på PC som skal fjernstyres.")
+                ShowInfoNote($"{sUniqueID} oppgis i Wellenia Assist på PC som skal fjernstyres.")
             End If
 
         Catch ex As Exception
-            DebugLogger.AppendDebugMessage($"InitializeAsync2: {ex.Message}")
+            DebugLogger.AppendDebugMessage($"GenerateSessionCodeAsync: {ex.Message}")
         End Try
     End Sub
 

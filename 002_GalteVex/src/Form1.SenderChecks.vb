@@ -10,49 +10,49 @@ Partial Public Class Form1
     ''' </summary>
     Private Async Function CheckPassword() As Task(Of Boolean)
 
-        Dim MeetingStarted As Stopwatch = New Stopwatch()
-        MeetingStarted.Start()
+        Dim waitStopwatch As Stopwatch = New Stopwatch()
+        waitStopwatch.Start()
 
-        Dim Meet As Boolean = False
-        Dim Meetingstr As String = $"{URL_Config}/Assist_Relay.ashx"
+        Dim senderConnected As Boolean = False
+        Dim relayUrl As String = $"{URL_Config}/Assist_Relay.ashx"
 
-        Dim LoginPassword1 As LoginForm1 = New LoginForm1
-        LoginPassword1.StartPosition = FormStartPosition.Manual
+        Dim passwordForm As LoginForm1 = New LoginForm1
+        passwordForm.StartPosition = FormStartPosition.Manual
 
         Try
 
             Do
 
-                Meet = Await ClientStatusChecker.IsSenderClientConnectedAsync(sessionKeyValue, Meetingstr)
+                senderConnected = Await ClientStatusChecker.IsSenderClientConnectedAsync(sessionKeyValue, relayUrl)
                 ' The remote is checked first and the timeout tested after, so with 1 s waits
                 ' there are about six checks before giving up at 5000 ms.
-                If Meet OrElse MeetingStarted.ElapsedMilliseconds >= 5000 Then Exit Do
+                If senderConnected OrElse waitStopwatch.ElapsedMilliseconds >= 5000 Then Exit Do
                 Await Task.Delay(1000)
 
             Loop
 
-            MeetingStarted.Stop()
+            waitStopwatch.Stop()
 
         Catch ex As Exception
             DebugLogger.AppendDebugMessage($"CheckPassword: {ex.Message}")
             ' The form has not been shown yet, so it is disposed here; the later Finally does not
             ' cover this path.
-            If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
+            If Not passwordForm.IsDisposed Then passwordForm.Dispose() ' Close login form
             Return False
         End Try
 
-        If Not Meet Then
+        If Not senderConnected Then
             GoTo E2
         End If
 
-        Dim Check As Boolean = Await ClientStatusChecker.IsSenderPasswordRequired(sessionKeyValue, Meetingstr)
+        Dim passwordRequired As Boolean = Await ClientStatusChecker.IsSenderPasswordRequired(sessionKeyValue, relayUrl)
 
-        If Not Check Then
-            If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
+        If Not passwordRequired Then
+            If Not passwordForm.IsDisposed Then passwordForm.Dispose() ' Close login form
             Return True
         End If
 
-        LoginPassword1.Owner = Me ' Set the owner form
+        passwordForm.Owner = Me ' Set the owner form
         Dim centerPoint = Me.Location
         ' Example: a form at (100, 50) sized 800×600 gives the point (500, 350), so the dialog
         ' goes to (500, 250).
@@ -61,7 +61,7 @@ Partial Public Class Form1
         ' Ensure loginForm1's top-left is never off-screen.
         Dim x = Math.Max(0, centerPoint.X) ' Ensure x is not less than 0
         Dim y = Math.Max(0, centerPoint.Y - 100) ' Ensure y is not less than 0
-        LoginPassword1.Location = New Point(x, y)
+        passwordForm.Location = New Point(x, y)
 
         Dim isPasswordVerified As Boolean = False
 
@@ -74,22 +74,22 @@ Partial Public Class Form1
                     Return False
                 End If
 
-                Select Case LoginPassword1.ShowDialog()
+                Select Case passwordForm.ShowDialog()
 
                     Case DialogResult.OK
 
-                        Dim socketPassword As String = LoginPassword1.Password1.Text
+                        Dim socketPassword As String = passwordForm.Password1.Text
                         socketPassword = EncryptionHelper.EncryptStringLOCAL(socketPassword)
 
                         ' A blank result shows the error again but is not counted as an attempt.
                         If String.IsNullOrWhiteSpace(socketPassword) Then
-                            LoginPassword1.Label1.Text = "Passordet er ikke korrekt. Forsøk igjen."
-                            LoginPassword1.Label1.ForeColor = System.Drawing.Color.Red
-                            LoginPassword1.Password1.Focus()
+                            passwordForm.Label1.Text = "Passordet er ikke korrekt. Forsøk igjen."
+                            passwordForm.Label1.ForeColor = System.Drawing.Color.Red
+                            passwordForm.Password1.Focus()
                             Continue Do
                         Else
                             ' Verify password here
-                            Dim isVerified = Await VerifyPass(Meetingstr, sessionKeyValue, socketPassword, "CheckPassword")
+                            Dim isVerified = Await VerifyPass(relayUrl, sessionKeyValue, socketPassword, "CheckPassword")
 
                             If isVerified Then
                                 ' Password is correct
@@ -98,9 +98,9 @@ Partial Public Class Form1
                                 Exit Do
                             Else
                                 ' Password is incorrect, show error message
-                                LoginPassword1.Label1.Text = "Passordet er ikke korrekt. Forsøk igjen."
-                                LoginPassword1.Label1.ForeColor = System.Drawing.Color.Red
-                                LoginPassword1.Password1.Focus()
+                                passwordForm.Label1.Text = "Passordet er ikke korrekt. Forsøk igjen."
+                                passwordForm.Label1.ForeColor = System.Drawing.Color.Red
+                                passwordForm.Password1.Focus()
                                 attemptCount += 1
                                 lastAttemptTime = DateTime.Now
                             End If
@@ -118,13 +118,13 @@ Partial Public Class Form1
             DebugLogger.AppendDebugMessage($"CheckPassword: {ex.Message}")
             Return False
         Finally
-            If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
+            If Not passwordForm.IsDisposed Then passwordForm.Dispose() ' Close login form
         End Try
 
         Return True
 
 E2:     DebugLogger.AppendDebugMessage("Sender is not connected!")
-        If Not LoginPassword1.IsDisposed Then LoginPassword1.Dispose() ' Close login form
+        If Not passwordForm.IsDisposed Then passwordForm.Dispose() ' Close login form
         Return False
 
     End Function

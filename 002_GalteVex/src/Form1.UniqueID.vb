@@ -40,7 +40,7 @@ Partial Public Class Form1
             ' Exceptions are caught here because an Async Sub cannot pass them to its caller.
             uniqueIDtemp = Await CheckUniqueID(shash, UniqueID, "0")
         Catch ex As Exception
-            DebugLogger.AppendDebugMessage($"InitializeAsync2: {ex.Message}")
+            DebugLogger.AppendDebugMessage($"InitializeAsync5: {ex.Message}")
         End Try
 
     End Sub
@@ -52,12 +52,12 @@ Partial Public Class Form1
     Private Async Function CheckUniqueID(shash As String, sUniqueID As String, sIsTemp As String) As Task(Of String)
 
         ' Mark in-progress
-        If Volatile.Read(inCheckUinqueID) Then
+        If Volatile.Read(inCheckUniqueID) Then
             DebugLogger.AppendDebugMessage($"CheckUniqueID Reentrant")
             Return Nothing
         End If
 
-        Volatile.Write(inCheckUinqueID, True)
+        Volatile.Write(inCheckUniqueID, True)
 
         ' A fresh session secret is stored before the URL is built, so the request carries the new
         ' GUID; with "0" the current one is sent again.
@@ -110,7 +110,7 @@ Partial Public Class Form1
             End Try
 
         Finally
-            Volatile.Write(inCheckUinqueID, False)
+            Volatile.Write(inCheckUniqueID, False)
             cts.Dispose()
         End Try
 

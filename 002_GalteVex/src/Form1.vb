@@ -39,7 +39,7 @@ Partial Public Class Form1
     Private httpClient As New HttpClient()
     Private HttpClientMouse As New HttpClient()
     Private httpClientReceiver As New HttpClient() With {.Timeout = Timeout.InfiniteTimeSpan}
-    Private httpClientWithInfiniteTimeout2 As New HttpClient() With {.Timeout = Timeout.InfiniteTimeSpan}
+    Private httpClientClipboard As New HttpClient() With {.Timeout = Timeout.InfiniteTimeSpan}
     Private receiveThread As Thread
     Private cursorReceiveThread As Thread
     Private clipboardReceiveTask As Task
@@ -63,7 +63,7 @@ Partial Public Class Form1
     Private connectionSuccessful As Boolean
     Private initialConnection As Boolean
     Private inConnectionReceiveCLOSE As Boolean
-    Private inCheckUinqueID As Boolean
+    Private inCheckUniqueID As Boolean
     Private isSenderAdmin As Boolean
     Private isReceiverClipBoard As Boolean
     Private isFileCopyingCancelled As Boolean
@@ -84,7 +84,7 @@ Partial Public Class Form1
     ' ---------------- Desktop effects and clipboard state ----------------
     Private visualEffectsManager As New VisualEffectsManager()
     Private originalMenuSettings As Byte()
-    Private isShowWindowContenDragging As Boolean
+    Private isShowWindowContentsWhileDragging As Boolean
     Private ignoreClipboardChange As Boolean
     Private script_old_clipboard As String
     Private lastOpenAppTitle As String = ""
@@ -338,16 +338,16 @@ Partial Public Class Form1
                 ' The first format that yields bytes wins. DIB bytes are hashed raw, while the
                 ' Bitmap path hashes PNG, so the same picture can give different hashes depending
                 ' on which format answered.
-                Dim v5 = GetClipboardDibBytes(data, "DeviceIndependentBitmap")
-                If v5 IsNot Nothing AndAlso v5.Length > 0 Then
-                    imgHash = ComputeSHA256Hash(v5)
+                Dim dib = GetClipboardDibBytes(data, "DeviceIndependentBitmap")
+                If dib IsNot Nothing AndAlso dib.Length > 0 Then
+                    imgHash = ComputeSHA256Hash(dib)
                     Return True
                 End If
             End If
             If data.GetDataPresent("DeviceIndependentBitmapV5", True) Then
-                Dim v5b = GetClipboardDibBytes(data, "DeviceIndependentBitmapV5")
-                If v5b IsNot Nothing AndAlso v5b.Length > 0 Then
-                    imgHash = ComputeSHA256Hash(v5b)
+                Dim dibV5 = GetClipboardDibBytes(data, "DeviceIndependentBitmapV5")
+                If dibV5 IsNot Nothing AndAlso dibV5.Length > 0 Then
+                    imgHash = ComputeSHA256Hash(dibV5)
                     Return True
                 End If
             End If
@@ -658,22 +658,22 @@ Partial Public Class Form1
             Dim apt = Thread.CurrentThread.GetApartmentState()
             DebugLogger.AppendDebugMessage("Clipboard formats dump (APT=" & apt.ToString() & ")")
 
-            Dim crn As IDataObject = Nothing
+            Dim dataObject As IDataObject = Nothing
             Try
-                crn = Clipboard.GetDataObject()
+                dataObject = Clipboard.GetDataObject()
             Catch ex As Exception
                 DebugLogger.AppendDebugMessage("GetDataObject failed: " & ex.Message)
                 Return
             End Try
 
-            If crn Is Nothing Then
+            If dataObject Is Nothing Then
                 DebugLogger.AppendDebugMessage("No IDataObject on clipboard")
                 Return
             End If
 
             ' True also lists formats the data object can convert to, not just the ones stored
             ' natively.
-            Dim formats = crn.GetFormats(True)
+            Dim formats = dataObject.GetFormats(True)
             If formats Is Nothing OrElse formats.Length = 0 Then
                 DebugLogger.AppendDebugMessage("No formats reported")
             Else
@@ -692,15 +692,15 @@ Partial Public Class Form1
         Try
             ' Unlike the image path, a non-STA thread returns False here without logging.
             If Thread.CurrentThread.GetApartmentState() <> ApartmentState.STA Then Return False
-            Dim crn As IDataObject = Clipboard.GetDataObject()
-            If crn Is Nothing Then Return False
+            Dim dataObject As IDataObject = Clipboard.GetDataObject()
+            If dataObject Is Nothing Then Return False
 
             Dim entries As New List(Of String)
 
             ' Prefer FGDW (UTF-16)
             Try
-                If crn.GetDataPresent("FileGroupDescriptorW", True) Then
-                    Dim ms = TryCast(crn.GetData("FileGroupDescriptorW"), System.IO.Stream)
+                If dataObject.GetDataPresent("FileGroupDescriptorW", True) Then
+                    Dim ms = TryCast(dataObject.GetData("FileGroupDescriptorW"), System.IO.Stream)
                     If ms IsNot Nothing Then entries.AddRange(ParseFileGroupDescriptorW(ms))
                 End If
             Catch ex As Exception
@@ -710,8 +710,8 @@ Partial Public Class Form1
             ' Fallback FGDA (legacy ANSI)
             If entries.Count = 0 Then
                 Try
-                    If crn.GetDataPresent("FileGroupDescriptor", True) Then
-                        Dim ms = TryCast(crn.GetData("FileGroupDescriptor"), System.IO.Stream)
+                    If dataObject.GetDataPresent("FileGroupDescriptor", True) Then
+                        Dim ms = TryCast(dataObject.GetData("FileGroupDescriptor"), System.IO.Stream)
                         If ms IsNot Nothing Then entries.AddRange(ParseFileGroupDescriptorA(ms))
                     End If
                 Catch ex As Exception
@@ -858,7 +858,7 @@ Partial Public Class Form1
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             Dim hash = UniqueIDGenerator.GetUniqueHardwareHash()
-            InitializeAsync(hash, PermanentIDFromHash(hash))
+            InitializePermanentIDAsync(hash, PermanentIDFromHash(hash))
             InitializeScreenCapture(Volatile.Read(GlobalVars.selectedScreenIndex))
             Volatile.Write(sharedClipboard, 1)
             clipboardTimer.Start()
@@ -903,7 +903,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub generateCodeIcon_Click(sender As Object, e As EventArgs) Handles generateCodeIcon.Click
-        InitializeAsync2()
+        GenerateSessionCodeAsync()
     End Sub
 
     ' After a sign-in: take the user from the sign-in dialog and show the remote-control layout.
@@ -931,7 +931,7 @@ Partial Public Class Form1
         generateCodeIcon.Visible = True
 
         linkLabel.Text = "Jeg trenger assistanse"
-        If sessionText.Text = "" Then InitializeAsync2()
+        If sessionText.Text = "" Then GenerateSessionCodeAsync()
         CONNECT_Button.Focus()
     End Sub
 
@@ -948,9 +948,9 @@ Partial Public Class Form1
     End Sub
 
     ' A note under the controls that does not stop the user.
-    Private Sub ShowInfoMessage2(message As String)
+    Private Sub ShowInfoNote(message As String)
         If InvokeRequired Then
-            BeginInvoke(New Action(Sub() ShowInfoMessage2(message)))
+            BeginInvoke(New Action(Sub() ShowInfoNote(message)))
             Return
         End If
         lblInfo.Text = message
@@ -1183,7 +1183,7 @@ Partial Public Class Form1
         bandwidthTimer.Stop()
     End Sub
 
-    Private Sub ka_DisconnectedDravozo()
+    Private Sub ShowDisconnectedLayout()
         If CONNECT_Button.Text <> "Fjernstyr" Then SendReceiverClose()
         CONNECT_Button.Text = "Fjernstyr"
         linkLabel.Enabled = True
@@ -1194,13 +1194,13 @@ Partial Public Class Form1
         ClientSize = New Size(420, pictureBox.Top)
     End Sub
 
-    Private Sub ka_EndDravozo()
+    Private Sub StopSessionTimers()
         EndClientDrag()
         PING_timer.Stop()
         bandwidthTimer.Stop()
     End Sub
 
-    Private Sub ka_ClipboardHandler()
+    Private Sub StopClipboardTimer()
         clipboardTimer.Stop()
     End Sub
 
@@ -1351,7 +1351,7 @@ Partial Public Class Form1
             visualEffectsManager.SetFadeSlideToolTipsAndMenuFade(False, False)
             visualEffectsManager.DisableVisualEffects()
             ' Without user32 (Mono) this query throws, and the dragging setting is left alone.
-            isShowWindowContenDragging = visualEffectsManager.IsShowWindowContentsWhileDraggingEnabled()
+            isShowWindowContentsWhileDragging = visualEffectsManager.IsShowWindowContentsWhileDraggingEnabled()
             visualEffectsManager.EnableShowWindowContentsWhileDragging(False)
         Catch ex As Exception
             DebugLogger.AppendDebugMessage("TurnDownVisualEffects: " & ex.Message)
