@@ -31,7 +31,7 @@ Public Class BitmapComparer
     Private diffMat As Emgu.CV.Mat = Nothing
     Private grayMat As Emgu.CV.Mat = Nothing
     ''' <summary>
-    ''' ResetBaseline, GetChangedRegionEMGU and GetChangedRegionEMGU2025 take this lock around all
+    ''' ResetBaseline, GetChangedRegionEMGU and GetChangedRegionEMGUAsync take this lock around all
     ''' Mat work. The helpers that resize or fill the Mats take no lock of their own, so call them
     ''' only while holding it.
     ''' </summary>
@@ -159,7 +159,7 @@ Public Class BitmapComparer
     ' Request a re-capture of the baseline (e.g., on client join/quality change/scale change).
     Public Sub ResetBaseline()
         ' Only lastMat is dropped; baselineReady keeps its value. GetChangedRegionEMGU then
-        ' rebuilds the baseline through its size check, and GetChangedRegionEMGU2025 through its
+        ' rebuilds the baseline through its size check, and GetChangedRegionEMGUAsync through its
         ' Nothing check. Both return the full frame next when returnFullOnFirst is True.
         SyncLock matLock
             If lastMat IsNot Nothing Then
@@ -682,7 +682,7 @@ Public Class BitmapComparer
     ''' baselineReady. It shares lastMat and currentMat with GetChangedRegionEMGU, so calling both
     ''' on one instance makes each compare against the other's last frame.
     ''' </summary>
-    Public Async Function GetChangedRegionEMGU2025(
+    Public Async Function GetChangedRegionEMGUAsync(
     currentBitmap As Bitmap,
     Optional skipBaselineUpdate As Boolean = False,
     Optional returnFullOnFirst As Boolean = True,
@@ -698,12 +698,12 @@ Public Class BitmapComparer
         If currentBitmap Is Nothing Then Return changedRect
 
         Dim width As Integer
-        Dim heigth As Integer
+        Dim height As Integer
         Try
             If currentBitmap Is Nothing Then Return Rectangle.Empty
             width = currentBitmap.Width
-            heigth = currentBitmap.Height
-            If width <= 0 OrElse heigth <= 0 Then
+            height = currentBitmap.Height
+            If width <= 0 OrElse height <= 0 Then
                 Return Rectangle.Empty
             End If
         Catch ex As Exception
@@ -868,7 +868,7 @@ Public Class BitmapComparer
 
         End Try
 
-    End Function 'GetChangedRegionEMGU2025
+    End Function 'GetChangedRegionEMGUAsync
 
 
     Public Async Function GetPreciseChangedRegionRectsEMGUX4(bitmap1 As Bitmap, bitmap2 As Bitmap) As Task(Of Rectangle)

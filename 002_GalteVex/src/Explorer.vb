@@ -932,10 +932,10 @@ Public Class Explorer
     }
 
         ' These labels name the checks that failed and appear only in the prompt.
-        Dim notTrused As String = ""
+        Dim notTrusted As String = ""
         Dim noSignature As String = ""
         If Not IsInTrustedFolder(filePath) Then
-            notTrused = " (ikke systemmappe) "
+            notTrusted = " (ikke systemmappe) "
         End If
         If Not IsFileSignedAndValid(filePath) Then
             noSignature = " (ugyldig sertifikat) "
@@ -945,7 +945,7 @@ Public Class Explorer
         If executableExtensions.Contains(fileExtension) And (Not IsInTrustedFolder(filePath) Or Not IsFileSignedAndValid(filePath)) Then
             ' And and Or don't short-circuit, so both checks ran again in the condition above
             ' whatever the extension, and each signature check may go online for revocation.
-            Dim result As DialogResult = MessageBox.Show($"Vil du starte {filePath}?" & notTrused & noSignature, "Wellenia Assist", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
+            Dim result As DialogResult = MessageBox.Show($"Vil du starte {filePath}?" & notTrusted & noSignature, "Wellenia Assist", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If result <> DialogResult.Yes Then
                 DebugLogger.AppendDebugMessage($"Execution of the file was canceled: {filePath}")
                 Exit Sub

@@ -341,12 +341,12 @@ Partial Public Class Form1
                                                             ' Detect Excel foreground (OpusApp window class) without enumerating windows.
                                                             Dim isExcelForeground As Boolean = False
                                                             Try
-                                                                Dim fg As IntPtr = GetForegroundWindow()
+                                                                Dim foregroundWindow As IntPtr = GetForegroundWindow()
                                                                 Dim cls As New StringBuilder(256)
                                                                 ' GetClassName returns 0 on failure or when there is
                                                                 ' no foreground window. isExcelForeground then stays
                                                                 ' False.
-                                                                If GetClassName(fg, cls, cls.Capacity) > 0 Then
+                                                                If GetClassName(foregroundWindow, cls, cls.Capacity) > 0 Then
                                                                     isExcelForeground = String.Equals(cls.ToString(), "OpusApp",
                                                                         StringComparison.OrdinalIgnoreCase)
                                                                 End If
@@ -427,9 +427,9 @@ Partial Public Class Form1
                                                 Using imgDoc
                                                     Dim imageMime As String
                                                     Dim imageBytes As Byte()
-                                                    Dim ir = imgDoc.RootElement
+                                                    Dim imageRoot = imgDoc.RootElement
                                                     Dim dataBase64 As JsonElement
-                                                    If ir.TryGetProperty("data", dataBase64) Then
+                                                    If imageRoot.TryGetProperty("data", dataBase64) Then
                                                         Dim theString As String = dataBase64.GetString()
                                                         If Not String.IsNullOrEmpty(theString) Then
                                                             imageMime = "image/png"
@@ -437,7 +437,7 @@ Partial Public Class Form1
                                                             ' Defaults to image/png when "mime" is missing or
                                                             ' blank. A non-string "mime" throws and is caught
                                                             ' below.
-                                                            If ir.TryGetProperty("mime", mimeEl) Then
+                                                            If imageRoot.TryGetProperty("mime", mimeEl) Then
                                                                 Dim m = mimeEl.GetString()
                                                                 If Not String.IsNullOrWhiteSpace(m) Then
                                                                     imageMime = m
@@ -569,21 +569,21 @@ Partial Public Class Form1
                                             ' Parse fileName and base64Size from sbData
                                             Dim fileReadyDoc As JsonDocument = JsonDocument.Parse(If(sbData IsNot Nothing, sbData.ToString(), "{}"))
                                             Using fileReadyDoc
-                                                Dim fr = fileReadyDoc.RootElement
+                                                Dim fileReadyRoot = fileReadyDoc.RootElement
                                                 ' With no event data "{}" is parsed. GetProperty
                                                 ' then throws, no stream is opened, and the
                                                 ' following chunks are dropped.
-                                                fileName = SanitizeFileName(fr.GetProperty("fileName").GetString())
-                                                base64Size = fr.GetProperty("base64Size").GetInt64()
+                                                fileName = SanitizeFileName(fileReadyRoot.GetProperty("fileName").GetString())
+                                                base64Size = fileReadyRoot.GetProperty("base64Size").GetInt64()
                                                 ' Kept only as the numerator of the chunk estimate
                                                 ' in the fileData handling.
                                                 processedBytes = base64Size
-                                                If fr.TryGetProperty("chunks", Nothing) Then
-                                                    totalChunksToTransfer = fr.GetProperty("chunks").GetInt32()
-                                                ElseIf fr.TryGetProperty("chunkBytes", Nothing) AndAlso fr.TryGetProperty("fileSize", Nothing) Then
+                                                If fileReadyRoot.TryGetProperty("chunks", Nothing) Then
+                                                    totalChunksToTransfer = fileReadyRoot.GetProperty("chunks").GetInt32()
+                                                ElseIf fileReadyRoot.TryGetProperty("chunkBytes", Nothing) AndAlso fileReadyRoot.TryGetProperty("fileSize", Nothing) Then
                                                     ' No chunks field: compute from chunkBytes + fileSize
-                                                    Dim cbBytes As Integer = fr.GetProperty("chunkBytes").GetInt32()
-                                                    Dim fSize As Long = fr.GetProperty("fileSize").GetInt64()
+                                                    Dim cbBytes As Integer = fileReadyRoot.GetProperty("chunkBytes").GetInt32()
+                                                    Dim fSize As Long = fileReadyRoot.GetProperty("fileSize").GetInt64()
                                                     ' 5,000,000 bytes in 1,048,576-byte chunks gives
                                                     ' Ceiling(4.77) = 5. A chunkBytes of 0 makes
                                                     ' Infinity or NaN, CInt throws, and the Catch leaves

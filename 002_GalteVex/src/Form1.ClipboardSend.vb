@@ -284,7 +284,7 @@ Partial Public Class Form1
                 DebugLogger.AppendDebugMessage("Total file size sent.")
 
                 If fileList IsNot Nothing Then
-                    Dim fc As Integer = 1
+                    Dim fileNumber As Integer = 1
                     For Each fileItem As String In fileList
                         ' Cancellation is checked only between entries. Returning here skips the
                         ' completion message.
@@ -301,8 +301,8 @@ Partial Public Class Form1
                             ' Upload the single file
                             Await UploadFileAsync(fileItem, sessionKey, token, sendToReceiver)
 
-                            DebugLogger.AppendDebugMessage($"File upload #{fc} of {totalFileCount}")
-                            fc += 1
+                            DebugLogger.AppendDebugMessage($"File upload #{fileNumber} of {totalFileCount}")
+                            fileNumber += 1
                         End If
                     Next
                 End If

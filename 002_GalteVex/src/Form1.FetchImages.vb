@@ -37,9 +37,9 @@ Partial Public Class Form1
         ' first underscore, so "panel_42" gives "42". Without an underscore it stays Nothing.
         Invoke(
             Sub()
-                Dim _CurrentControl As String() = ActiveControl.Name.Split("_"c)
-                If _CurrentControl.Length > 1 Then
-                    uniqueID = _CurrentControl(1)
+                Dim controlNameParts As String() = ActiveControl.Name.Split("_"c)
+                If controlNameParts.Length > 1 Then
+                    uniqueID = controlNameParts(1)
                     DebugLogger.AppendDebugMessage("FetchImagesAsync uniqueID: " & uniqueID & " | " & $"{PK} - {userEmail}")
                 Else
                     DebugLogger.AppendDebugMessage("FetchImagesAsync: Control Name is not as expected: " & ActiveControl.Name)

@@ -72,9 +72,9 @@ Partial Public Class Form1
                 For i As Integer = remLen To newLen - 1
                     padded(i) = "="c
                 Next
-                Dim fb() As Byte = Convert.FromBase64CharArray(padded, 0, newLen)
-                Await fs.WriteAsync(fb, 0, fb.Length).ConfigureAwait(False)
-                written += fb.Length
+                Dim decodedBytes() As Byte = Convert.FromBase64CharArray(padded, 0, newLen)
+                Await fs.WriteAsync(decodedBytes, 0, decodedBytes.Length).ConfigureAwait(False)
+                written += decodedBytes.Length
                 buffer.Clear()
             End If
         Catch ex As Exception

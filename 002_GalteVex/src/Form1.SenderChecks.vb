@@ -160,16 +160,16 @@ E2:     DebugLogger.AppendDebugMessage("Sender is not connected!")
     ''' </summary>
     Private Async Function GetSenderIsDisabled(sessionKey As String, serverUrl As String, token As CancellationToken) As Task(Of String)
 
-        Dim Sender_Is_Disabled As String
+        Dim senderDisabled As String
 
         Try
 
             Dim apiUrl As String = $"{serverUrl}/Assist_Relay.ashx?action=getSenderIsDisabled&sessionKey={sessionKey}&token={PK}"
             Dim response = Await httpClient.GetAsync(apiUrl, token)
             If response.IsSuccessStatusCode Then
-                Sender_Is_Disabled = Await response.Content.ReadAsStringAsync()
-                DebugLogger.AppendDebugMessage($" Is Sender Disabled: {Sender_Is_Disabled}")
-                Return Sender_Is_Disabled
+                senderDisabled = Await response.Content.ReadAsStringAsync()
+                DebugLogger.AppendDebugMessage($" Is Sender Disabled: {senderDisabled}")
+                Return senderDisabled
             Else
                 DebugLogger.AppendDebugMessage($"GetSenderIsDisabled: {response.StatusCode} - {response.ReasonPhrase}")
                 Return String.Empty
@@ -190,15 +190,15 @@ E2:     DebugLogger.AppendDebugMessage("Sender is not connected!")
     ''' </summary>
     Private Async Function GetSenderIsPermanentID(sessionKey As String, serverUrl As String, token As CancellationToken) As Task(Of String)
 
-        Dim Is_Sender_Permanent As String
+        Dim senderPermanent As String
 
         Try
             Dim apiUrl As String = $"{serverUrl}/Assist_Relay.ashx?action=getSenderIsPermanentID&sessionKey={sessionKey}&token={PK}"
             Dim response = Await httpClient.GetAsync(apiUrl, token)
             If response.IsSuccessStatusCode Then
-                Is_Sender_Permanent = Await response.Content.ReadAsStringAsync()
-                DebugLogger.AppendDebugMessage($" Is Sender Permanent: {Is_Sender_Permanent}")
-                Return Is_Sender_Permanent
+                senderPermanent = Await response.Content.ReadAsStringAsync()
+                DebugLogger.AppendDebugMessage($" Is Sender Permanent: {senderPermanent}")
+                Return senderPermanent
             Else
                 DebugLogger.AppendDebugMessage($"GetSenderIsPermanentID: {response.StatusCode} - {response.ReasonPhrase}")
                 Return String.Empty
