@@ -117,7 +117,7 @@ Partial Public Class Form1
 
         ' Close DOWNLOAD FOLDER OF CLIENT. After a connection this runs off the UI thread, so the
         ' control is read there.
-        Dim toDeleteSession As String = If(InvokeRequired, CStr(Invoke(Function() sessionCODE.Text)), sessionCODE.Text)
+        Dim toDeleteSession As String = Invoke(Function() sessionCODE.Text)
         ' With no session code there is no per-session folder to remove.
         If toDeleteSession <> "" Then
             Try
@@ -136,7 +136,7 @@ Partial Public Class Form1
         ' Capture the session key on the UI thread
         Dim sessionKey As String
         If InvokeRequired Then
-            sessionKey = CStr(Invoke(Function() UniqueID))
+            sessionKey = Invoke(Function() UniqueID)
         Else
             sessionKey = UniqueID
         End If
@@ -159,7 +159,7 @@ Partial Public Class Form1
         ' Capture the session key on the UI thread
         Dim sessionKey As String
         If InvokeRequired Then
-            sessionKey = CStr(Invoke(Function() sessionKeyValue))
+            sessionKey = Invoke(Function() sessionKeyValue)
         Else
             sessionKey = sessionKeyValue
         End If
@@ -253,9 +253,9 @@ Partial Public Class Form1
                 DebugLogger.AppendDebugMessage("PROCESS: Cursor Thread Cancelled")
             End If
 
-            Await CType(Invoke(Function()
+            Await Invoke(Function()
                              Return Task.CompletedTask
-                         End Function), Task)
+                         End Function)
         Catch ex As Exception
             inConnectionReceiveCLOSE = False
         Finally

@@ -32,7 +32,7 @@ Partial Public Class Form1
         cancellationToken.ThrowIfCancellationRequested()
         DebugLogger.AppendDebugMessage("FetchImagesAsync SessionKey: " & sessionKey)
         Dim uniqueID As String = Nothing
-        Dim fpn As String = Nothing
+        Dim relayBaseUrl As String = Nothing
         ' ActiveControl and the config are read on the UI thread. uniqueID is the part after the
         ' first underscore, so "panel_42" gives "42". Without an underscore it stays Nothing.
         Invoke(
@@ -44,11 +44,11 @@ Partial Public Class Form1
                 Else
                     DebugLogger.AppendDebugMessage("FetchImagesAsync: Control Name is not as expected: " & ActiveControl.Name)
                 End If
-                Dim fs As RelayConfig = jsonSaver.LoadConfig()
-                fpn = fs.FingerprintName
+                Dim relayConfig As RelayConfig = jsonSaver.LoadConfig()
+                relayBaseUrl = relayConfig.RelayBaseUrl
             End Sub
         )
-        Dim Url = $"{fpn}/Assist_Relay.ashx?" &
+        Dim Url = $"{relayBaseUrl}/Assist_Relay.ashx?" &
         $"action=receiverFetchImages&sessionKey={sessionKey}&token={PK}&email={Uri.EscapeDataString(userEmail)}&uniqueid={uniqueID}&JWT=1&GUID={Volatile.Read(sGUID)}"
 
         Dim destBuffer As Byte() = ArrayPool(Of Byte).Shared.Rent(61)

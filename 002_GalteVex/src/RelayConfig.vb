@@ -2,10 +2,10 @@ Imports System.IO
 Imports System.Text.Json
 
 ''' <summary>
-''' Where the frame stream is fetched from: FingerprintName is the relay's base address.
+''' Where the frame stream is fetched from: RelayBaseUrl is the relay's base address.
 ''' </summary>
 Public Class RelayConfig
-    Public Property FingerprintName As String
+    Public Property RelayBaseUrl As String
 End Class
 
 ''' <summary>
@@ -22,7 +22,7 @@ Public Module jsonSaver
             DebugLogger.AppendDebugMessage("LoadConfig: " & ex.Message)
         End Try
         If config Is Nothing Then config = New RelayConfig()
-        If String.IsNullOrEmpty(config.FingerprintName) Then config.FingerprintName = Form1.URL_Config
+        If String.IsNullOrEmpty(config.RelayBaseUrl) Then config.RelayBaseUrl = Form1.URL_Config
         Return config
     End Function
 End Module
