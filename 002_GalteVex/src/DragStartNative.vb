@@ -173,11 +173,11 @@ Module DragStartNative
         Dim hasCaptionButtons As Boolean, noTitleBar As Boolean
         Try
             Dim childUnderCursorByPoint As IntPtr
-            Dim sp2 As POINT = sp
+            Dim clientPoint As POINT = sp
             ' RealChildWindowFromPoint expects a point in the parent's client coordinates, so a
             ' copy of the screen point is converted first.
-            ScreenToClient(topHwnd, sp2)
-            childUnderCursorByPoint = RealChildWindowFromPoint(topHwnd, sp2)
+            ScreenToClient(topHwnd, clientPoint)
+            childUnderCursorByPoint = RealChildWindowFromPoint(topHwnd, clientPoint)
             ' Zero, or the parent itself, means no child window lies under the point, so there is
             ' nothing to treat as a drag handle.
             If childUnderCursorByPoint = IntPtr.Zero OrElse childUnderCursorByPoint = topHwnd Then

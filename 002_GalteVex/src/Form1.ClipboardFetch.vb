@@ -18,21 +18,21 @@ Partial Public Class Form1
 
         If URL_Config <> "" Then
 
-            Dim UniqueIDValue = Me.UniqueID
+            Dim sessionKey = Me.UniqueID
             ' A supplied session key replaces UniqueID. The same non-empty test picks receiverSide
             ' in the URL below.
-            If sessionKeyValue <> "" Then UniqueIDValue = sessionKeyValue
+            If sessionKeyValue <> "" Then sessionKey = sessionKeyValue
 
-            DebugLogger.AppendDebugMessage("FetchClipboardAsync: " & UniqueIDValue)
+            DebugLogger.AppendDebugMessage("FetchClipboardAsync: " & sessionKey)
             ' Returns before the Try, so none of the Finally cleanup, deferred commit or final
             ' delay runs.
-            If String.IsNullOrEmpty(UniqueIDValue) Then Exit Function
+            If String.IsNullOrEmpty(sessionKey) Then Exit Function
 
             Dim fetchUrl As String = String.Format("{0}/Assist_Clipboard.ashx?sessionKey={1}&action=senderSide&token={2}",
-                                    URL_Config, UniqueIDValue, PK)
+                                    URL_Config, sessionKey, PK)
 
             If sessionKeyValue <> "" Then fetchUrl = String.Format("{0}/Assist_Clipboard.ashx?sessionKey={1}&action=receiverSide&token={2}",
-                                    URL_Config, UniqueIDValue, PK)
+                                    URL_Config, sessionKey, PK)
 
             Dim expectedTotal As Integer = 0
             Dim expectedFiles As New List(Of String)()
@@ -128,7 +128,7 @@ Partial Public Class Form1
                                 ' Reset data for the new event
                                 Dim sbData As StringBuilder = Nothing
                                 ' Precompute once (no per-line string comparison needed)
-                                Dim isFileDataThen As Boolean = String.Equals(eventType, "fileData", StringComparison.Ordinal)
+                                Dim isFileData As Boolean = String.Equals(eventType, "fileData", StringComparison.Ordinal)
                                 Dim fileDataChars As Integer = 0 ' Total base64 characters received for this fileData event
 
                                 ' Read "data:" lines until blank line (end of this SSE event)
@@ -164,7 +164,7 @@ Partial Public Class Form1
                                                 ' While cancelled, every chunk of the file calls the
                                                 ' cancel routine again and is dropped.
                                                 If Volatile.Read(isFileCopyingCancelled) Then
-                                                    CancelClipBoardFilesFromSSE(UniqueIDValue)
+                                                    CancelClipBoardFilesFromSSE(sessionKey)
                                                     DebugLogger.AppendDebugMessage("File copy is cancelled, skipping chunk.")
                                                     Continue Do
                                                 End If
@@ -214,7 +214,7 @@ Partial Public Class Form1
                                 Loop
 
                                 ' Handle completed event
-                                If isFileDataThen Then
+                                If isFileData Then
                                     ' Counts fileData events, not data lines.
                                     chunksTransferredSoFar += 1
                                     ' Without a chunk count from fileReady, estimate it from the
@@ -430,8 +430,8 @@ Partial Public Class Form1
                                                     Dim imageRoot = imgDoc.RootElement
                                                     Dim dataBase64 As JsonElement
                                                     If imageRoot.TryGetProperty("data", dataBase64) Then
-                                                        Dim theString As String = dataBase64.GetString()
-                                                        If Not String.IsNullOrEmpty(theString) Then
+                                                        Dim base64Text As String = dataBase64.GetString()
+                                                        If Not String.IsNullOrEmpty(base64Text) Then
                                                             imageMime = "image/png"
                                                             Dim mimeEl As JsonElement
                                                             ' Defaults to image/png when "mime" is missing or
@@ -443,7 +443,7 @@ Partial Public Class Form1
                                                                     imageMime = m
                                                                 End If
                                                             End If
-                                                            imageBytes = Convert.FromBase64String(theString)
+                                                            imageBytes = Convert.FromBase64String(base64Text)
                                                             ' Not awaited. Exceptions from the image task are
                                                             ' not seen by this Catch.
                                                             Task.Run(Function() SetClipboardImageFromBytesAsync(imageBytes, imageMime))
@@ -458,7 +458,7 @@ Partial Public Class Form1
                                     Case "fileCount"
                                         ' Files already in the session folder are deleted before
                                         ' the new batch arrives.
-                                        Await DeleteAllFilesInSessionDirectoryAsync(UniqueIDValue)
+                                        Await DeleteAllFilesInSessionDirectoryAsync(sessionKey)
                                         ' Reset per-prompt file-copy cancel so the pending prompt can be approved again
                                         Volatile.Write(isFileCopyingCancelled, False)
                                         expectedFiles.Clear()
@@ -530,7 +530,7 @@ Partial Public Class Form1
                                     Case "fileReady"
                                         ' If the user locally copied/cut, stop processing incoming files
                                         If Volatile.Read(isFileCopyingCancelled) Then
-                                            CancelClipBoardFilesFromSSE(UniqueIDValue)
+                                            CancelClipBoardFilesFromSSE(sessionKey)
                                             DebugLogger.AppendDebugMessage("File copy is cancelled, skipping file.")
                                             Exit Select
                                         End If
@@ -595,7 +595,7 @@ Partial Public Class Form1
                                             End Using
 
                                             ' Build paths: part file while writing, final path for rename
-                                            Dim clipboardPartDir As String = GetClipboardSessionDir(UniqueIDValue)
+                                            Dim clipboardPartDir As String = GetClipboardSessionDir(sessionKey)
                                             finalFilePath = Path.Combine(clipboardPartDir, fileName)
                                             ' Data goes to "name.part" and is renamed to "name" by
                                             ' CommitTempFile at fileEnd.
@@ -667,9 +667,9 @@ Partial Public Class Form1
                                             Try
                                                 Dim sbDoc As JsonDocument = JsonDocument.Parse(sbData.ToString())
                                                 Using sbDoc
-                                                    Dim ftR = sbDoc.RootElement
-                                                    If ftR.TryGetProperty("createdDate", Nothing) Then fileTimesCreated = ftR.GetProperty("createdDate").GetString()
-                                                    If ftR.TryGetProperty("modifiedDate", Nothing) Then fileTimesModified = ftR.GetProperty("modifiedDate").GetString()
+                                                    Dim fileTimesRoot = sbDoc.RootElement
+                                                    If fileTimesRoot.TryGetProperty("createdDate", Nothing) Then fileTimesCreated = fileTimesRoot.GetProperty("createdDate").GetString()
+                                                    If fileTimesRoot.TryGetProperty("modifiedDate", Nothing) Then fileTimesModified = fileTimesRoot.GetProperty("modifiedDate").GetString()
                                                 End Using
                                             Catch exTS As Exception
                                                 DebugLogger.AppendDebugMessage($"[fileEnd] Timestamp parse failed: {exTS.Message}")
@@ -764,7 +764,7 @@ Partial Public Class Form1
                     ' Await is not allowed in a Catch block, so this blocks the thread for up to
                     ' two minutes before the restart flag is written.
                     Thread.Sleep(rnd.Next(0, maxRange + 1))
-                    WriteRestartFlag.Save(UniqueIDValue, "FetchClipboard")
+                    WriteRestartFlag.Save(sessionKey, "FetchClipboard")
                 End If
 
             Finally

@@ -203,8 +203,8 @@ Partial Public Class Form1
                     If isWebp Then
                         ' After this await the loop may continue on a thread-pool thread rather
                         ' than the UI thread.
-                        Dim webbBitmap As Bitmap = Await FromWebPAsync(frameData).ConfigureAwait(False)
-                        SafeUpdatePictureBox(webbBitmap, rect, isWebp, Volatile.Read(recvFrameIndex), Nothing)
+                        Dim webpBitmap As Bitmap = Await FromWebPAsync(frameData).ConfigureAwait(False)
+                        SafeUpdatePictureBox(webpBitmap, rect, isWebp, Volatile.Read(recvFrameIndex), Nothing)
                         SafeReturnBuffer(frameData)
                         handledBlank = True
                     Else
